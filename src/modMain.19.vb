@@ -4,7 +4,6 @@ Imports System.Data.Odbc
 #End Region
 
 Module modMain
-    Public instrumentsMappingTable As String
 
     Public Function loadInstrumentsMappingFile(ByVal odbcSrcCommand As Odbc.OdbcCommand, ByVal odbcDataAdapter As Odbc.OdbcDataAdapter) As Dictionary(Of String, String)
         Dim BookPageMapping As New Dictionary(Of String, String)
