@@ -183,7 +183,7 @@ Partial Module modMain
                             QtrSec = QtrSec.Replace("1/2", "2")
                             QtrSec = QtrSec.Replace(";", "")
                             If QtrSec = "NE AND SE" Then QtrSec = "E2"
-                            If QtrSec.ToLower.Contains("W2") Then QtrSec = "W2"
+                            If QtrSec.ToLower.Contains("w2") Then QtrSec = "W2"
                             ' The lot from the quarter-section is used only when the subdivision
                             ' text gave none. The text moves to the notes only when it contains
                             ' uppercase "TRACT" or "LOT".

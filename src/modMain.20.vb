@@ -105,7 +105,7 @@ Partial Module modMain
                 bookAsString = GetDataField(dataReader, docBookField)
                 pageAsString = GetDataField(dataReader, docPageField)
                 volumeAsString = GetDataField(dataReader, docVolField)
-                If (Not String.IsNullOrEmpty(volumeAsString) Or Not String.IsNullOrEmpty(volumeAsString) Or Not String.IsNullOrEmpty(pageAsString)) Then
+                If (Not String.IsNullOrEmpty(bookAsString) Or Not String.IsNullOrEmpty(volumeAsString) Or Not String.IsNullOrEmpty(pageAsString)) Then
                     ' Any leading zero rejects the whole document. The message names each
                     ' field involved, for example "Book,Page have(has) leading zeroes and
                     ' Change Order is needed to correct this."

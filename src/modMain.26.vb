@@ -79,10 +79,10 @@ Partial Module modMain
                 issuedDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageIssuedDateField, logsList, importedLicense)
                 effectiveDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageEffectiveDateField, logsList, importedLicense)
                 expirationDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageExpireDateField, logsList, importedLicense)
-                If IsNothing(effectiveDate) = False Then
+                If effectiveDate <> Nothing Then
                     validator.setApplicationDate(effectiveDate, logsList, importedLicense)
                 Else
-                    If IsNothing(expirationDate) = False Then
+                    If expirationDate <> Nothing Then
                         validator.setApplicationDate(expirationDate, logsList, importedLicense)
                     Else
                         validator.setApplicationDate(recordDate, logsList, importedLicense)

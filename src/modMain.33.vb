@@ -87,7 +87,7 @@ Partial Module modMain
                 sPageNumField = GetDataField(dataReader, docPageField)
                 sBookNumField = GetDataField(dataReader, docVolField)
 
-                If Not String.IsNullOrEmpty(sBookNumField) Or Not String.IsNullOrEmpty(sBookNumField) Or Not String.IsNullOrEmpty(sPageNumField) Then
+                If Not String.IsNullOrEmpty(sBook) Or Not String.IsNullOrEmpty(sBookNumField) Or Not String.IsNullOrEmpty(sPageNumField) Then
 
                     'The source HAS Book, Page, and/or Volume data
                     If sBook.StartsWith("0") Or sBookNumField.StartsWith("0") Or sPageNumField.StartsWith("0") Then

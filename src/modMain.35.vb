@@ -11,7 +11,7 @@ Partial Module modMain
     ''' linked to it; otherwise a license and its parties are created. Collected logs are flushed at
     ''' the end either way.
     ''' </summary>
-    Public Sub ProcessAcclaimNoDateMarriages(transactionItemDataReader As SqlDataReader, marriageLicenseDataReader As SqlDataReader, sLicenseNum As String, sqlDestConnection As SqlConnection, status As Status, logsList As List(Of ConversionLog), instrumentTranslationDict As Dictionary(Of Integer, String))
+    Public Sub ProcessAcclaimNoDateMarriages(transactionItemDataReader As Object, marriageLicenseDataReader As Object, sLicenseNum As String, sqlDestConnection As SqlConnection, status As Status, logsList As List(Of ConversionLog), instrumentTranslationDict As Dictionary(Of Integer, String))
         Dim docId As Integer = 0
         Dim acclaimLog As New ConversionLog With {
             .ConversionSection = ConversionSections.AcclaimMarriageLic.ToString()
@@ -113,9 +113,9 @@ Partial Module modMain
                         Dim appliedDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageIssuedDateField, logsList, acclaimLog)
                         Dim marriageDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageEffectiveDateField, logsList, acclaimLog)
                         Dim divorceDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageExpireDateField, logsList, acclaimLog)
-                        If Not IsNothing(marriageDate) Then
+                        If marriageDate <> Nothing Then
                             marriageLicenseValidator.setApplicationDate(marriageDate, logsList, acclaimLog)
-                        ElseIf Not IsNothing(divorceDate) Then
+                        ElseIf divorceDate <> Nothing Then
                             marriageLicenseValidator.setApplicationDate(divorceDate, logsList, acclaimLog)
                         Else
                             marriageLicenseValidator.setApplicationDate(recordedDate, logsList, acclaimLog)

@@ -109,7 +109,7 @@ Partial Module modMain
                 Dim docVol As String = GlobalMethods.GetDataField(dataReader, docVolField)
 
 
-                If (Not String.IsNullOrEmpty(docVol) Or Not String.IsNullOrEmpty(docVol) Or Not String.IsNullOrEmpty(docPage)) Then
+                If (Not String.IsNullOrEmpty(docBook) Or Not String.IsNullOrEmpty(docVol) Or Not String.IsNullOrEmpty(docPage)) Then
                     ' A leading zero in book, volume or page aborts the whole record. The Catch
                     ' below logs it, and no document is stored. For example, Book "012" with Page
                     ' "05" gives "Book,Page have(has) leading zeroes and Change Order is needed to
