@@ -350,7 +350,33 @@ Partial Public Class frmMain
         sHIParentField = ""
     End Sub
 
-    Private Sub txtDestDatabase_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
+    ''' <summary>
+    ''' Shows the version, restores the settings saved by Save Server Settings and fills the
+    ''' department lists with the department names the sections use.
+    ''' </summary>
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim sDepartments() As String = {DOCUMENT_DEFAULT_DEPT_NAME, DEPOSIT_PLAT_DEPT_NAME, MARRIAGE_APP_DEPT_NAME, MARRIAGE_LICENSE_DEPT_NAME}
+
+        lblVersion.Text = "Version " & My.Application.Info.Version.ToString()
+
+        txtSrcAcclaimServer.Text = My.Settings.SrcAcclaimServer
+        txtSrcAcclaimDB.Text = My.Settings.SrcAcclaimDB
+        txtSrcLaserficheServer.Text = My.Settings.SrcLaserficheServer
+        txtSrcLaserficheDB.Text = My.Settings.SrcLaserficheDB
+        txtDestSql.Text = My.Settings.DestSql
+        txtDestDatabase.Text = My.Settings.DestDatabase
+        txtSharedServer.Text = My.Settings.SharedServer
+        txtSrcFiles.Text = My.Settings.SrcFiles
+        txtAcclaimSrcImages.Text = My.Settings.AcclaimSrcImages
+        txtLaserficheSrcImages.Text = My.Settings.LaserficheSrcImages
+        txtDestImages.Text = My.Settings.DestImages
+        txtLogFolder.Text = My.Settings.LogFolder
+
+        cboDepartments.Items.AddRange(sDepartments)
+        cboDeptImageList.Items.AddRange(sDepartments)
+    End Sub
+
+    Private Sub txtDestDatabase_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtDestDatabase.Leave
         Dim ex As Exception
         Try
         Catch ex
@@ -359,16 +385,26 @@ Partial Public Class frmMain
 
 #Region "Button Clicks"
 
-    Private Sub btnAcclaimImageBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnAcclaimImageBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAcclaimImageBrowse.Click
         If dlgFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
             txtAcclaimSrcImages.Text = dlgFolder.SelectedPath
         End If
     End Sub
 
-    Private Sub btnLaserficheImageBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnLaserficheImageBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLaserficheImageBrowse.Click
         If dlgFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
             txtLaserficheSrcImages.Text = dlgFolder.SelectedPath
         End If
+    End Sub
+
+    Private Sub btnSrcBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSrcBrowse.Click
+        If dlgFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
+            txtSrcFiles.Text = dlgFolder.SelectedPath
+        End If
+    End Sub
+
+    Private Sub btnConvert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConvert.Click
+        Me.Convert()
     End Sub
 
     Private Sub RadioButton1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -520,16 +556,16 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub ExitToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ExitToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitToolStripMenuItem.Click
         Me.Close()
     End Sub
 
 
-    Private Sub SaveServerSettingsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub SaveServerSettingsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveServerSettingsToolStripMenuItem.Click
         SaveSettings()
     End Sub
 
-    Private Sub CheckSourceToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckSourceToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckSourceToolStripMenuItem.Click
         Dim con As OleDb.OleDbConnection
         Dim ConnectionString As String
         Dim bFail As Boolean
@@ -565,7 +601,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub CheckDestinationToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckDestinationToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckDestinationToolStripMenuItem.Click
         Dim sDestinationConnectionString As String
         Dim con As SqlConnection
         Dim bFail As Boolean
@@ -595,7 +631,7 @@ Partial Public Class frmMain
 
 
 
-    Private Sub CheckLaserficheConnectionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckLaserficheConnectionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckLaserficheConnectionToolStripMenuItem.Click
         Dim sDestinationConnectionString As String
         Dim con As SqlConnection
         Dim bFail As Boolean
@@ -629,7 +665,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Same action as BalancingReportToolStripMenuItem_Click.
     ''' </summary>
-    Private Sub ReportsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ReportsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ReportsToolStripMenuItem.Click
         CreateConversionReport()
 
     End Sub
@@ -639,7 +675,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub ViewConversionLogToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ViewConversionLogToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ViewConversionLogToolStripMenuItem.Click
         Dim logView As New frmLog()
         logView.ServerName = txtDestSql.Text
         logView.DatabaseName = txtDestDatabase.Text
@@ -650,17 +686,17 @@ Partial Public Class frmMain
         End Using
     End Sub
 
-    Private Sub txtDate_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub txtDate_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtDate.Leave
         ' Reformats the typed date when focus leaves the box, so later readers of txtDate.Text see
         ' the AutoFormatDate result rather than the raw entry.
         txtDate.Text = AutoFormatDate(txtDate.Text)
     End Sub
 
-    Private Sub txtDate_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub txtDate_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtDate.TextChanged
 
     End Sub
 
-    Private Sub ViewConversionLogToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ViewConversionLogToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ViewConversionLogToolStripMenuItem1.Click
         Dim logView As New frmLog()
         logView.ServerName = txtDestSql.Text
         logView.DatabaseName = txtDestDatabase.Text
@@ -670,7 +706,7 @@ Partial Public Class frmMain
         logView.ShowDialog()
     End Sub
 
-    Private Sub CheckSourceToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckSourceToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckSourceToolStripMenuItem1.Click
         Dim con As OleDb.OleDbConnection
         Dim ConnectionString As String
         Dim bFail As Boolean
@@ -701,7 +737,7 @@ Partial Public Class frmMain
         End If
 
     End Sub
-    Private Sub CheckDestinationToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckDestinationToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckDestinationToolStripMenuItem1.Click
         Dim sDestinationConnectionString As String
         Dim con As SqlConnection
         Dim bFail As Boolean
@@ -729,19 +765,37 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub SaveServerSettingsToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckSharedConnectionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckSharedConnectionToolStripMenuItem.Click
+        Dim con As SqlConnection
+        Dim bFail As Boolean
+
+        con = SharedConnection
+        Try
+            con.Open()
+            con.Close()
+        Catch ex As Exception
+            bFail = True
+        End Try
+        If bFail Then
+            MessageBox.Show("Could not connect to database", "Database or server not found", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Else
+            MessageBox.Show("Successfully connected to database", "Connection successful", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End If
+    End Sub
+
+    Private Sub SaveServerSettingsToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveServerSettingsToolStripMenuItem1.Click
         SaveSettings()
     End Sub
 
-    Private Sub BalancingReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub BalancingReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BalancingReportToolStripMenuItem.Click
         CreateConversionReport()
     End Sub
 
-    Private Sub ExitToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ExitToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitToolStripMenuItem1.Click
         Me.Close()
     End Sub
 
-    Private Sub btnFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFile.Click
         If dlgFile.ShowDialog() = Windows.Forms.DialogResult.OK Then
             ' SafeFileName holds only the file name and extension, without its folder. This
             ' matches the mapping subs, where only the file name is entered. The folder picked in
@@ -750,29 +804,29 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub btnLog_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnLog_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLog.Click
         If dlgFolder.ShowDialog() = DialogResult.OK Then
             txtLogFolder.Text = dlgFolder.SelectedPath
         End If
     End Sub
 
-    Private Sub btnDestImage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnDestImage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDestImage.Click
         If dlgFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
             txtDestImages.Text = dlgFolder.SelectedPath
         End If
     End Sub
 
-    Private Sub DocCountReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub DocCountReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DocCountReportToolStripMenuItem.Click
         CreateDocCountReport()
     End Sub
-    Private Sub MarriageLicenseReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MarriageLicenseReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MarriageLicenseReportToolStripMenuItem.Click
         CreateMarriageLicenseReport()
     End Sub
-    Private Sub TitlesReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TitlesReportToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TitlesReportToolStripMenuItem.Click
         CreateTitlesReport()
     End Sub
 
-    Private Sub miDocsWithoutImages_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub miDocsWithoutImages_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles miDocsWithoutImages.Click
         FindDocsWithoutImages()
     End Sub
 
@@ -781,20 +835,112 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub TabPage2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TabPage2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TabPage2.Click
 
     End Sub
 
 
-    Private Sub Label8_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Label8_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Label8.Click
 
     End Sub
 
-    Private Sub chkSearch_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub chkSearch_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkSearch.CheckedChanged
 
     End Sub
 
     Private Sub CheckBox1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
     End Sub
+
+    ''' <summary>
+    ''' Appends a line to ConversionLog.txt, opened by Convert.
+    ''' </summary>
+    Public Sub WriteLogEntry(ByVal sText As String)
+        mLogFileStreamWriter.WriteLine(sText)
+        mLogFileStreamWriter.Flush()
+    End Sub
+
+    ''' <summary>
+    ''' Appends a line to DailyRecConversionLog.txt, opened by Convert when daily recordings run.
+    ''' </summary>
+    Public Sub WriteDailyRecLogEntry(ByVal sText As String)
+        mDailyRecLogFileStreamWriter.WriteLine(sText)
+        mDailyRecLogFileStreamWriter.Flush()
+    End Sub
+
+    ''' <summary>
+    ''' Appends a line to DailyRecExistingConversionLog.txt, opened with the one above.
+    ''' </summary>
+    Public Sub WriteDailyRecExistingLogEntry(ByVal sText As String)
+        mDailyRecExistingLogFileStreamWriter.WriteLine(sText)
+        mDailyRecExistingLogFileStreamWriter.Flush()
+    End Sub
+
+    ''' <summary>
+    ''' False disables the inputs for a run and enables Cancel; True restores them. Cancel is
+    ''' cleared both ways, so a cancelled run does not stop the next one.
+    ''' </summary>
+    Public Sub SetFormState(ByVal bEnabled As Boolean)
+        MenuStrip1.Enabled = bEnabled
+        TabControl1.Enabled = bEnabled
+        gbImageOptions.Enabled = bEnabled
+        gbDataMode.Enabled = bEnabled
+        gbProvider.Enabled = bEnabled
+        btnConvert.Enabled = bEnabled
+        CheckBoxCancel.Checked = False
+        CheckBoxCancel.Enabled = Not bEnabled
+    End Sub
+
+    ''' <summary>
+    ''' Saves the server, database and folder boxes; Load restores them.
+    ''' </summary>
+    Public Sub SaveSettings()
+        My.Settings.SrcAcclaimServer = txtSrcAcclaimServer.Text
+        My.Settings.SrcAcclaimDB = txtSrcAcclaimDB.Text
+        My.Settings.SrcLaserficheServer = txtSrcLaserficheServer.Text
+        My.Settings.SrcLaserficheDB = txtSrcLaserficheDB.Text
+        My.Settings.DestSql = txtDestSql.Text
+        My.Settings.DestDatabase = txtDestDatabase.Text
+        My.Settings.SharedServer = txtSharedServer.Text
+        My.Settings.SrcFiles = txtSrcFiles.Text
+        My.Settings.AcclaimSrcImages = txtAcclaimSrcImages.Text
+        My.Settings.LaserficheSrcImages = txtLaserficheSrcImages.Text
+        My.Settings.DestImages = txtDestImages.Text
+        My.Settings.LogFolder = txtLogFolder.Text
+        My.Settings.Save()
+    End Sub
+
+    ''' <summary>
+    ''' Turns a typed date such as "010112", "01012012" or "1/1/12" into "01/01/2012". Text that
+    ''' is not such a date is returned as typed.
+    ''' </summary>
+    Public Function AutoFormatDate(ByVal sDate As String) As String
+        Dim sText As String = sDate.Trim()
+        Dim dtDate As Date
+
+        If IsNumeric(sText) AndAlso (sText.Length = 6 OrElse sText.Length = 8) Then
+            sText = sText.Substring(0, 2) & "/" & sText.Substring(2, 2) & "/" & sText.Substring(4)
+        End If
+        If Date.TryParseExact(sText, New String() {"M/d/yy", "M/d/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtDate) Then
+            Return dtDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)
+        End If
+        Return sDate
+    End Function
+
+    ''' <summary>
+    ''' A connection to the destination database on the shared server (txtSharedServer), or
+    ''' Nothing when no shared server is entered, so that the log viewer uses the destination.
+    ''' </summary>
+    Public ReadOnly Property SharedConnection As SqlConnection
+        Get
+            Dim sConnectionString As String
+
+            If txtSharedServer.Text = "" Then
+                Return Nothing
+            End If
+            sConnectionString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
+            sConnectionString = Replace(Replace(sConnectionString, "[database]", txtDestDatabase.Text), "[server]", txtSharedServer.Text)
+            Return New SqlConnection(sConnectionString)
+        End Get
+    End Property
 End Class

@@ -44,7 +44,7 @@ Partial Module modMain
             If String.IsNullOrEmpty(sourceDocCode) Then
                 sourceDocCode = sLFMilitaryInstCode
             ElseIf sourceDocCode <> sLFMilitaryInstCode Then
-                logsList.Add(CreateLogEntry(docConversionLog, "Unexpected Doc Type Processing " & sLFMilitaryInstrumentName, Nothing, sLFMilitaryInstCode, sourceDocCode, GlobalMethods.EventType.Unexpected_DocType))
+                logsList.Add(ConversionLogWriter.CreateLogEntry(docConversionLog, "Unexpected Doc Type Processing " & sLFMilitaryInstrumentName, Nothing, sLFMilitaryInstCode, sourceDocCode, GlobalMethods.EventType.Unexpected_DocType))
                 sourceDocCode = sLFMilitaryInstCode
             End If
             ' Reception numbers must be unique within a department. Any id above zero means
@@ -53,7 +53,7 @@ Partial Module modMain
             documentId = GetDocID(sqlDestConnection, docNumber, departmentID)
             If documentId > 0 Then
                 ' This document already exists in converted_data system
-                logErrorMessages("ReceptNo", _
+                ConversionLogWriter.logErrorMessages("ReceptNo", _
                                  EventType.Duplicate_Doc_Numbers.ToString.Replace("_", " "), _
                                  "Duplicate Reception Number: " & docNumber, _
                                  "Reception Numbers must be unique within a department TocID: " & tocId.ToString & " not converted" _
@@ -339,7 +339,7 @@ Partial Module modMain
             If String.IsNullOrEmpty(sourceDocCode) Then
                 sourceDocCode = sLFMarriageApplicationInstCode
             ElseIf sourceDocCode <> sLFMarriageApplicationInstCode Then
-                logsList.Add(CreateLogEntry(docConversionLog, "Unexpected Doc Type Processing Marriage Applications", Nothing, sLFMarriageApplicationInstCode, sourceDocCode, GlobalMethods.EventType.Unexpected_DocType))
+                logsList.Add(ConversionLogWriter.CreateLogEntry(docConversionLog, "Unexpected Doc Type Processing Marriage Applications", Nothing, sLFMarriageApplicationInstCode, sourceDocCode, GlobalMethods.EventType.Unexpected_DocType))
                 sourceDocCode = sLFMarriageApplicationInstCode
             End If
 
@@ -355,7 +355,7 @@ Partial Module modMain
 
                 ' With no matching licence the application's images are not converted. Only
                 ' this log entry is kept.
-                logErrorMessages("ReceptNo", _
+                ConversionLogWriter.logErrorMessages("ReceptNo", _
                                  EventType.No_Marriage_License_Found.ToString.Replace("_", " "), _
                                  "No ML record found for MA Reception Number: " & docNumber, _
                                  "Images skipped because no existing Marriage License record could be found" _

@@ -157,7 +157,7 @@ Partial Module modMain
                     ' The receipt must be stored before GetNewRecordID runs, so the returned
                     ' ID is this receipt's. It must also be set on the document before
                     ' InsertDocRecord.
-                    StoreReceipt(newReceipt)
+                    DataController.receipt.StoreReceipt(newReceipt)
 
                     receiptId1 = GetNewRecordID(sqlDestConnection, "Receipts")
                     validatedDoc.ReceiptID = receiptId1
@@ -174,10 +174,10 @@ Partial Module modMain
 
                     Dim documentIDsql As String = instID.ToString()
                     Dim conversionKey = New Domain.ConversionKey() With {.DocID = docId, .DocumentID = documentIDsql, .Department = deptId.ToString(), .AttachmentID = String.Empty}
-                    StoreConversionKey(conversionKey)
+                    DataController.ConversionKeyProvider.StoreConversionKey(conversionKey)
 
                     Dim docInstrument = validator.ValidateDocInstrument(docId)
-                    StoreDocumentInstrument(docInstrument)
+                    DataController.DocumentInstruments.StoreDocumentInstrument(docInstrument)
 
                     'Document Events
                     InsertEventLogs(sqlDestConnection, docId, log.DocNumber, 1, 0)
@@ -198,7 +198,7 @@ Partial Module modMain
                 For Each logItem In logsList
                     logItem.DocID = docId
                 Next
-                StoreConversionLogs(logsList)
+                DataController.ConversionLogProvider.StoreConversionLogs(logsList)
                 ' Clearing the list keeps these logs from being stored again with the next
                 ' document.
                 logsList.Clear()

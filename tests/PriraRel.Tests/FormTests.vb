@@ -1,0 +1,37 @@
+Public Class FormTests
+
+    ''' <summary>
+    ''' Save Server Settings stores the boxes; a new form's Load puts them back and fills the
+    ''' department lists.
+    ''' </summary>
+    <Fact>
+    Public Sub SaveSettingsThenLoadRestoresTheFields()
+        Dim saved As New PriraRel.frmMain()
+        saved.txtDestSql.Text = "127.0.0.1,14330"
+        saved.txtDestDatabase.Text = "Recorder"
+        saved.txtLogFolder.Text = "/tmp/logs"
+        saved.SaveSettings()
+        PriraRel.My.MySettings.Default.Reload()
+
+        Dim loaded As New PriraRel.frmMain()
+        loaded.Show()
+        Assert.Equal("127.0.0.1,14330", loaded.txtDestSql.Text)
+        Assert.Equal("Recorder", loaded.txtDestDatabase.Text)
+        Assert.Equal("/tmp/logs", loaded.txtLogFolder.Text)
+        Assert.Equal("", loaded.txtSharedServer.Text)
+        Assert.Contains("Real Estate", loaded.cboDepartments.Items.Cast(Of String)())
+        loaded.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AutoFormatDateNormalisesTypedDates()
+        Dim form As New PriraRel.frmMain()
+        Assert.Equal("01/01/2012", form.AutoFormatDate("010112"))
+        Assert.Equal("01/01/2012", form.AutoFormatDate("1/1/12"))
+        Assert.Equal("12/25/2013", form.AutoFormatDate("12252013"))
+        Assert.Equal("03/04/2015", form.AutoFormatDate("3/4/2015"))
+        Assert.Equal("soon", form.AutoFormatDate("soon"))
+        Assert.Equal("", form.AutoFormatDate(""))
+    End Sub
+
+End Class
