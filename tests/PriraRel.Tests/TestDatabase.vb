@@ -28,6 +28,28 @@ Public Class TestDatabase
         DataController.CreateConnectionString(Server, Name)
     End Sub
 
+    ''' <summary>
+    ''' Creates the tracking tables with the statements Convert runs (frmMain.2.vb). Convert itself
+    ''' cannot get that far here: Mono's OleDbConnection throws when it is constructed.
+    ''' </summary>
+    Public Sub CreateTrackingTables()
+        Using con = Open()
+            Execute(con, "CREATE TABLE ConversionKey ([DocID] int, [DocumentID] varchar(50), [Department] varchar(50), [AttachmentID] varchar(50))")
+            Execute(con, "CREATE INDEX idxID ON ConversionKey (DocumentID, DocID)")
+            Execute(con, "CREATE TABLE ConversionLog " &
+                        "([DocNumber] varchar(50), [ConversionSection] varchar(50), [Type] varchar(50), [EventTime] DateTime, " &
+                        "[ActionTaken] varchar(50), [Corrected] bit, [Comment] varchar(255), [OriginalValue] varchar(MAX), " &
+                        "[NewValue] varchar(MAX), [Exception] varchar(MAX), [InnerException] varchar(MAX), [DocID] int," &
+                        "[LogId] int IDENTITY(1,1) NOT NULL,  CONSTRAINT [PK_ConversionLog] PRIMARY KEY CLUSTERED ([LogId] ASC))")
+            Execute(con, "CREATE INDEX idxID ON ConversionLog (DocID, DocNumber)")
+            Execute(con, "CREATE TABLE ConvReviewMissingDocsDB " &
+                        "([ID] int IDENTITY(1,1) NOT NULL, [DocNumber] varchar(20), [ExpectedNextDocNumber] varchar(20), [NextDocNumber] varchar(20), [Book] varchar(30), " &
+                        "[Page] varchar(10), [VolCert] varchar(10), [DocID] int, [DepartmentID] int, [RecordingDate] datetime " &
+                        "CONSTRAINT [PK_ConvReviewMissingDocsDB] PRIMARY KEY CLUSTERED([ID] ASC))")
+            Execute(con, "CREATE INDEX idxID ON ConvReviewMissingDocsDB (DocID, DocNumber, RecordingDate)")
+        End Using
+    End Sub
+
     Public Function Open() As SqlConnection
         Return OpenCatalog(Name)
     End Function

@@ -1,0 +1,78 @@
+Imports System.Data.SqlClient
+
+Public Class ConnectionTests
+
+    ''' <summary>
+    ''' Runs a menu action and returns the caption of the message box it shows, closing the box.
+    ''' </summary>
+    Private Shared Function MessageCaption(ByVal action As Action) As String
+        Dim caption As String = Nothing
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                       If f.GetType().Name = "MessageBoxForm" Then
+                                           caption = f.Text
+                                           f.Close()
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        action()
+        timer.Stop()
+        Return caption
+    End Function
+
+    <Fact>
+    Public Sub CheckDestinationReportsSuccessAndFailure()
+        Using db As New TestDatabase()
+            Dim form As New PriraRel.frmMain()
+            form.Show()
+            form.txtDestSql.Text = TestDatabase.Server
+            form.txtDestDatabase.Text = db.Name
+            Assert.Equal("Connection successful", MessageCaption(Sub() form.CheckDestinationToolStripMenuItem1.PerformClick()))
+            form.txtDestDatabase.Text = "NoSuchCatalog"
+            Assert.Equal("Database or server not found", MessageCaption(Sub() form.CheckDestinationToolStripMenuItem1.PerformClick()))
+            form.Close()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Convert opens the destination and points DataController at it, then stops at the Acclaim
+    ''' source: Mono has no OLE DB. A wrong destination stops it at once.
+    ''' </summary>
+    <Fact>
+    Public Sub ConvertOpensTheDestinationThenStopsAtTheAcclaimSource()
+        Using db As New TestDatabase()
+            Dim form = PriraRel.My.MyProject.Forms.frmMain
+            form.Show()
+            form.txtDestSql.Text = TestDatabase.Server
+            form.txtDestDatabase.Text = "NoSuchCatalog"
+            Assert.Throws(Of SqlException)(Sub() form.btnConvert.PerformClick())
+            form.txtDestDatabase.Text = db.Name
+            Assert.Throws(Of NotImplementedException)(Sub() form.btnConvert.PerformClick())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The tracking tables that Convert creates take rows with parameters and give them back
+    ''' through the program's own readers and stores.
+    ''' </summary>
+    <Fact>
+    Public Sub TrackingTablesRoundTrip()
+        Using db As New TestDatabase()
+            db.CreateTrackingTables()
+            Using con = db.Open()
+                Dim cmd As New SqlCommand("INSERT INTO ConversionKey (DocID, DocumentID, Department, AttachmentID) VALUES (@docID, @documentID, @department, '')", con)
+                cmd.Parameters.AddWithValue("@docID", 7)
+                cmd.Parameters.AddWithValue("@documentID", "T-100")
+                cmd.Parameters.AddWithValue("@department", "1")
+                cmd.ExecuteNonQuery()
+                Assert.Equal(7, PriraRel.GlobalMethods.GetKeyId(con, "T-100"))
+                PriraRel.GlobalMethods.WriteConversionLog(0, "", "", "", "", "", "Begin conversion", "Conversion", "Start Conversion")
+                Assert.Equal("Begin conversion", TestDatabase.Scalar(con, "SELECT Comment FROM ConversionLog WHERE Type = 'Start Conversion'"))
+                Assert.True(PriraRel.GlobalMethods.HasConversionTable(con, "ConvReviewMissingDocsDB"))
+            End Using
+        End Using
+    End Sub
+
+End Class
