@@ -321,11 +321,10 @@ Partial Public Module GlobalMethods
     End Sub
 
     ''' <summary>
-    ''' The identity last inserted into one of the tables the conversion stores to; 0 for any other name.
+    ''' The identity last inserted into the table; 0 when the table has none.
     ''' </summary>
     Public Function GetNewRecordID(ByVal con As SqlConnection, ByVal sTableName As String) As Integer
-        If Not {"Documents", "Receipts", "Customers", "MarriageLicenses", "MarriageParties"}.Contains(sTableName) Then Return 0
-        Return CInt(QueryValue(con, "SELECT IDENT_CURRENT('" & sTableName & "')"))
+        Return CInt(QueryValue(con, "SELECT IDENT_CURRENT(@tableName)", "@tableName", sTableName))
     End Function
 
     ''' <summary>

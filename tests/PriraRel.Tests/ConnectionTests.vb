@@ -3,15 +3,15 @@ Imports System.Data.SqlClient
 Public Class ConnectionTests
 
     ''' <summary>
-    ''' Runs a menu action and returns the caption of the message box it shows, closing the box.
+    ''' Runs a menu action; when it opens a dialog of the given type, reads it and closes it.
     ''' </summary>
-    Private Shared Function MessageCaption(ByVal action As Action) As String
-        Dim caption As String = Nothing
+    Private Shared Function ReadDialog(ByVal action As Action, ByVal sTypeName As String, ByVal read As Func(Of Form, String)) As String
+        Dim sRead As String = Nothing
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
                                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                       If f.GetType().Name = "MessageBoxForm" Then
-                                           caption = f.Text
+                                       If f.GetType().Name = sTypeName Then
+                                           sRead = read(f)
                                            f.Close()
                                        End If
                                    Next
@@ -19,7 +19,11 @@ Public Class ConnectionTests
         timer.Start()
         action()
         timer.Stop()
-        Return caption
+        Return sRead
+    End Function
+
+    Private Shared Function MessageCaption(ByVal action As Action) As String
+        Return ReadDialog(action, "MessageBoxForm", Function(f) f.Text)
     End Function
 
     <Fact>
@@ -32,6 +36,27 @@ Public Class ConnectionTests
             Assert.Equal("Connection successful", MessageCaption(Sub() form.CheckDestinationToolStripMenuItem1.PerformClick()))
             form.txtDestDatabase.Text = "NoSuchCatalog"
             Assert.Equal("Database or server not found", MessageCaption(Sub() form.CheckDestinationToolStripMenuItem1.PerformClick()))
+            form.Close()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' View Conversion Log shows the destination's ConversionLog rows.
+    ''' </summary>
+    <Fact>
+    Public Sub ViewConversionLogShowsTheLogRows()
+        Using db As New TestDatabase()
+            db.CreateTrackingTables()
+            PriraRel.GlobalMethods.WriteConversionLog(3, "D-3", "", "", "", "", "Begin conversion", "Conversion", "Start Conversion")
+            PriraRel.GlobalMethods.WriteConversionLog(4, "D-4", "", "", "", "", "Duplicate", "AcclaimDocuments", "Duplicate Doc Numbers")
+            Dim form As New PriraRel.frmMain()
+            form.Show()
+            form.txtDestSql.Text = TestDatabase.Server
+            form.txtDestDatabase.Text = db.Name
+            Dim sShown = ReadDialog(Sub() form.ViewConversionLogToolStripMenuItem1.PerformClick(), "frmLog",
+                                    Function(f) String.Join(",", CType(f, PriraRel.frmLog).dgvLog.Rows.Cast(Of DataGridViewRow)().
+                                                            Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells("DocNumber").Value))))
+            Assert.Equal("D-3,D-4", sShown)
             form.Close()
         End Using
     End Sub
