@@ -122,10 +122,7 @@ Partial Public Module GlobalMethods
     ''' </summary>
     Private Sub LogInvalidValue(ByVal logsList As List(Of ConversionLog), ByVal logTemplate As ConversionLog, ByVal eType As EventType,
                                 ByVal sFieldName As String, ByVal sValue As String)
-        If logsList Is Nothing Then Return
-        logsList.Add(New ConversionLog With {.DocID = logTemplate.DocID, .DocNumber = logTemplate.DocNumber,
-                     .ConversionSection = logTemplate.ConversionSection, .Type = eType.ToString().Replace("_", " "),
-                     .Comment = eType.ToString().Replace("_", " ") & " in field " & sFieldName, .OriginalValue = sValue, .NewValue = String.Empty})
+        LogChange(logsList, logTemplate, eType.ToString().Replace("_", " ") & " in field " & sFieldName, sValue, String.Empty, eType)
     End Sub
 
     ''' <summary>

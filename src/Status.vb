@@ -24,12 +24,12 @@ Public Class Status
     End Sub
 
     ''' <summary>
-    ''' Shows the text with the count; bWriteToLog also writes the text to ConversionLog.txt when it is open.
+    ''' Shows the text with the count; bWriteToLog also writes the text to ConversionLog.txt.
     ''' </summary>
     Public Sub UpdateStatus(ByVal sMessage As String, Optional ByVal bWriteToLog As Boolean = False)
         sText = sMessage
         ShowStatus()
-        If bWriteToLog AndAlso mLogFileStreamWriter IsNot Nothing Then mLogFileStreamWriter.WriteLine(sMessage)
+        If bWriteToLog Then frmMain.WriteLogEntry(sMessage)
     End Sub
 
     ''' <summary>
