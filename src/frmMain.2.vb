@@ -40,7 +40,6 @@ Partial Public Class frmMain
 
         Dim odbcConn As New OdbcConnection
 
-        srcFiles = Me.txtSrcFiles.Text
         odbcConn.ConnectionString = "Driver={Microsoft Text-Treiber (*.txt; *.csv)};dbq=" & srcFiles
 
 
@@ -340,7 +339,7 @@ Partial Public Class frmMain
                                             ConversionSections.LFMiscIndex.ToString(), EventType.Start_Section.ToString().Replace("_", " "))
             Me.WriteLogEntry("Converting Laserfiche Misc Index...[" & Now.ToShortDateString() & " " & Now.ToLongTimeString() & "]")
 
-            modMain.ConvertLaserficheDailyRecordings(lfAccess, destSQLConn)
+            modMain.ConvertLaserficheMiscellaneousIndex(lfAccess, destSQLConn)
 
             GlobalMethods.WriteConversionLog(0, "", "", "", "", "", "Finished Laserfiche Misc Index", _
                                                  ConversionSections.LFMiscIndex.ToString(), EventType.End_Section.ToString().Replace("_", " "))
@@ -566,6 +565,10 @@ Partial Public Class frmMain
             odbcConn.Close()
             odbcConn.Dispose()
         End If
+        acclaimAccess.Close()
+        acclaimAccess.Dispose()
+        laserficheAccess.Close()
+        laserficheAccess.Dispose()
 
         ' The destination connection is closed last because every section above uses it.
         destSQLConn.Close()

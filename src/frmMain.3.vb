@@ -581,7 +581,6 @@ Partial Public Class frmMain
 		deathInformantField = "Informant"
 		deathMaidenNameField = "MaidenName"
 		deathDocNumField = ""
-		deathRecDateField = ""
 		' Book, Page and Volume give where the death record was recorded, as they do for births.
 		deathDocBookField = "Book"
 		deathDocPageField = "Page"

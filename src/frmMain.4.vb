@@ -162,9 +162,6 @@ Partial Public Class frmMain
 
 
         deathDocNumField = ""
-        ' This runs after the "RecordDate" assignment to deathRecDateField above, so the value in
-        ' effect when this sub ends is the one set here.
-        deathRecDateField = ""
         deathDocBookField = "Book"
         deathDocPageField = "Page"
         deathDocVolCertField = "Volume"
@@ -441,11 +438,14 @@ Partial Public Class frmMain
 
         Me.Cursor = Cursors.WaitCursor
         ' The report receives an already open connection and the log folder path. This sub closes
-        ' and disposes the connection after the report returns.
-        GlobalMethods.DoDocCountsReport(con, sLogPath)
-        Me.Cursor = Cursors.Default
-        con.Close()
-        con.Dispose()
+        ' and disposes the connection and restores the cursor when the report ends, also when it throws.
+        Try
+            GlobalMethods.DoDocCountsReport(con, sLogPath)
+        Finally
+            Me.Cursor = Cursors.Default
+            con.Close()
+            con.Dispose()
+        End Try
     End Sub
     ''' <summary>
     ''' Same connection steps as CreateDocCountReport, for the marriage license balance report.
@@ -467,10 +467,13 @@ Partial Public Class frmMain
         con.Open()
 
         Me.Cursor = Cursors.WaitCursor
-        GlobalMethods.DoMarriageLicenseBalanceReport(con, sLogPath)
-        Me.Cursor = Cursors.Default
-        con.Close()
-        con.Dispose()
+        Try
+            GlobalMethods.DoMarriageLicenseBalanceReport(con, sLogPath)
+        Finally
+            Me.Cursor = Cursors.Default
+            con.Close()
+            con.Dispose()
+        End Try
     End Sub
     ''' <summary>
     ''' Same connection steps as CreateDocCountReport, for the titles balancing report.
@@ -492,10 +495,13 @@ Partial Public Class frmMain
         con.Open()
 
         Me.Cursor = Cursors.WaitCursor
-        GlobalMethods.DoTitlesBalancingReport(con, sLogPath)
-        Me.Cursor = Cursors.Default
-        con.Close()
-        con.Dispose()
+        Try
+            GlobalMethods.DoTitlesBalancingReport(con, sLogPath)
+        Finally
+            Me.Cursor = Cursors.Default
+            con.Close()
+            con.Dispose()
+        End Try
     End Sub
     ''' <summary>
     ''' Same connection steps as CreateDocCountReport, for the conversion report. Both the Reports
@@ -519,10 +525,13 @@ Partial Public Class frmMain
 
         Me.Cursor = Cursors.WaitCursor
         Dim status As New Status(0)
-        GlobalMethods.DoConversionReport(con, sLogPath, status)
-        Me.Cursor = Cursors.Default
-        con.Close()
-        con.Dispose()
+        Try
+            GlobalMethods.DoConversionReport(con, sLogPath, status)
+        Finally
+            Me.Cursor = Cursors.Default
+            con.Close()
+            con.Dispose()
+        End Try
     End Sub
 
     ''' <summary>

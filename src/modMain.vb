@@ -67,18 +67,16 @@ Partial Module modMain
     ''' </summary>
     Public recDateDictionary As New Dictionary(Of Date, Integer)
     ''' <summary>
-    ''' DateValue reads these strings in the current culture's day/month order. Each string puts the
-    ''' month first and a day above 12 second, so under a day-first culture the parse fails while
-    ''' the module initializes, before any conversion runs. These are fields, not constants, so any
-    ''' code may reassign them during the run.
+    ''' Date literals read month first whatever the current culture. These are fields, not
+    ''' constants, so any code may reassign them during the run.
     ''' </summary>
-    Public ACCLAIM_GOLIVE_DATE As Date = DateValue("09/24/2012")
-    Public LASERFICHE_LAST_REC_DATE As Date = DateValue("09/21/2012")
+    Public ACCLAIM_GOLIVE_DATE As Date = #9/24/2012#
+    Public LASERFICHE_LAST_REC_DATE As Date = #9/21/2012#
     ''' <summary>
     ''' This holds the same value as LASERFICHE_LAST_REC_DATE. They are separate fields, so changing
     ''' one leaves the other where it was.
     ''' </summary>
-    Public ACCLAIM_BULK_CUTOFF_DATE As Date = DateValue("09/21/2012")
+    Public ACCLAIM_BULK_CUTOFF_DATE As Date = #9/21/2012#
 
 #End Region
 

@@ -79,6 +79,26 @@ Public Class ConnectionTests
     End Sub
 
     ''' <summary>
+    ''' The conversion module that Convert runs initializes under a day-first culture too.
+    ''' </summary>
+    <Fact>
+    Public Sub ConversionModuleInitializesUnderADayFirstCulture()
+        Dim domain = AppDomain.CreateDomain("DayFirst", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.DoCallBack(AddressOf ReadGoLiveDateUnderADayFirstCulture)
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+
+    Private Shared Sub ReadGoLiveDateUnderADayFirstCulture()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        ' Read in a lambda: Mono may initialize modMain when it compiles the method that reads it.
+        Dim goLiveDate As Func(Of Date) = Function() PriraRel.modMain.ACCLAIM_GOLIVE_DATE
+        Assert.Equal(New Date(2012, 9, 24), goLiveDate())
+    End Sub
+
+    ''' <summary>
     ''' The tracking tables that Convert creates take rows with parameters and give them back
     ''' through the program's own readers and stores.
     ''' </summary>

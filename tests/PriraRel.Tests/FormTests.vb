@@ -23,6 +23,18 @@ Public Class FormTests
         loaded.Close()
     End Sub
 
+    ''' <summary>
+    ''' Both death mappings keep the recorded-date column they name.
+    ''' </summary>
+    <Fact>
+    Public Sub DeathMappingsKeepTheRecordedDateColumn()
+        Dim form As New PriraRel.frmMain()
+        form.SetOLEDeathVariables()
+        Assert.Equal("DateEntered", PriraRel.modMain.deathRecDateField)
+        form.setODBCDeathVariables()
+        Assert.Equal("RecordDate", PriraRel.modMain.deathRecDateField)
+    End Sub
+
     <Fact>
     Public Sub AutoFormatDateNormalisesTypedDates()
         Dim form As New PriraRel.frmMain()
