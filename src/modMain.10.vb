@@ -11,7 +11,7 @@ Partial Module modMain
     ''' Converts the current TOC row as a death certificate. The reception number, book, page,
     ''' comments and instrument values come from module-level fields that must be filled for this
     ''' row before the call. Any exception ends the document and is logged in the Catch with doc ID
-    ''' 0.
+    ''' 0; the entries already gathered are stored under the document and cleared there.
     ''' </summary>
     Public Sub ProcessLaserficheDeathDocuments(ByVal dataReader As Object, ByVal conSrc As Object, ByVal sqlDestConnection As SqlConnection, ByVal cmdDest As SqlCommand, ByVal status As Status, ByVal logsList As List(Of ConversionLog))
 
@@ -156,6 +156,11 @@ Partial Module modMain
                                             If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), _
                                             "Exception occurred creating document record", _
                                             GlobalMethods.ConversionSections.LFDeaths.ToString, GlobalMethods.EventType.Exception.ToString)
+            For Each log As ConversionLog In logsList
+                log.DocID = docID
+            Next
+            DataController.ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
         End Try
 
     End Sub

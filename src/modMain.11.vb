@@ -149,6 +149,12 @@ Partial Module modMain
                           "Exception occurred creating document record", _
                                 ConversionSections.LFMilitary.ToString, _
                                 EventType.Exception.ToString)
+            ' The entries gathered before the failure are stored under this document and cleared.
+            For Each convlog As Domain.ConversionLog In logsList
+                convlog.DocID = documentId
+            Next
+            ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
 
         End Try
 
@@ -379,6 +385,12 @@ Partial Module modMain
                           "Exception occurred creating document record", _
                                 ConversionSections.LFMarriageApps.ToString, _
                                 EventType.Exception.ToString)
+            ' The entries gathered before the failure are stored under this document and cleared.
+            For Each convlog As Domain.ConversionLog In logsList
+                convlog.DocID = documentId
+            Next
+            ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
 
         End Try
 

@@ -262,6 +262,12 @@ Partial Module modMain
             ' the folder walk.
             WriteConversionLog(0, docLogEntry.DocNumber, strInstrumentName, strDocType, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty),
                         "Exception occurred creating document record", ConversionSections.LFMarriageLics.ToString, EventType.Exception.ToString)
+            ' The entries gathered before the failure are stored under this record and cleared.
+            For Each updateLogEntry In logsList
+                updateLogEntry.DocID = intDocId
+            Next
+            ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
         End Try
     End Sub
 

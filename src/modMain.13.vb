@@ -68,7 +68,7 @@ Partial Module modMain
                 receptNum = sLFReceptNum
                 objConversionLog.DocNumber = receptNum
                 Dim j As Integer = 0
-                Do While String.IsNullOrEmpty(str) And j < receptNumSplit.Length - 1
+                Do While String.IsNullOrEmpty(str) And j < receptNumSplit.Length
                     str = receptNumSplit(j)
                     j += 1
                 Loop
@@ -274,7 +274,7 @@ Partial Module modMain
 
         Catch ex As Exception
             ' Logs under id 0 with the last document number set. Entries already in logsList are
-            ' not flushed or cleared here.
+            ' then stored under the current slot's document and cleared.
             GlobalMethods.WriteConversionLog(0, _
                                              objConversionLog.DocNumber, _
                                              msgAccountNumber, _
@@ -286,6 +286,11 @@ Partial Module modMain
                                              "Exception occurred creating document record", _
                                              GlobalMethods.ConversionSections.LFOldMarriageLics.ToString, _
                                              GlobalMethods.EventType.Exception.ToString)
+            For Each log As Domain.ConversionLog In logsList
+                log.DocID = currentDocumentID
+            Next
+            DataController.ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
 
         End Try
     End Sub

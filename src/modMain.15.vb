@@ -149,6 +149,8 @@ Partial Module modMain
         intDailyRecMarrLicense = 0
         intDailyRecOther = 0
         intTotalAlreadyExistsRecptNumsSkipped = 0
+        ' The per-type skip counts cover the whole run, like the total above.
+        existingDocTypeDictionary.Clear()
 
         noDocCounter = 0
 
@@ -405,8 +407,6 @@ Partial Module modMain
                         foundDifferentDocTypes = False
                         foundDifferentNames = False
                         foundDifferentComments = False
-
-                        existingDocTypeDictionary.Clear()
 
                         docTocIdList.Clear()
 

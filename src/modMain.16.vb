@@ -196,8 +196,7 @@ Partial Module modMain
                 ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logsList)
 
                 ' Clearing stops entries being stored again with the next document. After an
-                ' exception this block is not reached, so entries stay in the list for the next
-                ' call.
+                ' exception this block is not reached; the Catch stores and clears the entries.
                 logsList.Clear()
             End If
 
@@ -207,7 +206,12 @@ Partial Module modMain
             WriteConversionLog(0, conversionLog.DocNumber, sDocDesc, sDocType,
                                ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty),
                                "Exception occurred creating Daily Recording document record",
-                               GlobalMethods.ConversionSections.LFPlats.ToString, GlobalMethods.EventType.Exception.ToString)
+                               GlobalMethods.ConversionSections.LFDailyRecordings.ToString, GlobalMethods.EventType.Exception.ToString)
+            For Each NewLogEntry In logsList
+                NewLogEntry.DocID = intDocID
+            Next
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
 
         End Try
 
@@ -302,7 +306,7 @@ Partial Module modMain
                         dtRecDate = GetRecordDate(sqlDestConnection, iDocID)
 
                         'Assign Relative Path; the relative path is from the server root
-                        Dim relativePath As String = sDeptName & "\" & Format(dtLFRecDate, "yyyy\\MMM\\dd")
+                        Dim relativePath As String = sDeptName & "\" & Format(dtRecDate, "yyyy\\MMM\\dd")
 
                         'now prepare a few things with what we know
                         valRecord.setDocID(iDocID)

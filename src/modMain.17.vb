@@ -84,7 +84,9 @@ Partial Module modMain
                             dd = sLFRecDateTxt_array(0).Substring(2)
                             yyyy = sLFRecDateTxt_array(1)
 
-                        ElseIf sLFRecDateTxt_array(0).Length = 6 Then
+                        ElseIf sLFRecDateTxt_array(1).Length = 6 Then
+                            ' A six-character second part is read as DDYYYY, e.g. "03/151987"
+                            ' becomes "03/15/1987".
                             mm = sLFRecDateTxt_array(0)
                             dd = sLFRecDateTxt_array(1).Substring(0, 2)
                             yyyy = sLFRecDateTxt_array(1).Substring(2)
@@ -138,10 +140,9 @@ Partial Module modMain
             End If
 
             If dtLFRecDate = Nothing Then
-                If Not String.IsNullOrEmpty(sLFYear) Then
+                If Not String.IsNullOrEmpty(sLFYear) AndAlso IsDate("01/01/" & sLFYear) Then
                     ' Day and month are both 01, so the result is January 1 in either day/month
-                    ' order. This call sits outside the Try, so a non-numeric year throws out of
-                    ' this method.
+                    ' order. A year that makes no date, e.g. "19??", takes the default date below.
                     dtLFRecDate = DateValue("01/01/" & sLFYear)
 
                     Try
@@ -373,8 +374,12 @@ Partial Module modMain
 
         End Try
 
-        ' Also flushes the exception log added in the Catch above.
+        ' Also flushes the exception log added in the Catch above, and the entries the caller
+        ' gathered for this document, all stamped with the document's id.
         If logsList.Any Then
+            For Each log As ConversionLog In logsList
+                log.DocID = iDocID
+            Next
             ConversionLogProvider.StoreConversionLogs(logsList)
             logsList.Clear()
         End If

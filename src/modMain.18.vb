@@ -160,14 +160,16 @@ Partial Module modMain
                 End If
 
                 ' Lot, unit, block and tract are reset from the parsed subdivision values on each
-                ' pass, so a lot taken from one quarter-section does not carry into the next
-                ' position.
+                ' pass, and the note and range texts are emptied, so a lot or note taken from one
+                ' position does not carry into the next position.
                 For index = 0 To arraySize - 1
                     lot = lot1
                     unit = unit1
                     block = block1
                     trace = trace1
                     subdiv1 = subdiv
+                    legalQuery = ""
+                    rangeLot = ""
                     QtrSec = QtrSection(index)
                     If Not String.IsNullOrEmpty(QtrSec) Then
                         token = "QtrSec"
@@ -357,9 +359,10 @@ Partial Module modMain
                     deptId = Val(cmdDest.ExecuteScalar & "")
                     deptName = GetDeptName(sqlDestConnection, deptId)
                     recordDate = GetRecordDate(sqlDestConnection, iDocID)
-                    ' The folder date comes from dtLFRecDate. In the format string, "\\" is an
-                    ' escaped literal backslash, giving for example "Recording\2014\Mar\05".
-                    relativePath = deptName & "\" & Format(dtLFRecDate, "yyyy\\MMM\\dd")
+                    ' The folder date is the document's stored recording date. In the format
+                    ' string, "\\" is an escaped literal backslash, giving for example
+                    ' "Recording\2014\Mar\05".
+                    relativePath = deptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
                     validator.setDocID(iDocID)
                     validator.setPageNumber(index)
                     validator.setFileName(newFileName)

@@ -15,17 +15,21 @@ Module modMain
         odbcDataAdapter.Fill(dTable)
         Dim dReader = odbcSrcCommand.ExecuteReader()
         Dim iCount As Integer = 0
-        While dReader.Read()
-            iCount += 1
-            Dim sKey As String = ""
-            Dim sValue As String = ""
-            sKey = CStr(dReader.Item("OldCode"))
-            ' CStr throws on a null NewCode; the query filters out only null OldCode.
-            sValue = CStr(dReader.Item("NewCode"))
-            ' Add throws on a repeated OldCode, so each OldCode must be unique.
-            BookPageMapping.Add(sKey, sValue)
-        End While
-        dReader.Close()
+        ' The reader is closed in the Finally, so a throw in the loop does not leave it open.
+        Try
+            While dReader.Read()
+                iCount += 1
+                Dim sKey As String = ""
+                Dim sValue As String = ""
+                sKey = CStr(dReader.Item("OldCode"))
+                ' CStr throws on a null NewCode; the query filters out only null OldCode.
+                sValue = CStr(dReader.Item("NewCode"))
+                ' Add throws on a repeated OldCode, so each OldCode must be unique.
+                BookPageMapping.Add(sKey, sValue)
+            End While
+        Finally
+            dReader.Close()
+        End Try
         Return BookPageMapping
     End Function
 

@@ -67,10 +67,10 @@ Partial Module modMain
             sFixPath = GlobalMethods.GetDataField(rsSrc, "fixpath")
             ' Trim the pre path
             iEdmsTextIndex = sFixPath.IndexOf("CLERK AND RECORDER")
-            ' IndexOf returns -1 when the text is missing and 0 when the path starts with it. Both
-            ' cases take the Else branch. For example, "X:\A\CLERK AND RECORDER\B" gives index 5
-            ' and keeps "CLERK AND RECORDER\B".
-            If iEdmsTextIndex > 0 And iEdmsTextIndex < sFixPath.Length Then
+            ' IndexOf returns -1 when the text is missing, which takes the Else branch, and 0 when
+            ' the path starts with it, which keeps the whole path. For example,
+            ' "X:\A\CLERK AND RECORDER\B" gives index 5 and keeps "CLERK AND RECORDER\B".
+            If iEdmsTextIndex >= 0 And iEdmsTextIndex < sFixPath.Length Then
                 sFixPath = sFixPath.Substring(iEdmsTextIndex)
             Else
                 ' Paths without the text, such as LPC GENERAL folders, lose their first 13
@@ -148,7 +148,7 @@ Partial Module modMain
             sFixPath = GlobalMethods.GetDataField(rsSrc, "fixpath")
             ' Trim the pre path
             iEdmsTextIndex = sFixPath.IndexOf("INFORMATION TECH")
-            If iEdmsTextIndex > 0 And iEdmsTextIndex < sFixPath.Length Then
+            If iEdmsTextIndex >= 0 And iEdmsTextIndex < sFixPath.Length Then
                 sFixPath = sFixPath.Substring(iEdmsTextIndex)
             Else
                 sFixPath = sFixPath.Substring(13)

@@ -331,6 +331,12 @@ Partial Module modMain
 
         Catch ex As Exception
             WriteConversionLog(0, log.DocNumber, strOther, strInstCode, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred creating document record", ConversionSections.LFWO29891.ToString, EventType.Exception.ToString)
+            ' The entries gathered before the failure are stored under this document and cleared.
+            For Each item In logsList
+                item.DocID = intDocID
+            Next
+            DataController.ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
         End Try
 
     End Sub
@@ -392,8 +398,11 @@ Partial Module modMain
         End Try
 
         ' Stores and then empties the shared list, so entries the caller added before this call
-        ' are saved here too.
+        ' are saved here too, stamped with the document's id.
         If logsList.Any Then
+            For Each item In logsList
+                item.DocID = iDocID
+            Next
             DataController.ConversionLogProvider.StoreConversionLogs(logsList)
             logsList.Clear()
         End If
@@ -434,14 +443,17 @@ Partial Module modMain
         oleSrcCmd.Parameters.AddWithValue("@name", name)
         reader = oleSrcCmd.executeReader()
 
-        Do While reader.Read() And Not frmMain.CheckBoxCancel.Checked
-            LoadLaserficheWO29891Images(iDocID, reader, conSrc, sqlDestConnection, sqlCmd, status, logs)
-        Loop
+        ' The Finally closes the reader and commands also when an image load throws.
+        Try
+            Do While reader.Read() And Not frmMain.CheckBoxCancel.Checked
+                LoadLaserficheWO29891Images(iDocID, reader, conSrc, sqlDestConnection, sqlCmd, status, logs)
+            Loop
+        Finally
+            reader.Close()
+            sqlCmd.Dispose()
 
-        reader.Close()
-        sqlCmd.Dispose()
-
-        oleSrcCmd.Dispose()
+            oleSrcCmd.Dispose()
+        End Try
 
 
     End Sub

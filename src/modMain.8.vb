@@ -319,6 +319,12 @@ Partial Module modMain
         Catch ex As Exception
             ' newDocId is 0 here when the failure came before any id lookup or insert.
             WriteConversionLog(newDocId, convLog.DocNumber, LFInstrumentName, LFInstrumentCode, ex.Message, (If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString)), "Exception occurred creating document record", GlobalMethods.ConversionSections.LFDepositPlats.ToString(), GlobalMethods.EventType.Exception.ToString())
+            ' The entries gathered before the failure are stored under this document and cleared.
+            For Each convLogItem In logsList
+                convLogItem.DocID = newDocId
+            Next
+            ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
         End Try
     End Sub
 #End Region

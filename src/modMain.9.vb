@@ -72,8 +72,8 @@ Partial Module modMain
 
                 'check for spaces in the document number
                 If docNumber.Contains(" ") Then
-                    ' Throwing skips the log flush below, so entries already in logsList stay
-                    ' there and are stored with a later document.
+                    ' Throwing skips the log flush below. The Catch stores the entries already
+                    ' in logsList under this document and clears them.
                     Throw New DataFormatException("Document Number has spaces in it so we know we need to fix them")
                 End If
 
@@ -145,6 +145,13 @@ Partial Module modMain
         Catch ex As Exception
             ' Exceptions are written with document id 0 and the raw reception number.
             WriteConversionLog(0, logEntry.DocNumber, instrumentDescription, instrumentCode, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred creating document record", ConversionSections.LFPlats.ToString, EventType.Exception.ToString)
+            ' The entries gathered before the failure are stored under this document and cleared,
+            ' so they are not stamped with the next document's id.
+            For Each log In logsList
+                log.DocID = documentId
+            Next
+            ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
         End Try
 
     End Sub

@@ -219,7 +219,8 @@ Public Class LaserficheSectionTests
 
     ''' <summary>
     ''' Legals from the comma lists: ParseLegal or the ";" tokens give lot/block/unit/tract, quarter
-    ''' sections get their markers (W1/2 SW1/4 is W2), range text and VOID go to the notes.
+    ''' sections get their markers (W1/2 SW1/4 is W2), range text and VOID go to the notes of their
+    ''' own position only.
     ''' </summary>
     <Fact>
     Public Sub LegalSplitsTheListsParsesTheSubdivisionAndMarksQuarterSections()
@@ -234,10 +235,13 @@ Public Class LaserficheSectionTests
             modMain.ProcessLaserficheLegal(43, TocRow(4002), con, New SqlCommand(), New Status(), New List(Of ConversionLog))
             SetLF("sLFReceptNum", "9003")
             modMain.ProcessLaserficheLegal(44, TocRow(4003), con, New SqlCommand(), New Status(), New List(Of ConversionLog))
+            SetLF("sLFReceptNum", "9004", "sLFSection", "3,4", "sLFRange", "70W EXTRA")
+            modMain.ProcessLaserficheLegal(45, TocRow(4004), con, New SqlCommand(), New Status(), New List(Of ConversionLog))
 
-            Assert.Equal({"42|1|5S|68W|W2|5|3|||1", "42|2||69W|NE4SW4|5|3|||2", "43|||||7|2|B|4A|1"}, Rows(con, legals))
-            Assert.Equal({"LOT 5 BLK 3 SUNSET ACRES-SOUTH OF UTE LINE,(LOT 2)", "LOT 7 EXCEPT N 10 FT; BLK 2; UNIT 4A; TRACT B,VOID"},
-                         Rows(con, "SELECT Notes FROM Legals WHERE LegalSort = 1 ORDER BY LegalID"))
+            Assert.Equal({"42|1|5S|68W|W2|5|3|||1", "42|2||69W|NE4SW4|5|3|||2", "43|||||7|2|B|4A|1", "45|3||70W||||||1", "45|4||||||||2"}, Rows(con, legals))
+            Assert.Equal({"LOT 5 BLK 3 SUNSET ACRES-SOUTH OF UTE LINE,(LOT 2)", "LOT 5 BLK 3 SUNSET ACRES-SOUTH OF UTE LINE",
+                          "LOT 7 EXCEPT N 10 FT; BLK 2; UNIT 4A; TRACT B,VOID", "EXTRA", ""},
+                         Rows(con, "SELECT Notes FROM Legals ORDER BY LegalID"))
             Assert.Empty(Rows(con, LOGS))
         End Using
     End Sub
@@ -263,6 +267,36 @@ Public Class LaserficheSectionTests
             Assert.Equal({"88001|Real Estate|LF|1988-04-05|3|200|15|", "NAME-9|Real Estate|LF|1900-01-01|1|||"}, Rows(con, DOCS))
             Assert.Equal({"88001|ALPHA|0|1", "88001|BETA|0|2", "88001|GAMMA|1|1", "NAME-9|DELTA|1|1"}, Rows(con, PARTIES))
             Assert.Equal({"LFWO29891|Exception|88001", "LFWO29891|Exception|NAME-9"}, Rows(con, LOGS))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Entries gathered before a document fails (no date and no instrument, then a book with a
+    ''' leading zero; a marriage application's unexpected type, then its image step) are stored
+    ''' under that document and cleared, not left in the shared list for the next document.
+    ''' </summary>
+    <Fact>
+    Public Sub EntriesOfAFailedDocumentAreStoredUnderItAndCleared()
+        Using db As New TestDatabase()
+            db.CreateTrackingTables()
+            Dim con = db.Open()
+            Dim logs As New List(Of ConversionLog)
+            Dim routines As Leaf() = {AddressOf modMain.ProcessLaserfichePlatDocuments, AddressOf modMain.ProcessLaserficheDeathDocuments,
+                                      AddressOf modMain.ProcessLaserficheMilitaryDischargeDocuments}
+            For Each routine As Leaf In routines
+                SetLF("sLFReceptNum", "6001", "sLFBook", "012")
+                routine(TocRow(4001), Nothing, con, New SqlCommand(), New Status(), logs)
+                Assert.Empty(logs)
+            Next
+            ConversionStorage.DataController.Documents.StoreDocument(New Document With {.DocNumber = "6002", .RecordDateTime = Now, .DepartmentID = GlobalMethods.GetDepartmentID(con, "Marriage Cert")})
+            Dim iLicenseID As Integer = GlobalMethods.GetNewRecordID(con, "Documents")
+            SetLF("sLFReceptNum", "6002", "sLFDocType", "MX")
+            modMain.ProcessLaserficheMarriageApplicationDocuments(TocRow(4002), Nothing, con, New SqlCommand(), New Status(), logs)
+            Assert.Empty(logs)
+
+            Assert.Equal({"LFPlats|Invalid Date|6001|0", "LFPlats|Invalid Entry|6001|0", "LFDeaths|Invalid Date|6001|0", "LFDeaths|Invalid Entry|6001|0",
+                          "LFMilitary|Invalid Date|6001|0", "LFMilitary|Invalid Entry|6001|0", "LFMarriageApps|Unexpected DocType|6002|" & iLicenseID},
+                         Rows(con, "SELECT ConversionSection, Type, DocNumber, DocID FROM ConversionLog WHERE Type <> 'Exception' ORDER BY LogId"))
         End Using
     End Sub
 
