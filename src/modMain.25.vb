@@ -209,9 +209,16 @@ Partial Module modMain
                     .Exception = ex.Message,
                     .InnerException = String.Empty,
                     .Comment = "Exception occurred processing marriage license record",
-                    .ConversionSection = GlobalMethods.ConversionSections.MarriageParties.ToString(),
+                    .ConversionSection = GlobalMethods.ConversionSections.AcclaimMarriageLic.ToString(),
                     .Type = GlobalMethods.EventType.Exception.ToString()
                 }
+                conversionLogs.Add(exceptionLog)
+                ConversionDataController.ConversionLogProvider.StoreConversionLogs(conversionLogs)
+                conversionLogs.Clear()
+            Finally
+                ' A failure while the transaction reader is open must not leave it open on the
+                ' source connection for the next license.
+                If transactionReader IsNot Nothing AndAlso Not transactionReader.IsClosed Then transactionReader.Close()
             End Try
         End While
 

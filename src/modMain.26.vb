@@ -42,11 +42,11 @@ Partial Module modMain
         ' entries tied to importedLicense are unaffected.
         importedLicense = log
 
-        lawFirmID = GetDepartmentID(sqlDestConnection, MARRIAGE_LICENSE_DEPT_NAME)
         docNumber = String.Empty
         Dim newRecID As Integer? = Nothing
 
         Try
+            lawFirmID = GetDepartmentID(sqlDestConnection, MARRIAGE_LICENSE_DEPT_NAME)
 
             'Instrument Number 
             acclaimRecID = GetDataField(transItemDataReader, sTransactionItemIdField)
@@ -129,7 +129,7 @@ Partial Module modMain
             log.Exception = ex.Message
             log.InnerException = String.Empty
             log.Comment = "Exception occurred writing marriage license record"
-            log.ConversionSection = ConversionSections.MarriageParties.ToString
+            log.ConversionSection = ConversionSections.AcclaimMarriageLic.ToString
             log.Type = EventType.Exception.ToString
             newParty = log
             logsList.Add(newParty)

@@ -7,8 +7,8 @@ Partial Module modMain
 	''' Reads one party's fields from the two readers and passes them through
 	''' MarriagePartiesValidator, then stores the resulting MarriageParty. It then builds a father
 	''' record and a mother record linked to the new party ID and stores them. logsList is shared
-	''' with the caller and receives entries from the setters as well as the single exception entry
-	''' added below. iDocID and docNumToLog are used only for that exception entry.
+	''' with the caller and receives entries from the setters as well as an exception entry from any
+	''' of the handlers below. iDocID and docNumToLog are used only for those exception entries.
 	''' </summary>
 	Public Sub processBridePartyOneData(ByVal marriageLicenseDataReader As Object,
 										ByVal transItemDataReader As Object,
@@ -39,7 +39,7 @@ Partial Module modMain
 			partyValidator = New MarriagePartiesValidator()
 			' licenseId is nullable and is passed to the validator as is, with no check here.
 			partyValidator.setLicenseID(licenseId)
-			partyValidator.setType(MarriagePartiesValidator.Type.Groom)
+			partyValidator.setType(MarriagePartiesValidator.Type.Bride)
 
 			' The proof field comes from transItemDataReader, while every name, address and
 			' history field below comes from marriageLicenseDataReader.
@@ -56,8 +56,9 @@ Partial Module modMain
 				partyValidator.setProofDescription(strMarriagePartyProofID, logsList, logTemplate)
 			End If
 
-			' If any setter here throws, every setter after it is skipped and the validator keeps
-			' only the values set so far. Control then goes on to Validate and the store below.
+			' If any setter here throws, the exception is logged, every setter after it is skipped and
+			' the validator keeps only the values set so far. Control then goes on to Validate and the
+			' store below.
 			Try
 				partyValidator.setFirstName(GetDataField(
 					marriageLicenseDataReader, marriagePartyFirstNameField), logsList, logTemplate)
@@ -136,7 +137,10 @@ Partial Module modMain
 				partyValidator.setIsFirstMarriage(GetDataFieldAsBoolean(marriageLicenseDataReader, marriagePartyMarriageCountField, logsList, logTemplate), logsList, logTemplate)
 
 			Catch ex As Exception
-
+				logsList.Add(New ConversionStorage.Domain.ConversionLog With {.DocID = iDocID, .DocNumber = docNumToLog, .OriginalValue = String.Empty,
+					.NewValue = String.Empty, .Exception = ex.Message, .InnerException = String.Empty,
+					.Comment = "Exception occurred reading marriage bride/party one fields",
+					.ConversionSection = ConversionSections.MarriageParties.ToString(), .Type = EventType.Exception.ToString()})
 			End Try
 
 			'validate all data from above was set into the properties correctly
@@ -178,16 +182,19 @@ Partial Module modMain
 				parent = parentValidator.Validate()
 				marriageParentsList.Add(parent)
 
-				' If either parent's steps throw, the inner handler catches the exception before
-				' this line runs, so neither parent is written even when the father's record was
-				' already built.
+				' If either parent's steps throw, the inner handler catches and logs the exception
+				' before this line runs, so neither parent is written even when the father's record
+				' was already built.
 				If marriageParentsList.Any Then MarriagePartyParent.StoreMarriagePartyParents(marriageParentsList)
 			Catch ex As Exception
-
+				logsList.Add(New ConversionStorage.Domain.ConversionLog With {.DocID = iDocID, .DocNumber = docNumToLog, .OriginalValue = String.Empty,
+					.NewValue = String.Empty, .Exception = ex.Message, .InnerException = String.Empty,
+					.Comment = "Exception occurred writing marriage bride/party one parents",
+					.ConversionSection = ConversionSections.MarriageParties.ToString(), .Type = EventType.Exception.ToString()})
 			End Try
 
 		Catch ex As Exception
-			' This handler is the only place that adds an entry of its own. It copies the document
+			' Like the two inner handlers, this one adds an entry of its own. It copies the document
 			' ID and number from the parameters and does not use logTemplate.
 			Dim log As New ConversionStorage.Domain.ConversionLog
 			log.DocID = iDocID

@@ -5,7 +5,7 @@ Partial Module modMain
     ''' stores the validated party, then builds and stores father and mother records keyed to the
     ''' new party's ID. Setters receive logsList and logTemplate so they can append entries, and
     ''' logsList is shared with the caller and in this method is only added to. iDocID and
-    ''' docNumToLog are used only when an exception reaches the outer handler.
+    ''' docNumToLog are used only for the exception entries of the handlers below.
     ''' </summary>
     Public Sub processGroomPartyTwoData(ByVal marriageLicenseDataReader As Object, ByVal transItemDataReader As Object, ByVal sqlDestConnection As SqlClient.SqlConnection, ByVal iDocID As Integer, ByVal docNumToLog As String, ByVal logTemplate As ConversionStorage.Domain.ConversionLog, ByVal logsList As List(Of ConversionStorage.Domain.ConversionLog), ByVal licenseId As Integer?)
         ' Collects both parent records so they are stored in a single call after each has been
@@ -17,7 +17,7 @@ Partial Module modMain
             Dim mpValidator As New MarriagePartiesValidator
             ' licenseId may be Nothing and is handed on as it is.
             mpValidator.setLicenseID(licenseId)
-            mpValidator.setType(MarriagePartiesValidator.Type.Bride)
+            mpValidator.setType(MarriagePartiesValidator.Type.Groom)
 
             ' Proof-of-age data comes from transItemDataReader, unlike the party fields below,
             ' which all come from marriageLicenseDataReader.
@@ -35,9 +35,8 @@ Partial Module modMain
                 mpValidator.setProofDescription(proofStr, logsList, logTemplate)
             End If
 
-            ' Any exception from a setter in this block is caught and dropped, so the setters
-            ' after it are skipped and Validate below runs with whatever fields were already set;
-            ' nothing is logged for it here.
+            ' Any exception from a setter in this block is caught and logged, so the setters
+            ' after it are skipped and Validate below runs with whatever fields were already set.
             Try
                 'Party setters
                 mpValidator.setFirstName(GetDataField(marriageLicenseDataReader, marriageParty2FirstNameField), logsList, logTemplate)
@@ -58,7 +57,9 @@ Partial Module modMain
 
                 mpValidator.setApproximateEndDate(GetDataField(marriageLicenseDataReader, marriageParty2ApproximateEndDateField), logsList, logTemplate)
                 mpValidator.setFelonyLocation(GetDataField(marriageLicenseDataReader, MarriageParty2FelonyLocationField), logsList, logTemplate)
-                mpValidator.setProofDescription(GetDataField(marriageLicenseDataReader, marriageParty2ProofDescriptionField), logsList, logTemplate)
+                ' A proof description on the license row replaces the one set above only when it is
+                ' not empty.
+                If GetDataField(marriageLicenseDataReader, marriageParty2ProofDescriptionField) <> "" Then mpValidator.setProofDescription(GetDataField(marriageLicenseDataReader, marriageParty2ProofDescriptionField), logsList, logTemplate)
 
                 Dim stateStr As String = GetDataField(marriageLicenseDataReader, marriageParty2StateField)
                 ' The state abbreviation is looked up against the destination database to get its
@@ -94,6 +95,10 @@ Partial Module modMain
                 mpValidator.setIsFirstMarriage(GetDataFieldAsBoolean(marriageLicenseDataReader, marriageParty2MarriageCountField, logsList, logTemplate), logsList, logTemplate)
 
             Catch ex As Exception
+                logsList.Add(New ConversionStorage.Domain.ConversionLog With {.DocID = iDocID, .DocNumber = docNumToLog, .OriginalValue = String.Empty,
+                    .NewValue = String.Empty, .Exception = ex.Message, .InnerException = String.Empty,
+                    .Comment = "Exception occurred reading marriage groom/party two fields",
+                    .ConversionSection = ConversionSections.MarriageParties.ToString, .Type = EventType.Exception.ToString})
             End Try
 
             Dim marriageParty As New ConversionStorage.Domain.MarriageParty
@@ -108,8 +113,8 @@ Partial Module modMain
             ' throws, control goes to the outer handler and no parents are written.
             newPartyID = GetNewRecordID(sqlDestConnection, "MarriageParties")
 
-            ' Parent errors are caught and dropped here, so a failure with either parent never
-            ' reaches the outer log, and the party already stored stays in place.
+            ' Parent errors are caught and logged here, so a failure with either parent does not
+            ' reach the outer handler, and the party already stored stays in place.
             Try
                 'Parent Father
                 Dim fatherValidator As New MarriagePartyParentsValidator
@@ -141,6 +146,10 @@ Partial Module modMain
                 ' the father is not stored either.
                 If newMarriagePartyParentsList.Any Then ConversionStorage.DataController.MarriagePartyParent.StoreMarriagePartyParents(newMarriagePartyParentsList)
             Catch ex As Exception
+                logsList.Add(New ConversionStorage.Domain.ConversionLog With {.DocID = iDocID, .DocNumber = docNumToLog, .OriginalValue = String.Empty,
+                    .NewValue = String.Empty, .Exception = ex.Message, .InnerException = String.Empty,
+                    .Comment = "Exception occurred writing marriage groom/party two parents",
+                    .ConversionSection = ConversionSections.MarriageParties.ToString, .Type = EventType.Exception.ToString})
             End Try
         Catch ex As Exception
             ' Reached for exceptions outside the inner blocks: proof setup, party validation,

@@ -52,9 +52,8 @@ Partial Module modMain
             pValidator.setSSN(GetDataField(odbcDataReader, marriagePartySSNField), logsList, MarriagePartiesConversionLog)
             pValidator.setBirthName(GetDataField(odbcDataReader, marriagePartyBirthNameField), logsList, MarriagePartiesConversionLog)
             pValidator.setMaidenName(GetDataField(odbcDataReader, marriagePartyMaidenNameField), logsList, MarriagePartiesConversionLog)
-            ' CInt throws on a blank or non-numeric place-of-birth value. The whole party then
-            ' drops to the catch, nothing is stored and 0 is returned.
-            pValidator.setPOB(CInt(GetDataField(odbcDataReader, marriagePartyPOBStateField)), logsList, MarriagePartiesConversionLog)
+            ' A blank place-of-birth value gives 0; a non-numeric one gives 0 and is logged.
+            pValidator.setPOB(GetDataFieldAsInteger(odbcDataReader, marriagePartyPOBStateField, logsList, MarriagePartiesConversionLog), logsList, MarriagePartiesConversionLog)
             pValidator.setBirthplace(GetDataField(odbcDataReader, marriagePartyBirthplaceCityField), logsList, MarriagePartiesConversionLog)
             pValidator.setStreet(GetDataField(odbcDataReader, marriagePartyStreetField), logsList, MarriagePartiesConversionLog)
             pValidator.setCity(GetDataField(odbcDataReader, marriagePartyCityField), logsList, MarriagePartiesConversionLog)
@@ -99,7 +98,7 @@ Partial Module modMain
 
             ' This must run after the store call so the lookup sees the row just written. The
             ' table name is passed exactly as the destination expects it.
-            Dim partyID As Integer = GetNewRecordID(sqlDestConnection, "MarrageParties")
+            Dim partyID As Integer = GetNewRecordID(sqlDestConnection, "MarriageParties")
             Return partyID
 
         Catch ex As Exception

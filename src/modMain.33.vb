@@ -208,9 +208,17 @@ Partial Module modMain
             End If
         Catch ex As Exception
             ' Any failure in the steps above ends up here. The exception is logged against the
-            ' document number and the function still returns nDocID.
+            ' document number, the entries gathered so far are stamped, stored and cleared as
+            ' above, and the function still returns nDocID.
             WriteConversionLog(0, conversionLog.DocNumber, sDocTypeCode, sInstrument, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString),
                 "Exception occurred creating document record", ConversionSections.AcclaimDocuments.ToString, EventType.Exception.ToString)
+            If logsList.Any Then
+                For Each item As Domain.ConversionLog In logsList
+                    item.DocID = nDocID
+                Next
+                DataController.ConversionLogProvider.StoreConversionLogs(logsList)
+                logsList.Clear()
+            End If
         End Try
 
         Return nDocID

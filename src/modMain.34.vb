@@ -129,6 +129,11 @@ Partial Module modMain
                     .Comment = "Exception occurred processing marriage license record", _
                     .ConversionSection = ConversionSections.AcclaimNoDateMarriage.ToString, _
                     .Type = EventType.Exception.ToString}
+                log.Add(licenseLog)
+                ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(log)
+                log.Clear()
+            Finally
+                If marriageLicenseReader IsNot Nothing AndAlso Not marriageLicenseReader.IsClosed Then marriageLicenseReader.Close()
             End Try
 
             ' This runs when no license row was processed, including when the license query threw.
@@ -166,6 +171,11 @@ Partial Module modMain
                     .Comment = "Exception occurred processing marriage party record", _
                     .ConversionSection = ConversionSections.MarriageParties.ToString, _
                     .Type = EventType.Exception.ToString}
+                log.Add(partyLog)
+                ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(log)
+                log.Clear()
+            Finally
+                If partiesReader IsNot Nothing AndAlso Not partiesReader.IsClosed Then partiesReader.Close()
             End Try
 
         End While

@@ -151,7 +151,7 @@ Partial Module modMain
                 .Exception = ex.Message,
                 .InnerException = String.Empty,
                 .Comment = "Exception occurred writing marriage license record",
-                .ConversionSection = ConversionSections.MarriageParties.ToString(),
+                .ConversionSection = ConversionSections.AcclaimMarriageLic.ToString(),
                 .Type = EventType.Exception.ToString()
             }
 

@@ -16,7 +16,7 @@ Public Class MarriageSectionTests
         "ResidenceState ResidenceZip ResidenceCounty PrevMarriageEndReason MaritalStatus PreviousSpouseOrPartnerName BirthState Sex Race " &
         "BirthDate PrevMarriageEndDate DadName DadBirthState MomName MomBirthState"
 
-    Private Shared ReadOnly LicenseColumns As String = "IssueDate EffectiveDate ExpireDate APrevMarriageCount " &
+    Private Shared ReadOnly LicenseColumns As String = "IssueDate EffectiveDate ExpireDate APrevMarriageCount BPrevMarriageCount " &
         String.Join(" ", {"A", "B"}.SelectMany(Function(p) PartyColumns.Split(" "c).Select(Function(c) p & c)))
 
     ''' <summary>
@@ -105,21 +105,53 @@ Public Class MarriageSectionTests
             ProcessAcclaimMarriageLicense(LicenseRow(), ItemRow("TransactionItemId", 999), con, New Status(), logs)
             Assert.Equal(0, CInt(TestDatabase.Scalar(con, "SELECT COUNT(*) FROM MarriageLicenses")))
 
-            ProcessAcclaimMarriageLicense(LicenseRow("EffectiveDate", #2/20/2016#, "ExpireDate", #5/20/2016#, "BBirthDate", "not a date"),
+            ProcessAcclaimMarriageLicense(LicenseRow("EffectiveDate", #2/20/2016#, "ExpireDate", #5/20/2016#, "BBirthDate", "not a date",
+                "BPrevMarriageCount", "1", "ARace", "White", "BRace", "Black"),
                 ItemRow("TransactionItemId", 501, "RecordDate", #3/1/2016 9:15:00 AM#, "MarriageDate", #3/10/2016#), con, New Status(), logs)
 
             AssertRows(con, "SELECT LicenseID, DocID, RecordedDocID, LicenseNumber, RecordedDate, MarriageDate, ApplicationDate, MailToStreet, " &
                        "MailToCity, MailToState, MailToZip, MarriageType, MaritalStatus FROM MarriageLicenses",
                        {1, 0, 1, "2016-000123", #3/1/2016#, #3/10/2016#, #2/20/2016#, "12 Main St", "Denver", 1, "80202", "C", "Married"})
-            ' First party typed Groom and second Bride, as modMain.29/30 set them.
-            AssertRows(con, "SELECT PartyID, LicenseID, Type, FirstName, LastName, ProofTypeID, State, POB, EndReasonID, DOB FROM MarriageParties ORDER BY PartyID",
-                       {1, 1, 1, "John", "Doe", 1, 1, 2, 1, #5/1/1980#}, {2, 1, 0, "Mary", "Roe", 3, 2, 0, 0, DBNull.Value})
-            Assert.Equal("Drivers License", TestDatabase.Scalar(con, "SELECT ProofDescription FROM MarriageParties WHERE PartyID = 1"))
+            ' First party (A) typed Bride and second (B) Groom, as the routines' names say; each has its own
+            ' previous-marriage count, and neither a court type (the race columns are not one).
+            AssertRows(con, "SELECT PartyID, LicenseID, Type, FirstName, LastName, ProofTypeID, State, POB, EndReasonID, DOB, MarriageCount, CourtType " &
+                       "FROM MarriageParties ORDER BY PartyID",
+                       {1, 1, 0, "John", "Doe", 1, 1, 2, 1, #5/1/1980#, 1, ""}, {2, 1, 1, "Mary", "Roe", 3, 2, 0, 0, DBNull.Value, 1, ""})
+            ' Party 1 has no proof-of-age text, so its proof text is the description; party 2 keeps its
+            ' proof-of-age text, as the license row has no proof description.
+            AssertRows(con, "SELECT PartyID, ProofDescription FROM MarriageParties ORDER BY PartyID", {1, "Drivers License"}, {2, "Passport 123"})
             AssertRows(con, "SELECT PartyID, Type, FullName, Location FROM MarriagePartyParents ORDER BY ParentID",
                        {1, 0, "Jim Doe", "NE"}, {1, 1, "Joan Doe", "KS"}, {2, 0, "Bob Roe", "UT"}, {2, 1, "Sue Roe", "ID"})
             AssertRows(con, "SELECT DocID, DocNumber, ConversionSection, Type, OriginalValue FROM ConversionLog",
                        {1, "2016-000123", "AcclaimMarriageLic", "Invalid Date", "not a date"})
             Assert.Empty(logs)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' S24: a party field or parent that cannot be read (here a license row without the Sex and MomName
+    ''' columns) is logged with the record; the party keeps the fields read before it, no parent is stored.
+    ''' </summary>
+    <Fact>
+    Public Sub PartyAndParentFailuresAreLoggedWithTheLicense()
+        Using db As New TestDatabase(), con = Seed(db)
+            ConvertedDocument(con, "2016-000123", "501")
+            Dim columns = String.Join(" ", LicenseColumns.Split(" "c).Where(Function(c) Not {"ASex", "BSex", "AMomName", "BMomName"}.Contains(c)))
+            ProcessAcclaimMarriageLicense(Row(columns, {"AFirstName", "John", "BFirstName", "Mary", "ADadName", "Jim Doe", "BDadName", "Bob Roe"}),
+                ItemRow("TransactionItemId", 501, "RecordDate", #3/1/2016#, "MarriageDate", #3/10/2016#), con, New Status(), New List(Of ConversionLog))
+
+            AssertRows(con, "SELECT Type, FirstName FROM MarriageParties ORDER BY PartyID", {0, "John"}, {1, "Mary"})
+            Assert.Equal(0, CInt(TestDatabase.Scalar(con, "SELECT COUNT(*) FROM MarriagePartyParents")))
+            AssertRows(con, "SELECT DocID, DocNumber, ConversionSection, Type, Comment FROM ConversionLog ORDER BY LogId",
+                       {1, "2016-000123", "MarriageParties", "Exception", "Exception occurred reading marriage bride/party one fields"},
+                       {1, "2016-000123", "MarriageParties", "Exception", "Exception occurred writing marriage bride/party one parents"},
+                       {1, "2016-000123", "MarriageParties", "Exception", "Exception occurred reading marriage groom/party two fields"},
+                       {1, "2016-000123", "MarriageParties", "Exception", "Exception occurred writing marriage groom/party two parents"})
+            Dim exceptions = Rows(con, "SELECT Exception FROM ConversionLog ORDER BY LogId").Select(Function(r) CStr(r(0))).ToList()
+            Assert.Contains("ASex", exceptions(0))
+            Assert.Contains("AMomName", exceptions(1))
+            Assert.Contains("BSex", exceptions(2))
+            Assert.Contains("BMomName", exceptions(3))
         End Using
     End Sub
 
@@ -175,7 +207,7 @@ Public Class MarriageSectionTests
             AssertRows(con, "SELECT DocID, DocumentID, Department FROM ConversionKey", {1, "901", "2"})
             AssertRows(con, "SELECT LicenseID, DocID, RecordedDocID, LicenseNumber, RecordedDate, ApplicationDate, MailToStreet, MailToState, " &
                        "MarriageType, MaritalStatus FROM MarriageLicenses", {1, 0, 1, "ML-900", #6/1/2015#, #5/20/2015#, "12 Main St", 1, "R", "Married"})
-            AssertRows(con, "SELECT LicenseID, Type, FirstName, LastName FROM MarriageParties ORDER BY PartyID", {1, 1, "John", "Doe"}, {1, 0, "Mary", "Roe"})
+            AssertRows(con, "SELECT LicenseID, Type, FirstName, LastName FROM MarriageParties ORDER BY PartyID", {1, 0, "John", "Doe"}, {1, 1, "Mary", "Roe"})
             AssertRows(con, "SELECT PartyID, FullName FROM MarriagePartyParents ORDER BY ParentID", {1, "Jim Doe"}, {1, "Joan Doe"}, {2, "Bob Roe"}, {2, "Sue Roe"})
             Assert.Equal(0, CInt(TestDatabase.Scalar(con, "SELECT COUNT(*) FROM ConversionLog")))
         End Using
@@ -228,8 +260,8 @@ Public Class MarriageSectionTests
     End Sub
 
     ''' <summary>
-    ''' Both document builders log and skip an unmapped doc type and a book or page with leading zeroes;
-    ''' with no document, S28 stores no license either.
+    ''' Both document builders log and skip an unmapped doc type and a book, page or both with leading
+    ''' zeroes, the record's other entries stored with it; with no document, S28 stores no license either.
     ''' </summary>
     <Fact>
     Public Sub UnmappedDocTypeAndLeadingZeroesAreLoggedAndNotConverted()
@@ -242,6 +274,11 @@ Public Class MarriageSectionTests
                 con, New Status(), New List(Of ConversionLog), instMap))
             ProcessAcclaimNoDateMarriages(ItemRow("TransactionItemId", 3, "DocTypeId", 132, "CreateDate", #6/1/2015#, "Page", "07"), LicenseRow(),
                 "ML-3", con, New Status(), New List(Of ConversionLog), instMap)
+            ' A book alone is checked too.
+            Assert.Equal(0, ProcessAcclaimMarriageApplications(ItemRow("TransactionItemId", 4, "DocTypeId", 132, "RecordDate", #4/5/2016#, "Book", "04"), "ML-4",
+                con, New Status(), New List(Of ConversionLog), instMap))
+            ProcessAcclaimNoDateMarriages(ItemRow("TransactionItemId", 5, "DocTypeId", 132, "CreateDate", #6/1/2015#, "Book", "05"), LicenseRow(),
+                "ML-5", con, New Status(), New List(Of ConversionLog), instMap)
 
             Assert.Equal(0, CInt(TestDatabase.Scalar(con, "SELECT COUNT(*) FROM Documents")))
             Assert.Equal(0, CInt(TestDatabase.Scalar(con, "SELECT COUNT(*) FROM MarriageLicenses")))
@@ -249,7 +286,12 @@ Public Class MarriageSectionTests
                        {"ML-1", "AcclaimDocuments", "Unexpected_DocType", "Unexpected Doc Type", "Unexpected Doc Type, Document Not Converted"},
                        {"ML-2", "AcclaimDocuments", "Exception", "Book,Page have(has) leading zeroes and Change Order is needed to correct this.",
                         "Exception occurred creating document record"},
+                       {"ML-2", "AcclaimMarriageLic", "Invalid Date", "", "Recording date empty or before 01/01/1800, default date used"},
                        {"ML-3", "AcclaimDocuments", "Exception", "Page have(has) leading zeroes and Change Order is needed to correct this.",
+                        "Exception occurred creating document record"},
+                       {"ML-4", "AcclaimDocuments", "Exception", "Book have(has) leading zeroes and Change Order is needed to correct this.",
+                        "Exception occurred creating document record"},
+                       {"ML-5", "AcclaimDocuments", "Exception", "Book have(has) leading zeroes and Change Order is needed to correct this.",
                         "Exception occurred creating document record"})
         End Using
     End Sub
