@@ -212,6 +212,11 @@ Partial Module modMain
                                If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()),
                                "Exception occurred creating document record", ConversionSections.AcclaimDocuments.ToString(),
                                EventType.Exception.ToString())
+            For Each logItem In logsList
+                logItem.DocID = docId
+            Next
+            DataController.ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
         End Try
     End Sub
 

@@ -366,14 +366,15 @@ Partial Module modMain
                 status.UpdateStatus("Splitting Images " + folderBeingProcessed.Substring(Len(frmMain.txtAcclaimSrcImages.Text)) & " ", True)
 
                 If (File.Exists(fileName)) Then
-                    ' Image.FromFile keeps the file locked until the Dispose call at the end of
-                    ' this block.
+                    ' Image.FromFile keeps the file locked until Dispose, so the image is disposed
+                    ' as soon as its page count is read, before the file is split, copied or moved.
                     myImage = System.Drawing.Image.FromFile(fileName)
                     pageCount = myImage.GetFrameCount(FrameDimension.Page)
+                    myImage.Dispose()
                     ' Strips the folder and extension, so "C:\in\doc.tif" gives "doc". A name with
-                    ' no dot gives -1 to Substring, which throws.
+                    ' no dot is kept whole.
                     splitFileName = fileName.Substring(fileName.LastIndexOf("\") + 1)
-                    splitFileName = splitFileName.Substring(0, splitFileName.LastIndexOf("."))
+                    If splitFileName.LastIndexOf(".") >= 0 Then splitFileName = splitFileName.Substring(0, splitFileName.LastIndexOf("."))
 
                     If pageCount > 1 Then
                         ios = New TIFFUtility
@@ -392,7 +393,6 @@ Partial Module modMain
                         destFileName = splitFileName + "_" + "0001.tif"
                         copySplitImages(fileName, destFilePrefix + "\" + destFileName, copyMoveType)
                     End If
-                    myImage.Dispose()
                 End If
             Next
         End If

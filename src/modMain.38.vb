@@ -192,8 +192,8 @@ Partial Module modMain
         Dim sSQL As String = String.Empty
         Dim optionvalLog As ConversionLog = New ConversionLog
 
-        ' Any exception ends the rest of this transaction item silently, and the caller carries on
-        ' with the next one.
+        ' Any exception is logged and ends the rest of this transaction item, and the caller carries
+        ' on with the next one.
         Try
 
             Dim docNumber As String = String.Empty 'Local variable to store the doc number
@@ -283,6 +283,10 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
+            Call GlobalMethods.WriteConversionLog(optionvalLog.DocID, optionvalLog.DocNumber, iPrevTransItemId.ToString, String.Empty, ex.Message,
+                                                   If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()),
+                                                   "Exception occurred converting images", GlobalMethods.ConversionSections.AcclaimImages.ToString(),
+                                                   GlobalMethods.EventType.Exception.ToString())
         End Try
     End Sub
 
@@ -305,7 +309,7 @@ Partial Module modMain
 
         Dim imagesList As New List(Of Image)
 
-        ' Any failure for this file is swallowed, so the remaining pages still run.
+        ' Any failure for this file is logged, and the remaining pages still run.
         Try
             Dim recordDate As Date
             Dim sDocNumber As String = logTemplate.DocNumber
@@ -367,7 +371,10 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
-
+            Call GlobalMethods.WriteConversionLog(logTemplate.DocID, logTemplate.DocNumber, sSrcFile, String.Empty, ex.Message,
+                                                   If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()),
+                                                   "Exception occurred converting image", GlobalMethods.ConversionSections.AcclaimImages.ToString(),
+                                                   GlobalMethods.EventType.Exception.ToString())
         End Try
 
     End Sub
@@ -470,7 +477,10 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
-
+            Call GlobalMethods.WriteConversionLog(logTemplate.DocID, logTemplate.DocNumber, sSrcFilePath, String.Empty, ex.Message,
+                                                   If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()),
+                                                   "Exception occurred converting image", GlobalMethods.ConversionSections.AcclaimImages.ToString(),
+                                                   GlobalMethods.EventType.Exception.ToString())
         End Try
 
 

@@ -48,24 +48,27 @@ Public Class TIFFUtility
             If Not bmp Is Nothing Then
                 fPageCount = bmp.GetFrameCount(FrameDimension.Page)
 
-                For i As Integer = 1 To fPageCount
-                    ' Page 7 of document "A123" becomes "A123-0007.tif". Page numbers above 9999
-                    ' simply get more digits.
-                    Dim sFileName As String = docNumber & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
-                    ' Frames are zero-based while file numbers start at 1, hence i - 1.
-                    bmp.SelectActiveFrame(FrameDimension.Page, i - 1)
+                Try
+                    For i As Integer = 1 To fPageCount
+                        ' Page 7 of document "A123" becomes "A123-0007.tif". Page numbers above 9999
+                        ' simply get more digits.
+                        Dim sFileName As String = docNumber & "-" & i.ToString.PadLeft(4, "0"c) & ".tif"
+                        ' Frames are zero-based while file numbers start at 1, hence i - 1.
+                        bmp.SelectActiveFrame(FrameDimension.Page, i - 1)
 
-                    If Not annHandler Is Nothing Then
-                        ' image is passed ByRef, so a handler that assigns a new Bitmap replaces
-                        ' bmp for this save, for the later frames and for the Dispose below.
-                        annHandler(bmp, docNumber, i)
-                    End If
+                        If Not annHandler Is Nothing Then
+                            ' image is passed ByRef, so a handler that assigns a new Bitmap replaces
+                            ' bmp for this save, for the later frames and for the Dispose below.
+                            annHandler(bmp, docNumber, i)
+                        End If
 
-                    bmp.Save(destinationPath & sFileName, tifEncoder, ep)
-                Next
-
-                ' GDI+ keeps multiPageFile locked from FromFile until this Dispose.
-                bmp.Dispose()
+                        bmp.Save(destinationPath & sFileName, tifEncoder, ep)
+                    Next
+                Finally
+                    ' GDI+ keeps multiPageFile locked from FromFile until this Dispose, which also
+                    ' runs when a save fails.
+                    bmp.Dispose()
+                End Try
             End If
         End If
     End Sub
@@ -104,16 +107,19 @@ Public Class TIFFUtility
             If Not bmp Is Nothing Then
                 fPageCount = bmp.GetFrameCount(FrameDimension.Page)
 
-                For i As Integer = 1 To fPageCount
-                    ' Uses an underscore instead of the other overload's hyphen, e.g.
-                    ' "200112-34_0003.tif" for page 3.
-                    Dim sFileName As String = docNumber & "_" & i.ToString.PadLeft(4, "0"c) & ".tif"
-                    bmp.SelectActiveFrame(FrameDimension.Page, i - 1)
+                Try
+                    For i As Integer = 1 To fPageCount
+                        ' Uses an underscore instead of the other overload's hyphen, and numbers the
+                        ' files on from startPage, e.g. "200112-34_0003.tif" for the first page when
+                        ' startPage is 3.
+                        Dim sFileName As String = docNumber & "_" & (startPage + i - 1).ToString.PadLeft(4, "0"c) & ".tif"
+                        bmp.SelectActiveFrame(FrameDimension.Page, i - 1)
 
-                    bmp.Save(destinationPath & sFileName, tifEncoder, ep)
-                Next
-
-                bmp.Dispose()
+                        bmp.Save(destinationPath & sFileName, tifEncoder, ep)
+                    Next
+                Finally
+                    bmp.Dispose()
+                End Try
             End If
         End If
     End Sub

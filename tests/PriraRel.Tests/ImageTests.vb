@@ -64,17 +64,20 @@ Public Class ImageTests
     End Function
 
     ''' <summary>
-    ''' Writes {docNumber}_0001.tif… into the destination, one file per page, and keeps the source; a
-    ''' file that is no image writes nothing and is logged.
+    ''' Writes {docNumber}_{startPage:0000}.tif… into the destination, one file per page, and keeps the
+    ''' source, so a second split of the same document numbered on from startPage keeps the first
+    ''' one's pages; a file that is no image writes nothing and is logged.
     ''' </summary>
     <Fact>
     Public Sub SplitMultiPageTiffWritesAFilePerPage()
         WriteTwoPageTiff(Path.Combine(sRoot, "multi.tif"))
         Directory.CreateDirectory(Path.Combine(sRoot, "out"))
         Call New TIFFUtility().SplitMultiPageTiff(Path.Combine(sRoot, "multi.tif"), "200112-34", 1, Path.Combine(sRoot, "out"))
+        Call New TIFFUtility().SplitMultiPageTiff(Path.Combine(sRoot, "multi.tif"), "200112-34", 3, Path.Combine(sRoot, "out"))
         File.WriteAllText(Path.Combine(sRoot, "text.tif"), "no image")
         Call New TIFFUtility().SplitMultiPageTiff(Path.Combine(sRoot, "text.tif"), "T1", 1, Path.Combine(sRoot, "out"))
-        Assert.Equal({"multi.tif", "out\200112-34_0001.tif", "out\200112-34_0002.tif", "text.tif"}, TifFiles())
+        Assert.Equal({"multi.tif", "out\200112-34_0001.tif", "out\200112-34_0002.tif", "out\200112-34_0003.tif",
+                      "out\200112-34_0004.tif", "text.tif"}, TifFiles())
         Assert.Contains("T1> could not open file " & Path.Combine(sRoot, "text.tif") & ". Unable to convert image.", LogText())
     End Sub
 
@@ -145,6 +148,34 @@ Public Class ImageTests
             Assert.True(File.Exists(Path.Combine(sSrc, "Public", "2020", "03", "05", "1234.tif")))
             Assert.Equal({"1|D100-0001.tif|" & sRelative & "|1", "2|D100-0002.tif|" & sRelative & "|2"},
                          Rows(con, "SELECT PageNumber, FileName, RelativePath, ImageType FROM Images ORDER BY PageNumber"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A page that cannot be copied stores nothing and is logged as an exception: a tblImage Location
+    ''' too short to hold the server part, and a page without a tblImage row whose department folder
+    ''' cannot be made.
+    ''' </summary>
+    <Fact>
+    Public Sub AcclaimPageThatFailsIsLogged()
+        Using db As New TestDatabase()
+            db.CreateTrackingTables()
+            Dim con As SqlConnection = db.Open()
+            Dim iDocID As Integer = AddDoc(con)
+            Dim sSrc As String = Path.Combine(sRoot, "acclaim"), sDest As String = Path.Combine(sRoot, "dest")
+            Directory.CreateDirectory(Path.Combine(sSrc, "Public", "2020", "03", "05"))
+            File.WriteAllText(Path.Combine(sSrc, "Public", "2020", "03", "05", "1234.tif"), "public page")
+            Directory.CreateDirectory(Path.Combine(sDest, "Images"))
+            File.WriteAllText(Path.Combine(sDest, "Images", "Real Estate"), "not a folder")
+            Dim cmd As New SqlCommand With {.Connection = con}
+            Dim logTemplate As New Domain.ConversionLog With {.DocID = iDocID, .DocNumber = "D100"}
+            modMain.ProcessAcclaimTblImageRecords("Private\777.tif", False, Nothing, con, cmd, sSrc & "\", sDest & "\Images\",
+                                                  GlobalMethods.CopyOrMoveImage.CopyOverwrite, New List(Of Domain.ConversionLog), logTemplate)
+            modMain.ProcessAcclaimNewImageRecords("1234.tif", True, Nothing, con, cmd, sSrc & "\Public\", sDest & "\Images\",
+                                                  GlobalMethods.CopyOrMoveImage.CopyOverwrite, New List(Of Domain.ConversionLog), logTemplate)
+            Assert.Equal(0, CInt(TestDatabase.Scalar(con, "SELECT COUNT(*) FROM Images")))
+            Assert.Equal({iDocID & "|D100|Exception|Private\777.tif", iDocID & "|D100|Exception|1234.tif"},
+                         Rows(con, "SELECT DocID, DocNumber, Type, OriginalValue FROM ConversionLog ORDER BY LogId"))
         End Using
     End Sub
 
