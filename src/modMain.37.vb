@@ -368,7 +368,13 @@ Partial Module modMain
                 If (File.Exists(fileName)) Then
                     ' Image.FromFile keeps the file locked until Dispose, so the image is disposed
                     ' as soon as its page count is read, before the file is split, copied or moved.
-                    myImage = System.Drawing.Image.FromFile(fileName)
+                    ' A file that is no image is logged and skipped.
+                    Try
+                        myImage = System.Drawing.Image.FromFile(fileName)
+                    Catch ex As Exception
+                        frmMain.WriteLogEntry("Could not open file " & fileName & ". Unable to split image.")
+                        Continue For
+                    End Try
                     pageCount = myImage.GetFrameCount(FrameDimension.Page)
                     myImage.Dispose()
                     ' Strips the folder and extension, so "C:\in\doc.tif" gives "doc". A name with

@@ -101,6 +101,20 @@ Public Class ImageTests
         Assert.Equal("new", File.ReadAllText(Path.Combine(sRoot, "c.tif")))
     End Sub
 
+    ''' <summary>
+    ''' Split Images logs and skips a file in the source folder that is no image, and goes on.
+    ''' </summary>
+    <Fact>
+    Public Sub SplitImagesSkipsAFileThatIsNoImage()
+        Directory.CreateDirectory(Path.Combine(sRoot, "split"))
+        File.WriteAllText(Path.Combine(sRoot, "split", "notes.txt"), "no image")
+        form.txtAcclaimSrcImages.Text = Path.Combine(sRoot, "split")
+        form.txtDestImages.Text = Path.Combine(sRoot, "out")
+        modMain.SplitImages()
+        Assert.Empty(TifFiles())
+        Assert.Contains("notes.txt. Unable to split image.", LogText())
+    End Sub
+
     Private Shared Function Rows(ByVal con As SqlConnection, ByVal sql As String) As List(Of String)
         Dim list As New List(Of String)
         Using r As SqlDataReader = New SqlCommand(sql, con).ExecuteReader()
