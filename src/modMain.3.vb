@@ -154,10 +154,6 @@ Partial Module modMain
         adDN.SelectCommand = dNameCmdTarget
         adDN.Fill(dNames)
 
-        dNameCmdTarget.CommandText = sSQL
-        adDN.SelectCommand = dNameCmdTarget
-        adDN.Fill(dNames)
-
         ' The row count from Fill becomes the progress total in Status.
         recCount = dNames.Rows.Count
 
@@ -225,10 +221,6 @@ Partial Module modMain
         recCount = 0
 
         sSQL = "SELECT * FROM " & tblName
-        dNameCmdTarget.CommandText = sSQL
-        adDN.SelectCommand = dNameCmdTarget
-        adDN.Fill(dNames)
-
         dNameCmdTarget.CommandText = sSQL
         adDN.SelectCommand = dNameCmdTarget
         adDN.Fill(dNames)

@@ -145,7 +145,7 @@ Partial Module modMain
 					docInstrumentID = GlobalMethods.GetDocInstrumentID(sqlDestConnection, docID)
 
 					'get existing doc in DB for updating
-					existingDocument = Documents.GetDocument(docNum, 4)
+					existingDocument = Documents.GetDocument(docNum, deptID)
 
 					' The freshly validated document is merged into the loaded one, and that
 					' merged object is what gets saved.
@@ -157,9 +157,9 @@ Partial Module modMain
 					newInstrument = docValidator.ValidateDocInstrument(docID)
 
 					' Update the doc instrument fields
-					newInstrument.Book = GlobalMethods.GetDataField(dataReader, docBookField)
-					newInstrument.Page = GlobalMethods.GetDataField(dataReader, docPageField)
-					newInstrument.VolCert = GlobalMethods.GetDataField(dataReader, docVolField)
+					newInstrument.Book = GlobalMethods.GetDataField(dataReader, birthDocBookField)
+					newInstrument.Page = GlobalMethods.GetDataField(dataReader, birthDocPageField)
+					newInstrument.VolCert = GlobalMethods.GetDataField(dataReader, birthDocVolCertField)
 
 					docInstrument = DocumentInstruments.GetDocInstrument(docInstrumentID)
 					docInstrument = GlobalMethods.UpdateExistingDocInstrumentFields(docInstrument, newInstrument)
@@ -173,8 +173,8 @@ Partial Module modMain
 					End If
 
 				Else
-					' docID stays 0 on this path, and that value is passed on to the birth record
-					' steps and the final log flush.
+					' docID stays 0 on this path: no birth record is stored or updated for it, and
+					' the final log flush stamps 0.
 					GlobalMethods.WriteConversionLog(0, _
 						docConversionLog.DocNumber, "", "", _
 						"Unable to find existing docId", _
@@ -271,14 +271,15 @@ Partial Module modMain
 
 			' Update mode loads the birth record by docID and type "Birth", merges the new values
 			' into it and saves the result. Add mode stores the newly validated record directly.
-			If action = "Update Records" Then
+			' Without a docID (no document found, or the insert failed) neither is done.
+			If action = "Update Records" AndAlso docID > 0 Then
 
 				birthRecord = ConversionStorage.DataController.BirthAndDeath.GetBirthAndDeath(docID, "Birth")
 				birthRecord = GlobalMethods.UpdateExistingBirthRecordFields(birthRecord, newBirthAndDeath)
 
 				ConversionStorage.DataController.BirthAndDeath.UpdateBirthAndDeath(birthRecord)
 
-			Else
+			ElseIf docID > 0 Then
 
 				ConversionStorage.DataController.BirthAndDeath.StoreBirthAndDeath(newBirthAndDeath)
 

@@ -114,7 +114,7 @@ Partial Module modMain
                 docValidator.setNotes("Maiden Name: " & GetDataField(dataReader, deathMaidenNameField), logsList, convLog)
             End If
 
-            docValidator.setInstrumentName(sqlDestConnection, If(String.IsNullOrEmpty(deathDocTypeField), "DEATH CERTIFICATE", GetDataField(dataReader, deathDocTypeField)), logsList, convLog)
+            docValidator.setInstrumentName(sqlDestConnection, If(String.IsNullOrEmpty(GetDataField(dataReader, deathDocTypeField)), "DEATH CERTIFICATE", GetDataField(dataReader, deathDocTypeField)), logsList, convLog)
 
             ' With isMovingDocs False, the Else branch sets book and page and leaves volume unset.
             Dim isMovingDocs As Boolean = False
@@ -166,9 +166,9 @@ Partial Module modMain
                     ' its book, page and volume are set from the row before being merged into the
                     ' instrument stored under docInstrumentID.
                     validDocInstrument = docValidator.ValidateDocInstrument(docIdNum)
-                    validDocInstrument.Book = GetDataField(dataReader, docBookField)
-                    validDocInstrument.Page = GetDataField(dataReader, docPageField)
-                    validDocInstrument.VolCert = GetDataField(dataReader, docVolField)
+                    validDocInstrument.Book = GetDataField(dataReader, deathDocBookField)
+                    validDocInstrument.Page = GetDataField(dataReader, deathDocPageField)
+                    validDocInstrument.VolCert = GetDataField(dataReader, deathDocVolCertField)
 
                     Dim existingDocInstrument As DocumentInstrument
                     existingDocInstrument = DataController.DocumentInstruments.GetDocInstrument(docInstrumentID)
@@ -209,8 +209,8 @@ Partial Module modMain
                     InsertEventLogs(sqlDestConnection, docIdNum, convLog.DocNumber, 1, 0)
                 End If
                 ' Logs gathered so far are stamped with docIdNum (still 0 if the insert failed),
-                ' saved, and cleared so the next record starts with an empty list; this happens
-                ' only in add mode.
+                ' saved, and cleared; the rest, and in update mode all of them, are stored by the
+                ' final flush at the end.
                 If (logsList.Any()) Then
                     For Each item In logsList
                         item.DocID = docIdNum
@@ -221,7 +221,7 @@ Partial Module modMain
             End If
 
             ' The death record is tied to the found id in update mode or the new id in add mode;
-            ' if neither was obtained, docIdNum is still 0.
+            ' if neither was obtained, docIdNum is still 0 and no death record is stored or updated.
             deathValidator.setDocID(docIdNum)
             deathValidator.setRecordType("Death", logsList, convLog)
             deathValidator.setLastName(GetDataField(dataReader, deathLastNameField), logsList, convLog)
@@ -241,22 +241,32 @@ Partial Module modMain
             ' plot and informant set earlier.
             birthAndDeathCol = deathValidator.Validate()
 
-            If (processMode = "Update Records") Then
+            If (processMode = "Update Records" AndAlso docIdNum > 0) Then
                 Dim existingDeathRecord As BirthAndDeath
                 ' In update mode the existing death record is found by document id and record type
                 ' "Death", merged with the new values and saved.
                 existingDeathRecord = DataController.BirthAndDeath.GetBirthAndDeath(docIdNum, "Death")
                 existingDeathRecord = UpdateExistingDeathRecordFields(existingDeathRecord, birthAndDeathCol)
                 DataController.BirthAndDeath.UpdateBirthAndDeath(existingDeathRecord)
-            Else
+            ElseIf (docIdNum > 0) Then
                 DataController.BirthAndDeath.StoreBirthAndDeath(birthAndDeathCol)
             End If
         Catch ex As Exception
             ' Any exception ends this record with one log entry: document id 0, section Death, and
-            ' the inner exception text when there is one. Entries already in logsList are not
-            ' stored here, and the caller proceeds normally.
+            ' the inner exception text when there is one. Entries already in logsList are
+            ' stored by the final flush below, and the caller proceeds normally.
             WriteConversionLog(0, convLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), "Exception occurred creating death record", ConversionSections.Death.ToString(), EventType.Exception.ToString())
         End Try
+
+        ' Final flush: the logs still in the list get this record's docIdNum and are stored, so
+        ' none are lost or carried over to the next record.
+        If (logsList.Any()) Then
+            For Each item In logsList
+                item.DocID = docIdNum
+            Next
+            ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
+        End If
     End Sub
 
 End Module

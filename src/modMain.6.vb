@@ -68,6 +68,8 @@ Partial Module modMain
         ' Builds one folder level each for the year, the abbreviated month name and the
         ' two-digit day under the department name.
         relSrcPath = depName & "\" & Format(recDate, "yyyy\\MMM\\dd")
+        ' The TIFF files of the source folder, named without extension: the loop adds ".TIF".
+        rem_srcFiles = Directory.GetFiles(test & srcFolder & "\", "*.TIF").Select(Function(f) Path.GetFileNameWithoutExtension(f)).ToArray()
         For Each src_file In rem_srcFiles
             docPages = GetDocPages(sqlConnectuin, 0)
             src_file = src_file & ".TIF"
@@ -81,9 +83,11 @@ Partial Module modMain
             srcFullPath = test & srcFolder & "\"
 
             If System.IO.File.Exists(srcFullPath & src_file) Then
-                Dim bi As System.Drawing.Bitmap = System.Drawing.Image.FromFile(test & srcFolder & "\" & src_file)
-
-                mulPages = bi.GetFrameCount(Drawing.Imaging.FrameDimension.Page)
+                ' The bitmap is disposed once its frames are counted, so the file is not held
+                ' open when it is split, moved or copied below.
+                Using bi As System.Drawing.Bitmap = System.Drawing.Image.FromFile(test & srcFolder & "\" & src_file)
+                    mulPages = bi.GetFrameCount(Drawing.Imaging.FrameDimension.Page)
+                End Using
                 If mulPages > 1 Then
                     rndConversion.SplitMultiPageTiff(srcFullPath & src_file, srcFolder, docPages, srcFullPath)
                     For mPage = docPages To docPages + (mulPages - 1)
@@ -171,7 +175,7 @@ Partial Module modMain
             ' Cancel is checked before each row. Rows already processed stay written.
             While srcOLEDataReader.Read And Not frmMain.CheckBoxCancel.Checked
                 stat.incrementCount()
-                ProcessMarksNBrands(srcOLEDataReader, sqlDestConnection, stat, Nothing)
+                ProcessMarksNBrands(srcOLEDataReader, sqlDestConnection, stat, logs)
             End While
             srcOLEDataReader.Close()
         Else

@@ -216,12 +216,11 @@ Partial Module modMain
                     ConversionStorage.DataController.Documents.UpdateDocument(tmpDoc)
 
                     ' A fresh instrument is built by the validator for this docID. Its book, page
-                    ' and vol/cert are then overwritten from the docBookField, docPageField and
-                    ' docVolField columns rather than the brand book and page columns.
+                    ' and vol/cert are then set from the brand book, page and vol/cert columns.
                     Dim tmpDocInst As ConversionStorage.Domain.DocumentInstrument = docValidator.ValidateDocInstrument(docID)
-                    tmpDocInst.Book = GetDataField(dataReader, docBookField)
-                    tmpDocInst.Page = GetDataField(dataReader, docPageField)
-                    tmpDocInst.VolCert = GetDataField(dataReader, docVolField)
+                    tmpDocInst.Book = GetDataField(dataReader, brandsBookField)
+                    tmpDocInst.Page = GetDataField(dataReader, brandsPageField)
+                    tmpDocInst.VolCert = GetDataField(dataReader, brandsVolCertField)
                     Dim tmpfullDocInst As ConversionStorage.Domain.DocumentInstrument = ConversionStorage.DataController.DocumentInstruments.GetDocInstrument(instrumentID)
                     ' Same pattern as for the document: the stored instrument is loaded by ID and
                     ' combined with the fresh one through UpdateExistingDocInstrumentFields before
@@ -314,6 +313,10 @@ Partial Module modMain
                 End If
 
             End If
+
+            ' Custom field values belong to a document: without a docID (none found to update, or
+            ' the insert failed) none are stored.
+            If docID <= 0 Then Exit Try
 
             'Insert UDF's for Doc
             cmd = New SqlCommand()
@@ -448,10 +451,10 @@ Partial Module modMain
                 ' earlier, and this custom field.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsFileDateCustomFieldName)
                 sFileDateCustomFieldValue = CStr(GetDataField(dataReader, brandsFileDateField))
-                ' CType throws for text that is not a date. The exception goes to the Catch below,
-                ' so no later custom field is stored for this record.
-                dateValue = CType(sFileDateCustomFieldValue, Date)
-                If String.IsNullOrEmpty(sFileDateCustomFieldValue) = False Then
+                ' Empty text, or text that is not a date, stores nothing here; the recording date
+                ' read from this column above has already logged text that is not a date.
+                If String.IsNullOrEmpty(sFileDateCustomFieldValue) = False AndAlso IsDate(sFileDateCustomFieldValue) Then
+                    dateValue = CType(sFileDateCustomFieldValue, Date)
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
                     numberCustomField.FieldID = customFieldID
@@ -469,9 +472,10 @@ Partial Module modMain
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsTransferDateCustomField)
                 sTransferDateCustomFieldValue = CStr(GetDataField(dataReader, brandsTransferDateField))
                 ' The transfer date column goes through the same text-to-Date-to-text conversion
-                ' as the file date, with the same throw on text that is not a date.
-                dateValue1 = CType(sTransferDateCustomFieldValue, Date)
-                If String.IsNullOrEmpty(sTransferDateCustomFieldValue) = False Then
+                ' as the file date. Empty text stores nothing; text that is not a date is logged by
+                ' ParseDate and stores nothing.
+                If String.IsNullOrEmpty(sTransferDateCustomFieldValue) = False AndAlso ParseDate(sTransferDateCustomFieldValue, brandsTransferDateField, logsList, log).HasValue Then
+                    dateValue1 = CType(sTransferDateCustomFieldValue, Date)
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
                     numberCustomField.FieldID = customFieldID
@@ -600,6 +604,16 @@ Partial Module modMain
             WriteConversionLog(0, log.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred creating brand record", ConversionSections.Brands.ToString(), EventType.Exception.ToString())
 
         End Try
+
+        ' The logs gathered for this record are stamped with its docID (0 if it has none), stored
+        ' and cleared, so none are lost or carried over to the next record.
+        If logsList.Any Then
+            For Each item As ConversionLog In logsList
+                item.DocID = docID
+            Next
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logsList)
+            logsList.Clear()
+        End If
 
     End Sub
 #End Region
