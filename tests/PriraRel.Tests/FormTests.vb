@@ -29,10 +29,18 @@ Public Class FormTests
     <Fact>
     Public Sub DeathMappingsKeepTheRecordedDateColumn()
         Dim form As New PriraRel.frmMain()
-        form.SetOLEDeathVariables()
-        Assert.Equal("DateEntered", PriraRel.modMain.deathRecDateField)
-        form.setODBCDeathVariables()
-        Assert.Equal("RecordDate", PriraRel.modMain.deathRecDateField)
+        ' The mappings are module fields that the section tests set too: put them back after.
+        Dim saved = GetType(PriraRel.modMain).GetFields().Where(Function(f) f.Name.StartsWith("death")).ToDictionary(Function(f) f, Function(f) f.GetValue(Nothing))
+        Try
+            form.SetOLEDeathVariables()
+            Assert.Equal("DateEntered", PriraRel.modMain.deathRecDateField)
+            form.setODBCDeathVariables()
+            Assert.Equal("RecordDate", PriraRel.modMain.deathRecDateField)
+        Finally
+            For Each field In saved
+                field.Key.SetValue(Nothing, field.Value)
+            Next
+        End Try
     End Sub
 
     <Fact>
