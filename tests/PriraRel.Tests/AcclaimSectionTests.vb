@@ -41,7 +41,7 @@ Public Class AcclaimSectionTests
     ''' <summary>
     ''' Runs the test on a fresh destination that has the tracking tables.
     ''' </summary>
-    Private Shared Sub WithDestination(ByVal test As Action(Of SqlConnection))
+    Friend Shared Sub WithDestination(ByVal test As Action(Of SqlConnection))
         Using db As New TestDatabase(), con As SqlConnection = db.Open()
             db.CreateTrackingTables()
             test(con)
@@ -55,7 +55,7 @@ Public Class AcclaimSectionTests
     ''' <summary>
     ''' The rows of a query, each as its values joined by "|" (NULL as "NULL").
     ''' </summary>
-    Private Shared Function Rows(ByVal con As SqlConnection, ByVal sSql As String) As List(Of String)
+    Friend Shared Function Rows(ByVal con As SqlConnection, ByVal sSql As String) As List(Of String)
         Dim result As New List(Of String)
         Using cmd As New SqlCommand(sSql, con), reader As SqlDataReader = cmd.ExecuteReader()
             While reader.Read()

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Globalization
 Imports ConversionStorage
 Imports ConversionStorage.Domain
 Imports PriraRel
@@ -46,34 +45,13 @@ Public Class BirthDeathTests
     End Sub
 
     ''' <summary>
-    ''' Runs the test on a fresh destination that has the tracking tables.
-    ''' </summary>
-    Private Shared Sub WithDestination(ByVal test As Action(Of SqlConnection))
-        Using db As New TestDatabase(), con As SqlConnection = db.Open()
-            db.CreateTrackingTables()
-            test(con)
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' The rows of a query, each as its values joined by "|" (NULL as "NULL").
-    ''' </summary>
-    Private Shared Function Rows(ByVal con As SqlConnection, ByVal sSql As String) As List(Of String)
-        Dim result As New List(Of String)
-        Using cmd As New SqlCommand(sSql, con), reader As SqlDataReader = cmd.ExecuteReader()
-            While reader.Read()
-                result.Add(String.Join("|", Enumerable.Range(0, reader.FieldCount).Select(
-                    Function(i) If(reader.IsDBNull(i), "NULL", Convert.ToString(reader.GetValue(i), CultureInfo.InvariantCulture)))))
-            End While
-        End Using
-        Return result
-    End Function
-
-    ''' <summary>
     ''' Adds an instrument of this name (and code); returns its id.
     ''' </summary>
     Private Shared Function AddInstrument(ByVal con As SqlConnection, ByVal sName As String) As Integer
-        TestDatabase.Execute(con, "INSERT INTO Instruments (InstrumentName, Code) VALUES ('" & sName & "', '" & sName & "')")
+        Using cmd As New SqlCommand("INSERT INTO Instruments (InstrumentName, Code) VALUES (@name, @name)", con)
+            cmd.Parameters.AddWithValue("@name", sName)
+            cmd.ExecuteNonQuery()
+        End Using
         Return GlobalMethods.GetInstID(con, sName)
     End Function
 
@@ -89,15 +67,15 @@ Public Class BirthDeathTests
     Public Sub BirthUpdateTakesTheBirthBookPageAndVolume()
         modMain.birthRecNumField = "RecordNo" : modMain.birthLastNameField = "Surname"
         modMain.birthDocBookField = "Book" : modMain.birthDocPageField = "Page" : modMain.birthDocVolCertField = "Volume"
-        WithDestination(Sub(con)
+        AcclaimSectionTests.WithDestination(Sub(con)
             Dim iInstID As Integer = AddInstrument(con, "BIRTH CERTIFICATE")
             Dim process As Action(Of IDataReader, List(Of ConversionLog)) = Sub(r, logs) modMain.ProcessBirth(r, con, New Status(0), logs)
             Drive(True, Table("RecordNo, Book, Page, Volume, Surname", {"B-1", "1", "2", "3", "DOE"}), process)
             Drive(False, Table("RecordNo, Book, Page, Volume, Surname", {"B-1", "11", "12", "13", "ROE"}), process)
 
             Dim iDocID As Integer = GlobalMethods.GetDocID(con, "B-1", GlobalMethods.GetDepartmentID(con, modMain.BIRTH_DEPT_NAME))
-            Assert.Equal({iDocID & "|" & iInstID & "|11|12|13"}, Rows(con, INSTRUMENTS))
-            Assert.Equal({iDocID & "|Birth|ROE"}, Rows(con, "SELECT DocID, RecordType, LastName FROM BirthAndDeath"))
+            Assert.Equal({iDocID & "|" & iInstID & "|11|12|13"}, AcclaimSectionTests.Rows(con, INSTRUMENTS))
+            Assert.Equal({iDocID & "|Birth|ROE"}, AcclaimSectionTests.Rows(con, "SELECT DocID, RecordType, LastName FROM BirthAndDeath"))
         End Sub)
     End Sub
 
@@ -111,7 +89,7 @@ Public Class BirthDeathTests
         modMain.deathDocNumField = "RecordNo" : modMain.deathDocTypeField = "Document" : modMain.deathLastNameField = "DeceasedLastName"
         modMain.deathDOBField = "DateOfBirth"
         modMain.deathDocBookField = "Book" : modMain.deathDocPageField = "Page" : modMain.deathDocVolCertField = "Volume"
-        WithDestination(Sub(con)
+        AcclaimSectionTests.WithDestination(Sub(con)
             Dim iInstID As Integer = AddInstrument(con, "DEATH CERTIFICATE")
             Dim process As Action(Of IDataReader, List(Of ConversionLog)) = Sub(r, logs) modMain.ProcessDeath(r, con, New Status(0), logs)
             Const COLUMNS As String = "RecordNo, Document, Book, Page, Volume, DeceasedLastName, DateOfBirth"
@@ -119,9 +97,9 @@ Public Class BirthDeathTests
             Drive(False, Table(COLUMNS, {"D-1", "", "11", "12", "13", "ROE", "NOT A DATE"}), process)
 
             Dim iDocID As Integer = GlobalMethods.GetDocID(con, "D-1", GlobalMethods.GetDepartmentID(con, "Real Estate"))
-            Assert.Equal({iDocID & "|" & iInstID & "|11|12|13"}, Rows(con, INSTRUMENTS))
-            Assert.Equal({iDocID & "|Death|ROE"}, Rows(con, "SELECT DocID, RecordType, LastName FROM BirthAndDeath"))
-            Assert.Equal({iDocID & "|D-1" & sDefaultDateLog, iDocID & "|D-1" & sDefaultDateLog, iDocID & "|D-1|Invalid Date|Invalid Date in field DateOfBirth"}, Rows(con, LOGS))
+            Assert.Equal({iDocID & "|" & iInstID & "|11|12|13"}, AcclaimSectionTests.Rows(con, INSTRUMENTS))
+            Assert.Equal({iDocID & "|Death|ROE"}, AcclaimSectionTests.Rows(con, "SELECT DocID, RecordType, LastName FROM BirthAndDeath"))
+            Assert.Equal({iDocID & "|D-1" & sDefaultDateLog, iDocID & "|D-1" & sDefaultDateLog, iDocID & "|D-1|Invalid Date|Invalid Date in field DateOfBirth"}, AcclaimSectionTests.Rows(con, LOGS))
         End Sub)
     End Sub
 
@@ -139,7 +117,7 @@ Public Class BirthDeathTests
                                       "brandsSide1Field", "brandsSide2Field", "brandsLocation1FieldName", "brandsLocation2FieldName"}
             GetType(modMain).GetField(sField).SetValue(Nothing, "Unused")
         Next
-        WithDestination(Sub(con)
+        AcclaimSectionTests.WithDestination(Sub(con)
             Dim iInstID As Integer = AddInstrument(con, "BRAND")
             Dim process As Action(Of IDataReader, List(Of ConversionLog)) = Sub(r, logs) modMain.ProcessMarksNBrands(r, con, New Status(0), logs)
             Const COLUMNS As String = "DocNo, BrandBook, FileDate, TransferDate, AnimalType, Unused"
@@ -148,10 +126,10 @@ Public Class BirthDeathTests
                                         {"B-404", "7", DBNull.Value, DBNull.Value, "HORSE", DBNull.Value}), process)
 
             Dim iDocID As Integer = GlobalMethods.GetDocID(con, "B-1", GlobalMethods.GetDepartmentID(con, modMain.BRAND_DEPT_NAME))
-            Assert.Equal({iDocID & "|COW"}, Rows(con, "SELECT DocID, FieldValue FROM CustomFieldValues"))
-            Assert.Equal({iDocID & "|" & iInstID & "|6||NULL"}, Rows(con, INSTRUMENTS))
+            Assert.Equal({iDocID & "|COW"}, AcclaimSectionTests.Rows(con, "SELECT DocID, FieldValue FROM CustomFieldValues"))
+            Assert.Equal({iDocID & "|" & iInstID & "|6||NULL"}, AcclaimSectionTests.Rows(con, INSTRUMENTS))
             Assert.Equal({iDocID & "|B-1" & sDefaultDateLog, iDocID & "|B-1" & sDefaultDateLog, "0|B-404|Invalid_Entry|Unable to find document docId to do update", "0|B-404" & sDefaultDateLog},
-                         Rows(con, LOGS))
+                         AcclaimSectionTests.Rows(con, LOGS))
         End Sub)
     End Sub
 
@@ -165,9 +143,9 @@ Public Class BirthDeathTests
         Directory.CreateDirectory(Path.Combine(sRoot, "BD"))
         form.txtAcclaimSrcImages.Text = sRoot
         Try
-            WithDestination(Sub(con)
+            AcclaimSectionTests.WithDestination(Sub(con)
                 modMain.ProcessBDImages(Nothing, con, New SqlCommand(), "BD", "", GlobalMethods.CopyOrMoveImage.Move, New List(Of ConversionLog))
-                Assert.Empty(Rows(con, "SELECT * FROM Images"))
+                Assert.Empty(AcclaimSectionTests.Rows(con, "SELECT * FROM Images"))
             End Sub)
         Finally
             form.txtAcclaimSrcImages.Text = ""
