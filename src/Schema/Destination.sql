@@ -1,6 +1,6 @@
 -- Destination database: the tables the conversion writes and reads.
 -- Column names follow the ConversionStorage.Domain properties.
--- ConversionKey, ConversionLog and ConvReviewMissingDocsDB are created by Convert (frmMain.2.vb).
+-- ConversionKey, ConversionLog and ConvReviewMissingDocsDB are created by Convert (frmMain.Convert.vb).
 
 CREATE TABLE Documents (
     [DocID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,

@@ -140,7 +140,7 @@ Public Class AcclaimSectionTests
     End Sub
 
     ''' <summary>
-    ''' The number is cleaned (trimmed) for the document; the event log gets the raw number (modMain.20.vb:183).
+    ''' The number is cleaned (trimmed) for the document; the event log gets the raw number (modMain.AcclaimDocuments.vb:183).
     ''' </summary>
     <Fact>
     Public Sub DocumentLandsWithConversionKeyInstrumentAndEventLog()
@@ -234,7 +234,7 @@ Public Class AcclaimSectionTests
     End Sub
 
     ''' <summary>
-    ''' The guard at modMain.20.vb:108 (mended: it tested the volume twice) lets a book alone, or a
+    ''' The guard at modMain.AcclaimDocuments.vb:108 (mended: it tested the volume twice) lets a book alone, or a
     ''' page alone, reach the document and its instrument link.
     ''' </summary>
     <Fact>

@@ -8,7 +8,7 @@ Imports ConversionStorage.Domain
 Public Class MarriageSectionTests
 
     ' Acclaim columns the routines read (modMain.vb field-name defaults); Fee1 is the fee column of the
-    ' Acclaim mapping in frmMain.3.vb. Columns a row does not set are NULL.
+    ' Acclaim mapping in frmMain.FieldMappings.vb. Columns a row does not set are NULL.
     Private Const ItemColumns As String = "TransactionItemId TransactionId DocTypeId DocType RecordDate CreateDate ModifyDate DocumentDate " &
         "MarriageDate MailbackAgentName MailbackAgentAddress1 MailbackAgentAddress2 MailbackAgentCity MailbackAgentState MailbackAgentZipCode " &
         "NumberOfPages Consideration Fee1 Book Page Comments Comments2 ReleaseBy Text05 text07 text03 text08 text04 text09"

@@ -29,7 +29,7 @@ Public Class TestDatabase
     End Sub
 
     ''' <summary>
-    ''' Creates the tracking tables with the statements Convert runs (frmMain.2.vb). Convert itself
+    ''' Creates the tracking tables with the statements Convert runs (frmMain.Convert.vb). Convert itself
     ''' cannot get that far here: Mono's OleDbConnection throws when it is constructed.
     ''' </summary>
     Public Sub CreateTrackingTables()
