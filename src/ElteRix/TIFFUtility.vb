@@ -32,8 +32,7 @@ Public Class TIFFUtility
         Next
 
         Dim ep As New EncoderParameters(1)
-        Dim codecParam As New EncoderParameter(Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
-        ep.Param(0) = codecParam
+        ep.Param(0) = New EncoderParameter(Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
 
         Dim bmp As Bitmap = Nothing
         Dim fPageCount As Integer
@@ -91,8 +90,7 @@ Public Class TIFFUtility
         Next
 
         Dim ep As New EncoderParameters(1)
-        Dim codecParam As New EncoderParameter(Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
-        ep.Param(0) = codecParam
+        ep.Param(0) = New EncoderParameter(Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
 
         Dim bmp As Bitmap = Nothing
         Dim fPageCount As Integer
