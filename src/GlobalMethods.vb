@@ -370,7 +370,7 @@ Partial Public Module GlobalMethods
     ''' <summary>
     ''' The id of the custom field group with this name; 0 when there is none.
     ''' </summary>
-    Public Function GetCustomeFieldGroupID(ByVal con As SqlConnection, ByVal sGroupName As String) As Integer
+    Public Function GetCustomFieldGroupID(ByVal con As SqlConnection, ByVal sGroupName As String) As Integer
         Return CInt(QueryValue(con, "SELECT MIN(GroupID) FROM CustomFieldGroups WHERE GroupName = @name", "@name", sGroupName))
     End Function
 

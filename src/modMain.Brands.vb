@@ -323,7 +323,7 @@ Partial Module modMain
             cmd.Connection = sqlDestConnection
 
             'Customer Name Field
-            customFieldGroupID = GetCustomeFieldGroupID(sqlDestConnection, brandsCustomFieldGroupName)
+            customFieldGroupID = GetCustomFieldGroupID(sqlDestConnection, brandsCustomFieldGroupName)
             ' The custom field group is looked up once per record by brandsCustomFieldGroupName.
             ' Each block below then looks up its own field ID inside that group.
             customFieldID = 0
