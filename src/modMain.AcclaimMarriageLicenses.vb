@@ -74,7 +74,7 @@ Partial Module modMain
                 Dim recordDate As DateTime = GetDataFieldAsDate(transItemDataReader, recordDateField, logsList, importedLicense)
                 validator.setRecordedDate(recordDate, logsList, importedLicense)
                 'MARRIAGE DATE
-                validator.setMarrigeDate(GetDataFieldAsDate(transItemDataReader, marriageDateField, logsList, importedLicense), DEFAULT_DATE, logsList, importedLicense)
+                validator.setMarriageDate(GetDataFieldAsDate(transItemDataReader, marriageDateField, logsList, importedLicense), DEFAULT_DATE, logsList, importedLicense)
                 'APPLICATION/ISSUED DATE
                 issuedDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageIssuedDateField, logsList, importedLicense)
                 effectiveDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageEffectiveDateField, logsList, importedLicense)

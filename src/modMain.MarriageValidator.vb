@@ -29,7 +29,7 @@ Partial Module modMain
         marriageData.setApplicationDate(GetDataFieldAsDate(dataReader, marriageAppDateField, logsList, logTemplate), logsList, logTemplate)
         ' The marriage date comes from the caller rather than from dataReader, and DEFAULT_DATE is
         ' passed along with it.
-        marriageData.setMarrigeDate(marriageDate, DEFAULT_DATE, logsList, logTemplate)
+        marriageData.setMarriageDate(marriageDate, DEFAULT_DATE, logsList, logTemplate)
         marriageData.setCeremonyPerformedBy(GetDataField(dataReader, marriagePerformedByField), logsList, logTemplate)
         marriageData.setCeremonyCounty(GetDataField(dataReader, marriageCeremonyCountyField), logsList, logTemplate)
         marriageData.setCeremonyCity(GetDataField(dataReader, marriageCeremonyCityField), logsList, logTemplate)

@@ -28,7 +28,7 @@ Public Class MarriageLicensesValidator
     ''' <summary>
     ''' An empty marriage date, or one before dtDefault, becomes dtDefault.
     ''' </summary>
-    Public Sub setMarrigeDate(ByVal dtMarriageDate As Date, ByVal dtDefault As Date, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
+    Public Sub setMarriageDate(ByVal dtMarriageDate As Date, ByVal dtDefault As Date, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         mLicense.MarriageDate = DefaultIfBefore(dtMarriageDate, dtDefault, "Marriage date", logs, logTemplate)
     End Sub
 
