@@ -12,7 +12,7 @@ Partial Public Class frmMain
 	''' tells the user which set was applied. The message comes after the setter returns, so it
 	''' appears only once every group has been assigned; an exception from any setter skips it.
 	''' </summary>
-	Public Sub SetTestVaribleValues()
+	Public Sub SetTestVariableValues()
 		If radDb.Checked Then
 			'OLE
 			SetOLEVariables()
