@@ -311,7 +311,7 @@ Partial Public Class frmMain
                                                  ConversionSections.LFMarriageApps.ToString(), EventType.End_Section.ToString().Replace("_", " "))
         End If
 
-        If Me.chkkLFReceptionBook.Checked = True Then
+        If Me.chkLFReceptionBook.Checked = True Then
             GlobalMethods.WriteConversionLog(0, "", "", "", "", "", "Converting Laserfiche Reception Books", _
                                             ConversionSections.LFReceptionBooks.ToString(), EventType.Start_Section.ToString().Replace("_", " "))
             Me.WriteLogEntry("Converting Laserfiche Reception Books...[" & Now.ToShortDateString() & " " & Now.ToLongTimeString() & "]")

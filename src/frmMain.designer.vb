@@ -113,7 +113,7 @@ Partial Class frmMain
         Me.chkLFGrantorGranteeHistoricalIndex = New System.Windows.Forms.CheckBox
         Me.chkLFMiscIndex = New System.Windows.Forms.CheckBox
         Me.chkLFOldMarrIndex = New System.Windows.Forms.CheckBox
-        Me.chkkLFReceptionBook = New System.Windows.Forms.CheckBox
+        Me.chkLFReceptionBook = New System.Windows.Forms.CheckBox
         Me.GroupBox1 = New System.Windows.Forms.GroupBox
         Me.chkLFNotesUpdate = New System.Windows.Forms.CheckBox
         Me.chkMarrApps = New System.Windows.Forms.CheckBox
@@ -1038,7 +1038,7 @@ Partial Class frmMain
         Me.GroupBox3.Controls.Add(Me.chkLFGrantorGranteeHistoricalIndex)
         Me.GroupBox3.Controls.Add(Me.chkLFMiscIndex)
         Me.GroupBox3.Controls.Add(Me.chkLFOldMarrIndex)
-        Me.GroupBox3.Controls.Add(Me.chkkLFReceptionBook)
+        Me.GroupBox3.Controls.Add(Me.chkLFReceptionBook)
         Me.GroupBox3.Location = New System.Drawing.Point(391, 21)
         Me.GroupBox3.Name = "GroupBox3"
         Me.GroupBox3.Size = New System.Drawing.Size(248, 100)
@@ -1076,15 +1076,15 @@ Partial Class frmMain
         Me.chkLFOldMarrIndex.Text = "Old Marriage Index"
         Me.chkLFOldMarrIndex.UseVisualStyleBackColor = True
         '
-        'chkkLFReceptionBook
+        'chkLFReceptionBook
         '
-        Me.chkkLFReceptionBook.AutoSize = True
-        Me.chkkLFReceptionBook.Location = New System.Drawing.Point(13, 19)
-        Me.chkkLFReceptionBook.Name = "chkkLFReceptionBook"
-        Me.chkkLFReceptionBook.Size = New System.Drawing.Size(103, 17)
-        Me.chkkLFReceptionBook.TabIndex = 0
-        Me.chkkLFReceptionBook.Text = "Reception Book"
-        Me.chkkLFReceptionBook.UseVisualStyleBackColor = True
+        Me.chkLFReceptionBook.AutoSize = True
+        Me.chkLFReceptionBook.Location = New System.Drawing.Point(13, 19)
+        Me.chkLFReceptionBook.Name = "chkLFReceptionBook"
+        Me.chkLFReceptionBook.Size = New System.Drawing.Size(103, 17)
+        Me.chkLFReceptionBook.TabIndex = 0
+        Me.chkLFReceptionBook.Text = "Reception Book"
+        Me.chkLFReceptionBook.UseVisualStyleBackColor = True
         '
         'GroupBox1
         '

@@ -202,11 +202,7 @@ Partial Public Class frmMain
     Friend WithEvents GroupBox5 As GroupBox
     Friend WithEvents chkLFPlats As CheckBox
     Friend WithEvents chkLFDepositPlats As CheckBox
-    ''' <summary>
-    ''' chkkLFReceptionBook keeps its doubled k, so any Handles clause or lookup must use the name
-    ''' exactly as declared.
-    ''' </summary>
-    Friend WithEvents chkkLFReceptionBook As CheckBox
+    Friend WithEvents chkLFReceptionBook As CheckBox
     Friend WithEvents chkLFMarrLic As CheckBox
     Friend WithEvents chkLFMarrApps As CheckBox
     Friend WithEvents chkLFDeaths As CheckBox
