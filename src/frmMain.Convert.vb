@@ -26,8 +26,8 @@ Partial Public Class frmMain
         ' Example: destSQL "SQL01" and destDatabase "Recorder" give "Data Source=SQL01;Initial
         ' Catalog=Recorder;Integrated Security=SSPI;". Windows authentication means the account
         ' running the tool needs rights to create tables and indexes in that database.
-        Dim acclaimConnString = Replace(Replace("Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;", "[database]", destDatabase), "[server]", destSQL)
-        Dim destSQLConn As New SqlConnection(acclaimConnString)
+        Dim destConnString = Replace(Replace("Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;", "[database]", destDatabase), "[server]", destSQL)
+        Dim destSQLConn As New SqlConnection(destConnString)
         destSQLConn.Open()
         ' DataController receives the same server and database, so it builds its connection from
         ' the operator's destination fields.
