@@ -578,20 +578,20 @@ Partial Public Class frmMain
         Dim con As OleDb.OleDbConnection
         Dim ConnectionString As String
         Dim bFail As Boolean
-        Dim sLaserficheSourceDatabase As String
-        Dim sLaserficheSourceServer As String
+        Dim sAcclaimSourceDatabase As String
+        Dim sAcclaimSourceServer As String
 
-        ' Despite the variable names, this check reads the Acclaim server and database boxes. The
+        ' This check reads the Acclaim server and database boxes. The
         ' Laserfiche source is tested by CheckLaserficheConnectionToolStripMenuItem_Click.
-        sLaserficheSourceServer = txtSrcAcclaimServer.Text
-        sLaserficheSourceDatabase = txtSrcAcclaimDB.Text
+        sAcclaimSourceServer = txtSrcAcclaimServer.Text
+        sAcclaimSourceDatabase = txtSrcAcclaimDB.Text
 
         ' The Acclaim source is tested through OLE DB with the SQLOLEDB provider, while the
         ' destination and Laserfiche checks use SqlConnection. A pass here shows only that the OLE
         ' DB route works.
         ConnectionString = "Provider=SQLOLEDB.1;Persist Security Info=False;Integrated Security=SSPI;" & _
         "Initial Catalog=[database];Data Source=[server];"
-        ConnectionString = Replace(Replace(ConnectionString, "[database]", sLaserficheSourceDatabase), "[server]", sLaserficheSourceServer)
+        ConnectionString = Replace(Replace(ConnectionString, "[database]", sAcclaimSourceDatabase), "[server]", sAcclaimSourceServer)
 
         con = New OleDb.OleDbConnection
         con.ConnectionString = ConnectionString
@@ -719,17 +719,16 @@ Partial Public Class frmMain
         Dim con As OleDb.OleDbConnection
         Dim ConnectionString As String
         Dim bFail As Boolean
-        Dim sLaserficheSourceDatabase As String
-        Dim sLaserficheSourceServer As String
+        Dim sAcclaimSourceDatabase As String
+        Dim sAcclaimSourceServer As String
 
-        ' Same test as CheckSourceToolStripMenuItem_Click: the Acclaim boxes over OLE DB, despite
-        ' the Laserfiche variable names.
-        sLaserficheSourceServer = txtSrcAcclaimServer.Text
-        sLaserficheSourceDatabase = txtSrcAcclaimDB.Text
+        ' Same test as CheckSourceToolStripMenuItem_Click: the Acclaim boxes over OLE DB.
+        sAcclaimSourceServer = txtSrcAcclaimServer.Text
+        sAcclaimSourceDatabase = txtSrcAcclaimDB.Text
 
         ConnectionString = "Provider=SQLOLEDB.1;Persist Security Info=False;Integrated Security=SSPI;" & _
         "Initial Catalog=[database];Data Source=[server];"
-        ConnectionString = Replace(Replace(ConnectionString, "[database]", sLaserficheSourceDatabase), "[server]", sLaserficheSourceServer)
+        ConnectionString = Replace(Replace(ConnectionString, "[database]", sAcclaimSourceDatabase), "[server]", sAcclaimSourceServer)
 
         con = New OleDb.OleDbConnection
         con.ConnectionString = ConnectionString
