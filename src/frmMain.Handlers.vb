@@ -641,22 +641,21 @@ Partial Public Class frmMain
 
 
     Private Sub CheckLaserficheConnectionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckLaserficheConnectionToolStripMenuItem.Click
-        Dim sDestinationConnectionString As String
+        Dim sLaserficheConnectionString As String
         Dim con As SqlConnection
         Dim bFail As Boolean
-        Dim sDestinationDatabase As String
-        Dim sDestinationServer As String
+        Dim sLaserficheSourceDatabase As String
+        Dim sLaserficheSourceServer As String
 
-        ' The Laserfiche source is tested with SqlConnection and the same Windows login. The
-        ' variables are named Destination but hold the Laserfiche server and database.
-        sDestinationServer = txtSrcLaserficheServer.Text
-        sDestinationDatabase = txtSrcLaserficheDB.Text
+        ' The Laserfiche source is tested with SqlConnection and the same Windows login.
+        sLaserficheSourceServer = txtSrcLaserficheServer.Text
+        sLaserficheSourceDatabase = txtSrcLaserficheDB.Text
 
-        sDestinationConnectionString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
-        sDestinationConnectionString = Replace(Replace(sDestinationConnectionString, "[database]", sDestinationDatabase), "[server]", sDestinationServer)
+        sLaserficheConnectionString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
+        sLaserficheConnectionString = Replace(Replace(sLaserficheConnectionString, "[database]", sLaserficheSourceDatabase), "[server]", sLaserficheSourceServer)
 
         con = New SqlConnection
-        con.ConnectionString = sDestinationConnectionString
+        con.ConnectionString = sLaserficheConnectionString
         Try
             con.Open()
             con.Close()
