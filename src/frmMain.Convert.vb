@@ -162,10 +162,9 @@ Partial Public Class frmMain
         laserficheSQLConnStr = Replace(Replace("Provider=SQLOLEDB.1;Persist Security Info=False;Integrated Security=SSPI;Initial Catalog=[database];Data Source=[server];", "[database]", srcLaserficheDB), "[server]", srcLaserficheServer)
         laserficheAccess.ConnectionString = laserficheSQLConnStr
         laserficheAccess.Open()
-        ' ssAccess refers to this same ODBC connection. The dbq value names the folder whose text
+        ' The dbq value names the folder whose text
         ' files the driver reads as tables, and the driver name must match the installed ODBC
         ' driver exactly.
-        Dim ssAccess As Object = odbcConn
         ' All three source connections are opened on every run, whatever is checked, so the
         ' Acclaim server, the Laserfiche server and the text-file folder must all be reachable
         ' even when only one section is selected.

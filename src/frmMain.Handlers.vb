@@ -420,7 +420,6 @@ Partial Public Class frmMain
         Dim sDestDatabase As String
         Dim sDestServer As String
         Dim sDestinationConnectionString As String
-        Dim cmd As New SqlCommand
         Dim sLogPath As String
 
         sDestServer = txtDestSql.Text
@@ -455,7 +454,6 @@ Partial Public Class frmMain
         Dim sDestDatabase As String
         Dim sDestServer As String
         Dim sDestinationConnectionString As String
-        Dim cmd As New SqlCommand
         Dim sLogPath As String
 
         sDestServer = txtDestSql.Text
@@ -483,7 +481,6 @@ Partial Public Class frmMain
         Dim sDestDatabase As String
         Dim sDestServer As String
         Dim sDestinationConnectionString As String
-        Dim cmd As New SqlCommand
         Dim sLogPath As String
 
         sDestServer = txtDestSql.Text
@@ -512,7 +509,6 @@ Partial Public Class frmMain
         Dim sDestDatabase As String
         Dim sDestServer As String
         Dim sDestinationConnectionString As String
-        Dim cmd As New SqlCommand
         Dim sLogPath As String
 
         sDestServer = txtDestSql.Text
@@ -543,7 +539,6 @@ Partial Public Class frmMain
         Dim sDestDatabase As String
         Dim sDestServer As String
         Dim sDestinationConnectionString As String
-        Dim cmd As New SqlCommand
 
         sDestServer = txtDestSql.Text
         sDestDatabase = txtDestDatabase.Text
