@@ -884,7 +884,7 @@ Partial Public Class frmMain
     ''' </summary>
     Public Sub SetFormState(ByVal bEnabled As Boolean)
         MenuStrip1.Enabled = bEnabled
-        TabControl1.Enabled = bEnabled
+        tabMain.Enabled = bEnabled
         gbImageOptions.Enabled = bEnabled
         gbDataMode.Enabled = bEnabled
         gbProvider.Enabled = bEnabled

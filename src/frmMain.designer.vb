@@ -76,7 +76,7 @@ Partial Class frmMain
         Me.LogToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.ViewConversionLogToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.dlgFile = New System.Windows.Forms.OpenFileDialog
-        Me.TabControl1 = New System.Windows.Forms.TabControl
+        Me.tabMain = New System.Windows.Forms.TabControl
         Me.TabPage1 = New System.Windows.Forms.TabPage
         Me.txtLaserficheSrcImages = New System.Windows.Forms.TextBox
         Me.btnLaserficheImageBrowse = New System.Windows.Forms.Button
@@ -141,7 +141,7 @@ Partial Class frmMain
         Me.gbImageOptions.SuspendLayout()
         Me.GroupBox4.SuspendLayout()
         Me.MenuStrip1.SuspendLayout()
-        Me.TabControl1.SuspendLayout()
+        Me.tabMain.SuspendLayout()
         Me.TabPage1.SuspendLayout()
         Me.TabPage2.SuspendLayout()
         Me.TabPage3.SuspendLayout()
@@ -673,16 +673,16 @@ Partial Class frmMain
         '
         Me.dlgFile.FileName = "OpenFileDialog1"
         '
-        'TabControl1
+        'tabMain
         '
-        Me.TabControl1.Controls.Add(Me.TabPage1)
-        Me.TabControl1.Controls.Add(Me.TabPage2)
-        Me.TabControl1.Controls.Add(Me.TabPage3)
-        Me.TabControl1.Location = New System.Drawing.Point(14, 27)
-        Me.TabControl1.Name = "TabControl1"
-        Me.TabControl1.SelectedIndex = 0
-        Me.TabControl1.Size = New System.Drawing.Size(653, 293)
-        Me.TabControl1.TabIndex = 11
+        Me.tabMain.Controls.Add(Me.TabPage1)
+        Me.tabMain.Controls.Add(Me.TabPage2)
+        Me.tabMain.Controls.Add(Me.TabPage3)
+        Me.tabMain.Location = New System.Drawing.Point(14, 27)
+        Me.tabMain.Name = "tabMain"
+        Me.tabMain.SelectedIndex = 0
+        Me.tabMain.Size = New System.Drawing.Size(653, 293)
+        Me.tabMain.TabIndex = 11
         '
         'TabPage1
         '
@@ -1356,7 +1356,7 @@ Partial Class frmMain
         Me.Controls.Add(Me.gbProvider)
         Me.Controls.Add(Me.gbDataMode)
         Me.Controls.Add(Me.CheckBoxCancel)
-        Me.Controls.Add(Me.TabControl1)
+        Me.Controls.Add(Me.tabMain)
         Me.Controls.Add(Me.gbImageOptions)
         Me.Controls.Add(Me.lblVersion)
         Me.Controls.Add(Me.btnConvert)
@@ -1374,7 +1374,7 @@ Partial Class frmMain
         Me.GroupBox4.PerformLayout()
         Me.MenuStrip1.ResumeLayout(False)
         Me.MenuStrip1.PerformLayout()
-        Me.TabControl1.ResumeLayout(False)
+        Me.tabMain.ResumeLayout(False)
         Me.TabPage1.ResumeLayout(False)
         Me.TabPage1.PerformLayout()
         Me.TabPage2.ResumeLayout(False)
