@@ -883,7 +883,7 @@ Partial Public Class frmMain
     ''' cleared both ways, so a cancelled run does not stop the next one.
     ''' </summary>
     Public Sub SetFormState(ByVal bEnabled As Boolean)
-        MenuStrip1.Enabled = bEnabled
+        mnuMain.Enabled = bEnabled
         tabMain.Enabled = bEnabled
         gbImageOptions.Enabled = bEnabled
         gbDataMode.Enabled = bEnabled

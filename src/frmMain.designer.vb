@@ -45,7 +45,7 @@ Partial Class frmMain
         Me.radMove = New System.Windows.Forms.RadioButton
         Me.radCopySkip = New System.Windows.Forms.RadioButton
         Me.chkImages = New System.Windows.Forms.CheckBox
-        Me.MenuStrip1 = New System.Windows.Forms.MenuStrip
+        Me.mnuMain = New System.Windows.Forms.MenuStrip
         Me.FileToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem
         Me.SaveServerSettingsToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem
         Me.ToolStripSeparator2 = New System.Windows.Forms.ToolStripSeparator
@@ -140,7 +140,7 @@ Partial Class frmMain
         Me.chkWO29891 = New System.Windows.Forms.CheckBox
         Me.gbImageOptions.SuspendLayout()
         Me.GroupBox4.SuspendLayout()
-        Me.MenuStrip1.SuspendLayout()
+        Me.mnuMain.SuspendLayout()
         Me.tabMain.SuspendLayout()
         Me.TabPage1.SuspendLayout()
         Me.TabPage2.SuspendLayout()
@@ -482,14 +482,14 @@ Partial Class frmMain
         Me.chkImages.Text = "Convert Acclaim Images"
         Me.chkImages.UseVisualStyleBackColor = True
         '
-        'MenuStrip1
+        'mnuMain
         '
-        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileToolStripMenuItem1, Me.ConnectionsToolStripMenuItem1, Me.LogToolStripMenuItem1})
-        Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
-        Me.MenuStrip1.Name = "MenuStrip1"
-        Me.MenuStrip1.Size = New System.Drawing.Size(681, 24)
-        Me.MenuStrip1.TabIndex = 10
-        Me.MenuStrip1.Text = "MenuStrip1"
+        Me.mnuMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileToolStripMenuItem1, Me.ConnectionsToolStripMenuItem1, Me.LogToolStripMenuItem1})
+        Me.mnuMain.Location = New System.Drawing.Point(0, 0)
+        Me.mnuMain.Name = "mnuMain"
+        Me.mnuMain.Size = New System.Drawing.Size(681, 24)
+        Me.mnuMain.TabIndex = 10
+        Me.mnuMain.Text = "MenuStrip1"
         '
         'FileToolStripMenuItem1
         '
@@ -1361,10 +1361,10 @@ Partial Class frmMain
         Me.Controls.Add(Me.lblVersion)
         Me.Controls.Add(Me.btnConvert)
         Me.Controls.Add(Me.lblStatus)
-        Me.Controls.Add(Me.MenuStrip1)
+        Me.Controls.Add(Me.mnuMain)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
-        Me.MainMenuStrip = Me.MenuStrip1
+        Me.MainMenuStrip = Me.mnuMain
         Me.Name = "frmMain"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "Data and Image Conversion"
@@ -1372,8 +1372,8 @@ Partial Class frmMain
         Me.gbImageOptions.PerformLayout()
         Me.GroupBox4.ResumeLayout(False)
         Me.GroupBox4.PerformLayout()
-        Me.MenuStrip1.ResumeLayout(False)
-        Me.MenuStrip1.PerformLayout()
+        Me.mnuMain.ResumeLayout(False)
+        Me.mnuMain.PerformLayout()
         Me.tabMain.ResumeLayout(False)
         Me.TabPage1.ResumeLayout(False)
         Me.TabPage1.PerformLayout()

@@ -16,7 +16,7 @@ Public Class StartTests
         Application.DoEvents()
         Assert.True(form.Visible)
         Assert.Equal("Convert", form.btnConvert.Text)
-        Assert.Contains(form.MenuStrip1.Items.Cast(Of ToolStripItem)(), Function(i) i Is form.FileToolStripMenuItem1)
+        Assert.Contains(form.mnuMain.Items.Cast(Of ToolStripItem)(), Function(i) i Is form.FileToolStripMenuItem1)
         form.Close()
     End Sub
 
