@@ -71,8 +71,8 @@ Partial Public Class frmMain
         If GlobalMethods.HasConversionTable(destSQLConn, "ConversionLog") = False Then
 
             Dim cmdText As String = String.Empty
-            Dim cmdInsert As New SqlCommand
-            cmdInsert.Connection = destSQLConn
+            Dim cmd As New SqlCommand
+            cmd.Connection = destSQLConn
 
             ' LogId is an identity clustered key, so rows are stored in insert order. The value
             ' columns are varchar(MAX) and are not length-limited. DocNumber, ConversionSection,
@@ -87,23 +87,23 @@ Partial Public Class frmMain
                         "([LogId] ASC)" & _
                         ")"
 
-            cmdInsert.CommandText = cmdText
-            cmdInsert.ExecuteNonQuery()
+            cmd.CommandText = cmdText
+            cmd.ExecuteNonQuery()
             cmdText = "CREATE INDEX idxID ON ConversionLog (DocID, DocNumber)"
-            cmdInsert.CommandText = cmdText
-            cmdInsert.ExecuteNonQuery()
+            cmd.CommandText = cmdText
+            cmd.ExecuteNonQuery()
 
             ' The conversion_data_enabled option is set only on the run that first creates
             ' ConversionLog. Later runs against the same database do not set it again.
             GlobalMethods.SetOption("conversion_data_enabled", "yes", destSQLConn)
 
-            cmdInsert.Dispose()
+            cmd.Dispose()
         End If
 
         If GlobalMethods.HasConversionTable(destSQLConn, "ConvReviewMissingDocsDB") = False Then
             Dim cmdText As String = String.Empty
-            Dim cmdInsert As New SqlCommand
-            cmdInsert.Connection = destSQLConn
+            Dim cmd As New SqlCommand
+            cmd.Connection = destSQLConn
 
             ' The DocNumber columns here are varchar(20), narrower than DocNumber in ConversionLog
             ' (50).
@@ -111,12 +111,12 @@ Partial Public Class frmMain
                         "([ID] int IDENTITY(1,1) NOT NULL, [DocNumber] varchar(20), [ExpectedNextDocNumber] varchar(20), [NextDocNumber] varchar(20), [Book] varchar(30), " & _
                         "[Page] varchar(10), [VolCert] varchar(10), [DocID] int, [DepartmentID] int, [RecordingDate] datetime " & _
                         "CONSTRAINT [PK_ConvReviewMissingDocsDB] PRIMARY KEY CLUSTERED([ID] ASC))"
-            cmdInsert.CommandText = cmdText
-            cmdInsert.ExecuteNonQuery()
+            cmd.CommandText = cmdText
+            cmd.ExecuteNonQuery()
             cmdText = "CREATE INDEX idxID ON ConvReviewMissingDocsDB (DocID, DocNumber, RecordingDate)"
-            cmdInsert.CommandText = cmdText
-            cmdInsert.ExecuteNonQuery()
-            cmdInsert.Dispose()
+            cmd.CommandText = cmdText
+            cmd.ExecuteNonQuery()
+            cmd.Dispose()
         End If
 
         ' The form is disabled and shows the wait cursor only from here on. It is restored only at
