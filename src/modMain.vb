@@ -38,7 +38,7 @@ Partial Module modMain
     Public Const MARRIAGE_APP_DEPT_NAME As String = "Marriage App"
     Public Const MARRIAGE_LICENSE_DEPT_NAME As String = "Marriage Cert"
     Public Const PLAT_DEPT_NAME As String = "Real Estate"
-    Public Const MILITART_DISCH_DEPT_NAME As String = "Real Estate"
+    Public Const MILITARY_DISCH_DEPT_NAME As String = "Real Estate"
     Public Const MARRIAGE_DEPT_NAME As String = "Marriage"
     Public Const LAND_DEPT As String = "Real Estate"
     Public Const UCC_DEPT As String = "UCC"
