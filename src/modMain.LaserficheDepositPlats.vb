@@ -167,7 +167,7 @@ Partial Module modMain
         '
         Dim convLog As New ConversionLog With {.DocNumber = "Unknown", .ConversionSection = GlobalMethods.ConversionSections.LFDepositPlats.ToString()}
         '
-        Dim LFInstrumentName As String = sLFDepositPlathInstrumentName
+        Dim LFInstrumentName As String = sLFDepositPlatInstrumentName
         Dim LFInstrumentCode As String = sLFDocType
         Dim tocId As Integer = GetDataField(dataReader, lfTocIdField)
         '

@@ -718,7 +718,7 @@ Partial Module modMain
     'laserfiche folders
     Private sLFDeathInstrumentName As String = "DEATH CERTIFICATE"
     Private sLFDeathInstCode As String = "DC"
-    Private sLFDepositPlathInstrumentName As String = "DEPOSIT PLATS"
+    Private sLFDepositPlatInstrumentName As String = "DEPOSIT PLATS"
     Private sLFDepositPlatInstCode As String = "DP"
     Private sLFMarriageApplicationInstrumentName As String = "MARRIAGE LICENSE APPLICATION AND RELATED DOCS"
     Private sLFMarriageApplicationInstCode As String = "MLAPP DOCS"
