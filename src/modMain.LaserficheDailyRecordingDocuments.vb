@@ -389,7 +389,7 @@ Partial Module modMain
         sLFIdNum = ""
         sLFYear = ""
         sLFAlpha = ""
-        sLType = ""
+        sLFType = ""
         sLFBegDate = ""
         sLFEndDate = ""
         sLFIndexName = ""

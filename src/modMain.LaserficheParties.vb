@@ -246,7 +246,7 @@ Partial Module modMain
             ElseIf propId = intLFSecUPropId Then
                 sLFSecU = strVal
             ElseIf propId = intLFMiscTypePropId Or propId = intLFGGTypePropId Or propId = intLFOMITypePropId Then
-                sLType = strVal
+                sLFType = strVal
             ElseIf propId = intLFYearPropId Then
                 sLFYear = strVal
             ElseIf propId = intLFAlphaPropId Then

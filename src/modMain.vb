@@ -826,7 +826,7 @@ Partial Module modMain
 
     Private sLFYear As String = ""
     Private sLFAlpha As String = ""
-    Private sLType As String = ""
+    Private sLFType As String = ""
     Private sLFBegDate As String = ""
     Private sLFEndDate As String = ""
     Private sLFIndexName As String = ""
