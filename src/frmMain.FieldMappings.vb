@@ -574,7 +574,7 @@ Partial Public Class frmMain
 		deathCityField = "CityOfDeath"
 		deathPlaceField = "PlaceOfDeath"
 		deathCountyField = "CountyOfDeath"
-		deathCemetaryField = "Cemetary"
+		deathCemeteryField = "Cemetary"
 		deathPlotField = "Plot"
 		deathOccupationField = "Occupation"
 		deathAddressField = "Address"

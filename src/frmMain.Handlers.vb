@@ -143,7 +143,7 @@ Partial Public Class frmMain
         'Use at your own discretion
 
         'Enter Column TITLE of the cemetary field.
-        deathCemetaryField = ""
+        deathCemeteryField = ""
 
         'Enter Column TITLE of the plot field.
         deathPlotField = ""

@@ -90,8 +90,8 @@ Partial Module modMain
                 deathValidator.setPlaceOfDeath(GetDataField(dataReader, deathPlaceField), logsList, convLog)
             End If
 
-            If (Not String.IsNullOrEmpty(GetDataField(dataReader, deathCemetaryField))) Then
-                deathValidator.setCemetery(GetDataField(dataReader, deathCemetaryField), logsList, convLog)
+            If (Not String.IsNullOrEmpty(GetDataField(dataReader, deathCemeteryField))) Then
+                deathValidator.setCemetery(GetDataField(dataReader, deathCemeteryField), logsList, convLog)
             End If
 
             If (Not String.IsNullOrEmpty(GetDataField(dataReader, deathPlotField))) Then

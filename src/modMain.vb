@@ -575,7 +575,7 @@ Partial Module modMain
     Public deathCityField As String = ""
     Public deathPlaceField As String = ""
     Public deathCountyField As String = ""
-    Public deathCemetaryField As String = ""
+    Public deathCemeteryField As String = ""
     Public deathPlotField As String = ""
     Public deathOccupationField As String = ""
     Public deathAddressField As String = ""
