@@ -259,7 +259,7 @@ Partial Public Class frmMain
 		marriageCeremonyCountyField = "CeremonyCounty"
 		marriageCeremonyStateField = ""
 		marriageReturnedDateField = ""
-		marriageRetunedByField = ""
+		marriageReturnedByField = ""
 		marriageRetunedByTitleField = ""
 
 		marriageResidenceStreetField = ""

@@ -285,7 +285,7 @@ Partial Module modMain
     Public marriageCeremonyCountyField As String = ""
     Public marriageCeremonyStateField As String = ""
     Public marriageReturnedDateField As String = ""
-    Public marriageRetunedByField As String = ""
+    Public marriageReturnedByField As String = ""
     Public marriageRetunedByTitleField As String = ""
     Public marriageResidenceStreetField As String = ""
     Public marriageResidenceCityField As String = ""
