@@ -260,7 +260,7 @@ Partial Public Class frmMain
 		marriageCeremonyStateField = ""
 		marriageReturnedDateField = ""
 		marriageReturnedByField = ""
-		marriageRetunedByTitleField = ""
+		marriageReturnedByTitleField = ""
 
 		marriageResidenceStreetField = ""
 		marriageResidenceCityField = ""

@@ -51,7 +51,7 @@ Partial Module modMain
         marriageData.setMailToZip(GetDataField(dataReader, marriageMailToZipField), logsList, logTemplate)
         marriageData.setReturnedDate(GetDataFieldAsDate(dataReader, marriageReturnedDateField, logsList, logTemplate), logsList, logTemplate)
         marriageData.setReturnedBy(GetDataFieldAsInteger(dataReader, marriageReturnedByField, logsList, logTemplate), sqlDestConnection, logsList, logTemplate)
-        marriageData.setReturnedByTitle(GetDataField(dataReader, marriageRetunedByTitleField), logsList, logTemplate)
+        marriageData.setReturnedByTitle(GetDataField(dataReader, marriageReturnedByTitleField), logsList, logTemplate)
         marriageData.setMaritalStatus(GetDataField(dataReader, marriageStatusField), logsList, logTemplate)
         ' The five-day waiver and counseling setters take no log list, so for these two fields
         ' only the boolean read can add a log.

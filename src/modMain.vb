@@ -286,7 +286,7 @@ Partial Module modMain
     Public marriageCeremonyStateField As String = ""
     Public marriageReturnedDateField As String = ""
     Public marriageReturnedByField As String = ""
-    Public marriageRetunedByTitleField As String = ""
+    Public marriageReturnedByTitleField As String = ""
     Public marriageResidenceStreetField As String = ""
     Public marriageResidenceCityField As String = ""
     Public marriageResidenceStateField As String = ""
