@@ -289,7 +289,7 @@ Partial Public Class frmMain
 		marriagePerformedByField = "CeremonyPerformedBy"
 		marriageTypeField = "CeremonyType"
 		marriageFiveDayWaiverField = ""
-		marriageHadCouncelingField = ""
+		marriageHadCounselingField = ""
 		marriageAreApplicantsRelatedField = ""
 		marriageHowRelatedField = ""
 

@@ -56,7 +56,7 @@ Partial Module modMain
         ' The five-day waiver and counseling setters take no log list, so for these two fields
         ' only the boolean read can add a log.
         marriageData.setFiveDayWaiver(GetDataFieldAsBoolean(dataReader, marriageFiveDayWaiverField, logsList, logTemplate))
-        marriageData.setHadCounseling(GetDataFieldAsBoolean(dataReader, marriageHadCouncelingField, logsList, logTemplate))
+        marriageData.setHadCounseling(GetDataFieldAsBoolean(dataReader, marriageHadCounselingField, logsList, logTemplate))
         marriageData.setAreApplicantsRelated(GetDataFieldAsBoolean(dataReader, marriageAreApplicantsRelatedField, logsList, logTemplate), logsList, logTemplate)
         marriageData.setHowRelated(GetDataField(dataReader, marriageHowRelatedField), logsList, logTemplate)
 

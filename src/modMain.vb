@@ -308,7 +308,7 @@ Partial Module modMain
     Public marriagePerformedByField As String = ""
     Public marriageTypeField As String = "Text05"
     Public marriageFiveDayWaiverField As String = ""
-    Public marriageHadCouncelingField As String = ""
+    Public marriageHadCounselingField As String = ""
     Public marriageAreApplicantsRelatedField As String = ""
     Public marriageHowRelatedField As String = ""
     Public marriageDocRecordDateField As String = ""
