@@ -58,7 +58,7 @@ Partial Module modMain
             ' The department is looked up by name for every record; the same deptID goes to the
             ' validator and to GetDocID in the update path, where it pairs with the document
             ' number to find the existing document.
-            deptID = GetDepartmentID(sqlDestConnection, "Real Estate")
+            deptID = GetDepartmentID(sqlDestConnection, DEATH_DEPT_NAME)
             docValidator.setDepartmentID(deptID)
 
             ' convLog takes the raw source number before cleaning, so log entries show the value

@@ -584,11 +584,11 @@ Partial Module modMain
         ' Death and military records both look up the "Real Estate" department. Any other type
         ' keeps department 1.
         If sLFDocType = "DC" Then
-            docDept = GlobalMethods.GetDepartmentID(sqlDestConnection, "Real Estate")
+            docDept = GlobalMethods.GetDepartmentID(sqlDestConnection, DEATH_DEPT_NAME)
         ElseIf sLFDocType = "ML" Then
             docDept = GlobalMethods.GetDepartmentID(sqlDestConnection, MARRIAGE_LICENSE_DEPT_NAME)
         ElseIf sLFDocType = "MDS" Then
-            docDept = GlobalMethods.GetDepartmentID(sqlDestConnection, "Real Estate")
+            docDept = GlobalMethods.GetDepartmentID(sqlDestConnection, MILITARY_DISCH_DEPT_NAME)
 
         End If
 

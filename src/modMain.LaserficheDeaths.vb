@@ -31,7 +31,7 @@ Partial Module modMain
         Try
 
             iCoreLabDepartmentId = 1
-            iCoreLabDepartmentId = GlobalMethods.GetDepartmentID(sqlDestConnection, "Real Estate")
+            iCoreLabDepartmentId = GlobalMethods.GetDepartmentID(sqlDestConnection, DEATH_DEPT_NAME)
             currentDocumentConverter.setDepartmentID(iCoreLabDepartmentId)
 
             Dim sDocNumber As String = "Unknown"

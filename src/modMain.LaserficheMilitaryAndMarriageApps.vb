@@ -23,7 +23,7 @@ Partial Module modMain
         Dim tocId As Integer = GetDataField(dataReader, lfTocIdField)
         Try
             Dim departmentID As Integer = 1
-            departmentID = GetDepartmentID(sqlDestConnection, "Real Estate")
+            departmentID = GetDepartmentID(sqlDestConnection, MILITARY_DISCH_DEPT_NAME)
             docValidator.setDepartmentID(departmentID)
             docNumber = "Unknown"
             If Not String.IsNullOrEmpty(sLFReceptNum) Then

@@ -40,7 +40,7 @@ Partial Module modMain
 
             departmentId = 1
             'set Department to Real Estate Department (RE)
-            departmentId = GetDepartmentID(sqlDestConnection, "Real Estate")
+            departmentId = GetDepartmentID(sqlDestConnection, PLAT_DEPT_NAME)
             validator.setDepartmentID(departmentId)
 
             'set Reception Number
