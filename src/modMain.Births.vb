@@ -208,7 +208,7 @@ Partial Module modMain
 					' The instrument built for the new docID is stored, then an event log row is
 					' inserted for the new document.
 					DocumentInstruments.StoreDocumentInstrument(newInstrument)
-					GlobalMethods.InsertEventLogs(sqlDestConnection, docID, docConversionLog.DocNumber, 1, 0)
+					GlobalMethods.InsertEventLogs(sqlDestConnection, docID, docConversionLog.DocNumber, GlobalMethods.EventType.Insert_Record, 0)
 
 				End If
 

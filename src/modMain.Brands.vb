@@ -308,7 +308,7 @@ Partial Module modMain
 
                     ' Event logs for the new document are written last, after its conversion key
                     ' and instrument are stored.
-                    InsertEventLogs(sqlDestConnection, docID, log.DocNumber, 1, 0)
+                    InsertEventLogs(sqlDestConnection, docID, log.DocNumber, EventType.Insert_Record, 0)
 
                 End If
 

@@ -206,7 +206,7 @@ Partial Module modMain
                     DataController.DocumentInstruments.StoreDocumentInstrument(validDocInstrument)
 
                     'write doc event logs
-                    InsertEventLogs(sqlDestConnection, docIdNum, convLog.DocNumber, 1, 0)
+                    InsertEventLogs(sqlDestConnection, docIdNum, convLog.DocNumber, EventType.Insert_Record, 0)
                 End If
                 ' Logs gathered so far are stamped with docIdNum (still 0 if the insert failed),
                 ' saved, and cleared; the rest, and in update mode all of them, are stored by the

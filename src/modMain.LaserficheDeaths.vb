@@ -122,7 +122,7 @@ Partial Module modMain
                     Dim di As DocumentInstrument = currentDocumentConverter.ValidateDocInstrument(docID)
                     DataController.DocumentInstruments.StoreDocumentInstrument(di)
 
-                    GlobalMethods.InsertEventLogs(sqlDestConnection, docID, logEntry.DocNumber, 1, 0)
+                    GlobalMethods.InsertEventLogs(sqlDestConnection, docID, logEntry.DocNumber, GlobalMethods.EventType.Insert_Record, 0)
 
                     If shouldProcessLegal Then
                         logsList.Add(ConversionLogWriter.CreateLogEntry(logEntry, "Unexpected Doc Type Processing " & sLFDeathInstrumentName, Nothing, sLFDeathInstCode, sDocType, GlobalMethods.EventType.Unexpected_DocType))

@@ -293,7 +293,7 @@ Partial Module modMain
                     '
                     DocumentInstruments.StoreDocumentInstrument(docInstr)
                     '
-                    InsertEventLogs(sqlDestConnection, newDocId, convLog.DocNumber, 1, 0)
+                    InsertEventLogs(sqlDestConnection, newDocId, convLog.DocNumber, EventType.Insert_Record, 0)
                     '
                     'Insert Grantors/Grantees
                     ProcessLaserficheGrantorsGrantees(newDocId, dataReader, sqlDestConnection, cmdDest, status, logsList)

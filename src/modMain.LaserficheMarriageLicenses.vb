@@ -233,7 +233,7 @@ Partial Module modMain
                     DocumentInstruments.StoreDocumentInstrument(documentInstrument)
 
                     'Create the Event Log Entry
-                    InsertEventLogs(sqlDestConnection, intDocId, docLogEntry.DocNumber, 1, 0)
+                    InsertEventLogs(sqlDestConnection, intDocId, docLogEntry.DocNumber, EventType.Insert_Record, 0)
 
                     'process the grantors and grantees
                     ProcessLaserficheGrantorsGrantees(intDocId, dataReader, sqlDestConnection, cmdDest, status, logsList)

@@ -122,7 +122,7 @@ Partial Module modMain
                     Dim documentInstrument As Domain.DocumentInstrument = docValidator.ValidateDocInstrument(documentId)
                     ConversionStorage.DataController.DocumentInstruments.StoreDocumentInstrument(documentInstrument)
 
-                    InsertEventLogs(sqlDestConnection, documentId, docConversionLog.DocNumber, 1, 0)
+                    InsertEventLogs(sqlDestConnection, documentId, docConversionLog.DocNumber, EventType.Insert_Record, 0)
 
                     Call ProcessLaserficheGrantorsGrantees(documentId, dataReader, sqlDestConnection, cmdDest, status, logsList)
 

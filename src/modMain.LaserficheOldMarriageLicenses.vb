@@ -244,7 +244,7 @@ Partial Module modMain
                         currentDocumentID = GlobalMethods.GetNewRecordID(sqlDestConnection, "Documents")
                         Dim docInstrument As Domain.DocumentInstrument = newDocumentsValidator.ValidateDocInstrument(currentDocumentID)
                         DataController.DocumentInstruments.StoreDocumentInstrument(docInstrument)
-                        GlobalMethods.InsertEventLogs(sqlDestConnection, currentDocumentID, objConversionLog.DocNumber, 1, 0) 'log to eventlogs
+                        GlobalMethods.InsertEventLogs(sqlDestConnection, currentDocumentID, objConversionLog.DocNumber, GlobalMethods.EventType.Insert_Record, 0) 'log to eventlogs
                         ' Stamps logs gathered up to now with the new id before parties and images
                         ' add more. Their logs are flushed at 258.
                         If logsList.Any() Then

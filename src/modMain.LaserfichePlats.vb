@@ -124,7 +124,7 @@ Partial Module modMain
                     documentId = GetNewRecordID(sqlDestConnection, "Documents")
                     Dim insertDocumentInstrument = validator.ValidateDocInstrument(documentId)
                     DocumentInstruments.StoreDocumentInstrument(insertDocumentInstrument)
-                    InsertEventLogs(sqlDestConnection, documentId, logEntry.DocNumber, 1, 0)
+                    InsertEventLogs(sqlDestConnection, documentId, logEntry.DocNumber, EventType.Insert_Record, 0)
                     ProcessLaserficheGrantorsGrantees(documentId, dataReader, sqlDestConnection, cmdDest, conversionStatus, logsList)
                     ProcessLaserficheLegal(documentId, dataReader, sqlDestConnection, cmdDest, conversionStatus, logsList)
                     ProcessLaserficheImages(documentId, dataReader, conSrc, sqlDestConnection, cmdDest, conversionStatus, logsList)
