@@ -109,10 +109,10 @@ Partial Module modMain
             docValidator.setDepartmentID(departmentID)
 
             'get doc number
-            brandID = CStr(GetDataField(dataReader, brandsIdField))
+            brandID = GetDataField(dataReader, brandsIdField)
             ' The raw doc number is put into log ahead of cleaning. The cleaned value is the one
             ' used by the validator, the status text and the update lookup.
-            docNumber = CStr(GetDataField(dataReader, brandsDocNumField))
+            docNumber = GetDataField(dataReader, brandsDocNumField)
             log.DocNumber = docNumber
             docNumber = Cleaner.cleanText(docNumber, logsList, log)
             docValidator.setDocNumber(docNumber)
@@ -126,9 +126,9 @@ Partial Module modMain
 
             'get book number
             bIsDuplicated = False
-            book = CStr(GetDataField(dataReader, brandsBookField))
-            page = CStr(GetDataField(dataReader, brandsPageField))
-            volcert = CStr(GetDataField(dataReader, brandsVolCertField))
+            book = GetDataField(dataReader, brandsBookField)
+            page = GetDataField(dataReader, brandsPageField)
+            volcert = GetDataField(dataReader, brandsVolCertField)
 
             If bIsDuplicated = True Then
 
@@ -334,7 +334,7 @@ Partial Module modMain
                 ' only if it is not empty. The brand name column is saved under
                 ' brandsNameCustomFieldName.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsNameCustomFieldName)
-                sNameCustomFieldValue = CStr(GetDataField(dataReader, brandsBrandNameField))
+                sNameCustomFieldValue = GetDataField(dataReader, brandsBrandNameField)
                 If String.IsNullOrEmpty(sNameCustomFieldValue) = False Then
                     'Construct the custom field
                     Dim numberCustomField As New CustomFieldValue()
@@ -350,7 +350,7 @@ Partial Module modMain
                 ' The letter column is stored under brandsLetterCustomFieldName, with the same
                 ' DBNull and empty checks as the other blocks.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsLetterCustomFieldName)
-                sLetterCustomFieldValue = CStr(GetDataField(dataReader, brandsLetterFieldName))
+                sLetterCustomFieldValue = GetDataField(dataReader, brandsLetterFieldName)
                 If String.IsNullOrEmpty(sLetterCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -367,7 +367,7 @@ Partial Module modMain
                 ' The numbers column is stored under brandsNumberCustomFieldName. A field ID is
                 ' looked up only when the column is not DBNull, so null columns cost no lookup.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsNumberCustomFieldName)
-                sNumberCustomFieldValue = CStr(GetDataField(dataReader, brandsNumbersFieldName))
+                sNumberCustomFieldValue = GetDataField(dataReader, brandsNumbersFieldName)
                 If String.IsNullOrEmpty(sNumberCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -383,7 +383,7 @@ Partial Module modMain
                 ' The character column is stored under brandsCharacterCustomFieldName, using the
                 ' same group ID as every other block.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsCharacterCustomFieldName)
-                sCharacterCustomFieldValue = CStr(GetDataField(dataReader, brandsCharacterFieldName))
+                sCharacterCustomFieldValue = GetDataField(dataReader, brandsCharacterFieldName)
                 If String.IsNullOrEmpty(sCharacterCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -401,7 +401,7 @@ Partial Module modMain
                 ' The ranch column becomes its own custom field value, stored under
                 ' brandsRanchCustomFieldName.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsRanchCustomFieldName)
-                sRanchCustomFieldValue = CStr(GetDataField(dataReader, brandsRanchFieldName))
+                sRanchCustomFieldValue = GetDataField(dataReader, brandsRanchFieldName)
                 If String.IsNullOrEmpty(sRanchCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -417,7 +417,7 @@ Partial Module modMain
                 ' The transferred-to and transferred-from columns are stored as separate custom
                 ' fields, so either one can be saved without the other.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsTransferredToCustomFieldName)
-                sTransferredToCustomFieldValue = CStr(GetDataField(dataReader, brandsTransferredToFieldName))
+                sTransferredToCustomFieldValue = GetDataField(dataReader, brandsTransferredToFieldName)
                 If String.IsNullOrEmpty(sTransferredToCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -434,7 +434,7 @@ Partial Module modMain
                 ' The transferred-from value is written against the same docID as every other
                 ' field of this record.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsTransferredFromCustomFieldName)
-                sTransferredFromCustomFieldValue = CStr(GetDataField(dataReader, brandsTransferredFromFieldName))
+                sTransferredFromCustomFieldValue = GetDataField(dataReader, brandsTransferredFromFieldName)
                 If String.IsNullOrEmpty(sTransferredFromCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -450,7 +450,7 @@ Partial Module modMain
                 ' The file date column feeds two places: the recording date set on the validator
                 ' earlier, and this custom field.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsFileDateCustomFieldName)
-                sFileDateCustomFieldValue = CStr(GetDataField(dataReader, brandsFileDateField))
+                sFileDateCustomFieldValue = GetDataField(dataReader, brandsFileDateField)
                 ' Empty text, or text that is not a date, stores nothing here; the recording date
                 ' read from this column above has already logged text that is not a date.
                 If String.IsNullOrEmpty(sFileDateCustomFieldValue) = False AndAlso IsDate(sFileDateCustomFieldValue) Then
@@ -470,7 +470,7 @@ Partial Module modMain
             'UDF TransferDate Custom Field
             If IsDBNull(dataReader.Item(brandsTransferDateField)) = False Then
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsTransferDateCustomField)
-                sTransferDateCustomFieldValue = CStr(GetDataField(dataReader, brandsTransferDateField))
+                sTransferDateCustomFieldValue = GetDataField(dataReader, brandsTransferDateField)
                 ' The transfer date column goes through the same text-to-Date-to-text conversion
                 ' as the file date. Empty text stores nothing; text that is not a date is logged by
                 ' ParseDate and stores nothing.
@@ -490,7 +490,7 @@ Partial Module modMain
                 ' The animal type column is stored as text under brandsAnimalTypeCustomField,
                 ' without any date or number conversion.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsAnimalTypeCustomField)
-                sAnimalTypeCustomFieldValue = CStr(GetDataField(dataReader, brandsAnimalTypeField))
+                sAnimalTypeCustomFieldValue = GetDataField(dataReader, brandsAnimalTypeField)
                 If String.IsNullOrEmpty(sAnimalTypeCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -506,7 +506,7 @@ Partial Module modMain
                 ' The animal sex column follows the same null and empty checks and is stored under
                 ' brandsAnimalSexCustomField.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsAnimalSexCustomField)
-                sAnimalSexCustomFieldValue = CStr(GetDataField(dataReader, brandsAnimalSexField))
+                sAnimalSexCustomFieldValue = GetDataField(dataReader, brandsAnimalSexField)
                 If String.IsNullOrEmpty(sAnimalSexCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -521,7 +521,7 @@ Partial Module modMain
             If IsDBNull(dataReader.Item(brandsEarMarkField)) = False Then
                 ' The ear mark column is stored under brandsEarMarkCustomField.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsEarMarkCustomField)
-                sEarMarkCustomFieldValue = CStr(GetDataField(dataReader, brandsEarMarkField))
+                sEarMarkCustomFieldValue = GetDataField(dataReader, brandsEarMarkField)
                 If String.IsNullOrEmpty(sEarMarkCustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -537,7 +537,7 @@ Partial Module modMain
                 ' The two side columns are stored as separate custom fields, Side1 here and Side2
                 ' in the next block.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsSide1CustomField)
-                sSide1CustomFieldValue = CStr(GetDataField(dataReader, brandsSide1Field))
+                sSide1CustomFieldValue = GetDataField(dataReader, brandsSide1Field)
                 If String.IsNullOrEmpty(sSide1CustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -551,7 +551,7 @@ Partial Module modMain
             'UDF Side2 Custom Field
             If IsDBNull(dataReader.Item(brandsSide2Field)) = False Then
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsSide2CustomField)
-                sSide2CustomFieldValue = CStr(GetDataField(dataReader, brandsSide2Field))
+                sSide2CustomFieldValue = GetDataField(dataReader, brandsSide2Field)
                 If String.IsNullOrEmpty(sSide2CustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -567,7 +567,7 @@ Partial Module modMain
                 ' The two location columns are likewise stored as separate custom fields, each
                 ' under its own custom field name.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsLocation1CustomFieldName)
-                sLocation1CustomFieldValue = CStr(GetDataField(dataReader, brandsLocation1FieldName))
+                sLocation1CustomFieldValue = GetDataField(dataReader, brandsLocation1FieldName)
                 If String.IsNullOrEmpty(sLocation1CustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()
@@ -583,7 +583,7 @@ Partial Module modMain
                 ' Location2 is the last custom field written for the record. No value here depends
                 ' on the ones stored before it.
                 customFieldID = GetCustomFieldID(sqlDestConnection, customFieldGroupID, brandsLocation2CustomFieldName)
-                sLocation2CustomFieldValue = CStr(GetDataField(dataReader, brandsLocation2FieldName))
+                sLocation2CustomFieldValue = GetDataField(dataReader, brandsLocation2FieldName)
                 If String.IsNullOrEmpty(sLocation2CustomFieldValue) = False Then
                     'Construct the custom field value
                     Dim numberCustomField As New CustomFieldValue()

@@ -63,7 +63,7 @@ Partial Module modMain
 
             ' convLog takes the raw source number before cleaning, so log entries show the value
             ' as it appears in the source, while the validator receives the cleaned one.
-            newDocRecNumber = CStr(GetDataField(dataReader, deathDocNumField))
+            newDocRecNumber = GetDataField(dataReader, deathDocNumField)
             msAccessDoc = newDocRecNumber
             convLog.DocNumber = newDocRecNumber
             newDocRecNumber = Cleaner.cleanText(newDocRecNumber, logsList, convLog)

@@ -201,7 +201,7 @@ Partial Module modMain
             ' Only rows without children are converted. Rows that are parents of other rows are
             ' collected and listed in the log instead.
             If intCount = 0 Then
-                intLFVolume = CStr(GlobalMethods.GetDataField(rdrSrc, lfTocVolId))
+                intLFVolume = GlobalMethods.GetDataField(rdrSrc, lfTocVolId)
                 volName = ""
                 Try
                     ' A volume id missing from the dictionary throws. The exception is swallowed
