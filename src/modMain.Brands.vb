@@ -146,8 +146,8 @@ Partial Module modMain
 
             ' The document date and the validation date are handed to the validator as Date?
             ' values, each read through the typed date helper.
-            docValidator.setDocumentDate(CType(GetDataFieldAsDate(dataReader, brandsDocumentDateField, logsList, log), Date?), logsList, log)
-            docValidator.setValidatedDate(CType(GetDataFieldAsDate(dataReader, brandsValidationDateField, logsList, log), Date?), logsList, log)
+            docValidator.setDocumentDate(GetDataFieldAsDate(dataReader, brandsDocumentDateField, logsList, log), logsList, log)
+            docValidator.setValidatedDate(GetDataFieldAsDate(dataReader, brandsValidationDateField, logsList, log), logsList, log)
 
 
             ' The owner name from the source row becomes the validator's received-from value.
@@ -155,7 +155,7 @@ Partial Module modMain
 
             ' The return date, return-to name and address parts are copied across with one setter
             ' per source column.
-            docValidator.setDateReturned(CType(GetDataFieldAsDate(dataReader, brandsReturnDateField, logsList, log), Date?), logsList, log)
+            docValidator.setDateReturned(GetDataFieldAsDate(dataReader, brandsReturnDateField, logsList, log), logsList, log)
             docValidator.setReturnTo(GetDataField(dataReader, brandsReturnToField), logsList, log)
             docValidator.setReturnAdd1(GetDataField(dataReader, brandsReturnAdd1Field), logsList, log)
             docValidator.setReturnAdd2(GetDataField(dataReader, brandsReturnAdd2Field), logsList, log)
