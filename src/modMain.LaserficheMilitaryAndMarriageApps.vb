@@ -78,22 +78,22 @@ Partial Module modMain
                 docValidator.setInstrumentCode(sqlDestConnection, sourceDocCode, logsList, docConversionLog)
 
 
-                Dim bookType As String = sLFBook
-                Dim bookNumber As String = sLFPage
+                Dim book As String = sLFBook
+                Dim page As String = sLFPage
 
                 ' Book and page are set only if at least one of them has a value.
-                If Not String.IsNullOrEmpty(bookType) Or Not String.IsNullOrEmpty(bookNumber) Then
+                If Not String.IsNullOrEmpty(book) Or Not String.IsNullOrEmpty(page) Then
 
                     ' A leading zero in either value stops the document. With both, the
                     ' message reads "Book,Page have(has) leading zeroes...".
-                    If bookType.StartsWith("0") Or bookNumber.StartsWith("0") Then
+                    If book.StartsWith("0") Or page.StartsWith("0") Then
                         Dim sb As String = ""
                         Dim delim As String = ""
-                        If bookType.StartsWith("0") Then
+                        If book.StartsWith("0") Then
                             sb = "Book"
                             delim = ","
                         End If
-                        If bookNumber.StartsWith("0") Then
+                        If page.StartsWith("0") Then
                             sb &= delim & "Page"
                         End If
 
@@ -102,8 +102,8 @@ Partial Module modMain
                         Throw New DataFormatException(sb)
                     End If
 
-                    docValidator.setBook(bookType, logsList, docConversionLog)
-                    docValidator.setPage(bookNumber, logsList, docConversionLog)
+                    docValidator.setBook(book, logsList, docConversionLog)
+                    docValidator.setPage(page, logsList, docConversionLog)
                 End If
 
 
