@@ -32,14 +32,14 @@ Partial Module modMain
         objConversionLog.DocNumber = sLFReceptNum
         objConversionLog.ConversionSection = GlobalMethods.ConversionSections.LFOldMarriageLics.ToString
         'we will add this object only if modification is made to the doc inside of this procudure
-        Dim msgAccountNumber As String
-        msgAccountNumber = sLFMarriageLicenseInstrumentName
+        Dim instrumentName As String
+        instrumentName = sLFMarriageLicenseInstrumentName
         Dim docTypeVal As String
         docTypeVal = sLFDocType
-        Dim currentDeptID As Integer
+        Dim tocId As Integer
 
         ' Holds the source TOC id, not a department; it appears only in log text.
-        currentDeptID = GlobalMethods.GetDataField(dataReader, lfTocIdField)
+        tocId = GlobalMethods.GetDataField(dataReader, lfTocIdField)
         Try
 
             ' Drops one trailing comma so Split gives no empty last entry. An empty last entry
@@ -61,25 +61,25 @@ Partial Module modMain
             Dim receptNumSplit As String() = sLFReceptNum.Split(","c)
             Dim receptNum As String = "Unknown"
 
-            Dim str As String = ""
-            ' str is the first non-empty reception number from the scan. Loop 139 uses it for any
+            Dim firstReceptNum As String = ""
+            ' firstReceptNum is the first non-empty reception number from the scan. Loop 139 uses it for any
             ' slot that is still empty.
             If sLFReceptNum.Contains(",") Then
                 receptNum = sLFReceptNum
                 objConversionLog.DocNumber = receptNum
                 Dim j As Integer = 0
-                Do While String.IsNullOrEmpty(str) And j < receptNumSplit.Length
-                    str = receptNumSplit(j)
+                Do While String.IsNullOrEmpty(firstReceptNum) And j < receptNumSplit.Length
+                    firstReceptNum = receptNumSplit(j)
                     j += 1
                 Loop
             Else
                 receptNum = sLFReceptNum
                 objConversionLog.DocNumber = receptNum
                 receptNumSplit.SetValue(receptNum, 0)
-                str = receptNum
+                firstReceptNum = receptNum
             End If
-            If String.IsNullOrEmpty(str) Then
-                str = "Unknown"
+            If String.IsNullOrEmpty(firstReceptNum) Then
+                firstReceptNum = "Unknown"
             End If
 
             ' Pads the shorter name list with Nothing so every index has both roles. An empty name
@@ -130,13 +130,13 @@ Partial Module modMain
             For i As Integer = 0 To grantorsSplit.Length - 1
                 Dim newDocumentsValidator As New DocumentsValidator
 
-                receptNum = str
+                receptNum = firstReceptNum
                 If Not String.IsNullOrEmpty(receptNumSplit(i)) Then
                     receptNum = receptNumSplit(i).Trim
                 End If
                 ' Logs the old and new value before replacing spaces with underscores.
                 If receptNum.Contains(" ") Then
-                    ConversionLogWriter.logErrorMessages("ReceptNo", GlobalMethods.EventType.Doc_Numbers_With_Spaces.ToString.Replace("_", " "), "Space in Reception Number: " & receptNum, "Reception Numbers can not contain spaces: " & currentDeptID, receptNum, receptNum.Replace(" ", "_"), logsList, objConversionLog)
+                    ConversionLogWriter.logErrorMessages("ReceptNo", GlobalMethods.EventType.Doc_Numbers_With_Spaces.ToString.Replace("_", " "), "Space in Reception Number: " & receptNum, "Reception Numbers can not contain spaces: " & tocId, receptNum, receptNum.Replace(" ", "_"), logsList, objConversionLog)
                     receptNum = receptNum.Replace(" ", "_")
                 End If
                 receptNum = Cleaner.cleanText(receptNum, logsList, objConversionLog)
@@ -149,7 +149,7 @@ Partial Module modMain
                 ' flushed at the end of the iteration with the existing document's id.
                 currentDocumentID = GlobalMethods.GetDocID(sqlDestConnection, receptNum, deptID)
                 If currentDocumentID > 0 Then
-                    ConversionLogWriter.logErrorMessages("ReceptNo", GlobalMethods.EventType.Duplicate_Doc_Numbers.ToString.Replace("_", " "), "Duplicate Reception Number: " & receptNum, "Reception Numbers must be unique within a department TocID: " & currentDeptID & " not converted", receptNum, "", logsList, objConversionLog)
+                    ConversionLogWriter.logErrorMessages("ReceptNo", GlobalMethods.EventType.Duplicate_Doc_Numbers.ToString.Replace("_", " "), "Duplicate Reception Number: " & receptNum, "Reception Numbers must be unique within a department TocID: " & tocId & " not converted", receptNum, "", logsList, objConversionLog)
                 Else
                     Dim grantorName As String = ""
                     Dim granteeName As String = ""
@@ -277,7 +277,7 @@ Partial Module modMain
             ' then stored under the current slot's document and cleared.
             GlobalMethods.WriteConversionLog(0, _
                                              objConversionLog.DocNumber, _
-                                             msgAccountNumber, _
+                                             instrumentName, _
                                              docTypeVal, _
                                              ex.Message, _
                                              If(ex.InnerException Is Nothing, _
