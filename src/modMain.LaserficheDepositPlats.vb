@@ -23,7 +23,7 @@ Partial Module modMain
     Public Sub ConvertLaserficheDepositPlats(ByVal conSrc As Object, ByVal sqlDestConnection As SqlClient.SqlConnection)
         Dim dTable As New DataTable
         Dim sqlCmd As New SqlClient.SqlCommand
-        Dim nextAvailDocID As Integer
+        Dim childCount As Integer
         Dim docCount As Integer
         '
         Dim logsList As New List(Of ConversionLog)
@@ -39,7 +39,7 @@ Partial Module modMain
         Dim status As Status
 
         Dim rowCount As Integer = 0
-        Dim nTemp As Integer = 0
+        Dim tocId As Integer = 0
         Dim iBadFolders As Integer = 0
         '
         readerCmd.Connection = conSrc
@@ -70,17 +70,17 @@ Partial Module modMain
             ' so the level loop ends after the current pass.
             status.incrementCount()
             'Get the ID of the case folder
-            nTemp = GetDataField(myReader, lfTocIdField)
+            tocId = GetDataField(myReader, lfTocIdField)
             '
             'see if this folder has sub-folders and set aside to process later
-            sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & nTemp
+            sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & tocId
             cmd.CommandText = sSql
-            ' nextAvailDocID holds the folder's child count here, not a document id.
-            nextAvailDocID = Val(cmd.ExecuteScalar() & "")
-            If nextAvailDocID = 0 Then
+            ' childCount holds the folder's child count here, not a document id.
+            childCount = Val(cmd.ExecuteScalar() & "")
+            If childCount = 0 Then
                 'doesn't have the child, so it can be processed now
                 'Process all the prop val records in this folder
-                ProcessLaserfichePropValRecords(nTemp, conSrc, sqlDestConnection, logsList)
+                ProcessLaserfichePropValRecords(tocId, conSrc, sqlDestConnection, logsList)
                 'Account for lack of Reception Number
                 If String.IsNullOrEmpty(sLFReceptNum) Then
                     iBadFolders = iBadFolders + 1
@@ -94,7 +94,7 @@ Partial Module modMain
                 ProcessLaserficheDepositPlatDocuments(myReader, conSrc, sqlDestConnection, sqlCmd, status, logsList)
             Else
                 'it does have the child, so store the ID for later processing
-                parentTocIdList.Add(nTemp)
+                parentTocIdList.Add(tocId)
             End If
         End While
         ' The reader must be closed before readerCmd runs again for the next level.
@@ -126,20 +126,20 @@ Partial Module modMain
                 While myReader.Read() And Not frmMain.CheckBoxCancel.Checked
                     status.incrementCount()
                     'Get the ID of the case folder
-                    nTemp = GetDataField(myReader, lfTocIdField)
+                    tocId = GetDataField(myReader, lfTocIdField)
                     'see if this folder has sub-folders and set aside to process later
-                    sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & nTemp
+                    sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & tocId
                     cmd.CommandText = sSql
-                    nextAvailDocID = Val(cmd.ExecuteScalar() & "")
-                    If nextAvailDocID = 0 Then
+                    childCount = Val(cmd.ExecuteScalar() & "")
+                    If childCount = 0 Then
                         'doesn't have the child, so it can be processed now
                         'Process all the prop val records in this folder
-                        ProcessLaserfichePropValRecords(nTemp, conSrc, sqlDestConnection, logsList)
+                        ProcessLaserfichePropValRecords(tocId, conSrc, sqlDestConnection, logsList)
                         'Find all of the deposit plat
                         ProcessLaserficheDepositPlatDocuments(myReader, conSrc, sqlDestConnection, sqlCmd, status, logsList)
                     Else
                         'it does have the child, so store the ID for later processing
-                        parentTocIdList.Add(nTemp)
+                        parentTocIdList.Add(tocId)
                     End If
                 End While
                 myReader.Close()
@@ -337,7 +337,7 @@ Partial Module modMain
     Public Sub ConvertLaserfichePlats(ByVal conSrc As Object, ByVal sqlDestConnection As SqlClient.SqlConnection)
         Dim dTable As New DataTable
         Dim sqlCmd As New SqlClient.SqlCommand
-        Dim nextAvailDocID As Integer
+        Dim childCount As Integer
         Dim docCount As Integer
         '
         Dim logsList As New List(Of ConversionLog)
@@ -353,7 +353,7 @@ Partial Module modMain
         Dim status As Status
 
         Dim rowCount As Integer = 0
-        Dim nTemp As Integer = 0
+        Dim tocId As Integer = 0
         '
         readerCmd.Connection = conSrc
         cmd.Connection = conSrc
@@ -378,23 +378,23 @@ Partial Module modMain
         While myReader.Read() And Not frmMain.CheckBoxCancel.Checked
             status.incrementCount()
             'Get the ID of the case folder
-            nTemp = GetDataField(myReader, lfTocIdField)
+            tocId = GetDataField(myReader, lfTocIdField)
             '
             'see if this folder has sub-folders and set aside to process later
-            sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & nTemp
+            sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & tocId
             cmd.CommandText = sSql
-            nextAvailDocID = Val(cmd.ExecuteScalar() & "")
+            childCount = Val(cmd.ExecuteScalar() & "")
             ' A folder with no sub-folders is converted now, and its properties are read before
             ' the document.
-            If nextAvailDocID = 0 Then
+            If childCount = 0 Then
                 'doesn't have the child, so it can be processed now
                 'Process all the prop val records in this folder
-                ProcessLaserfichePropValRecords(nTemp, conSrc, sqlDestConnection, logsList)
+                ProcessLaserfichePropValRecords(tocId, conSrc, sqlDestConnection, logsList)
                 'Find all of the plats
                 ProcessLaserfichePlatDocuments(myReader, conSrc, sqlDestConnection, sqlCmd, status, logsList)
             Else
                 'it does have the child, so store the ID for later processing
-                parentTocIdList.Add(nTemp)
+                parentTocIdList.Add(tocId)
             End If
         End While
         myReader.Close()
@@ -423,20 +423,20 @@ Partial Module modMain
                 While myReader.Read() And Not frmMain.CheckBoxCancel.Checked
                     status.incrementCount()
                     'Get the ID of the case folder
-                    nTemp = GetDataField(myReader, lfTocIdField)
+                    tocId = GetDataField(myReader, lfTocIdField)
                     'see if this folder has sub-folders and set aside to process later
-                    sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & nTemp
+                    sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & tocId
                     cmd.CommandText = sSql
-                    nextAvailDocID = Val(cmd.ExecuteScalar() & "")
-                    If nextAvailDocID = 0 Then
+                    childCount = Val(cmd.ExecuteScalar() & "")
+                    If childCount = 0 Then
                         'doesn't have the child, so it can be processed now
                         'Process all the prop val records in this folder
-                        ProcessLaserfichePropValRecords(nTemp, conSrc, sqlDestConnection, logsList)
+                        ProcessLaserfichePropValRecords(tocId, conSrc, sqlDestConnection, logsList)
                         'Find all of the plats
                         ProcessLaserfichePlatDocuments(myReader, conSrc, sqlDestConnection, sqlCmd, status, logsList)
                     Else
                         'it does have the child, so store the ID for later processing
-                        parentTocIdList.Add(nTemp)
+                        parentTocIdList.Add(tocId)
                     End If
                 End While
                 myReader.Close()
