@@ -29,9 +29,9 @@ Partial Module modMain
         ' When all six legal fields are empty, nothing is stored and nothing is logged.
         If (Not (String.IsNullOrEmpty(sLFQuarterSec) And String.IsNullOrEmpty(sLFSection) And String.IsNullOrEmpty(sLFTownship) And String.IsNullOrEmpty(sLFRange) And String.IsNullOrEmpty(sLFSubDivisionOther) And String.IsNullOrEmpty(sLFSecU))) Then
 
-            Dim lot1 As String = "", unit1 As String = "", block1 As String = "", trace1 As String = "", subdiv As String = ""
-            Dim lot As String = "", unit As String = "", block As String = "", trace As String = "", subdiv1 As String = ""
-            Dim QtrSec As String = "", token As String = "", jsonToken As String = ""
+            Dim lot1 As String = "", unit1 As String = "", block1 As String = "", tract1 As String = "", subdiv As String = ""
+            Dim lot As String = "", unit As String = "", block As String = "", tract As String = "", subdiv1 As String = ""
+            Dim QtrSec As String = "", token As String = "", tokenValue As String = ""
             Dim QtrSection() As String = Nothing, sections() As String = Nothing, townships() As String = Nothing, ranges() As String = Nothing
             Dim legalQuery As String = "", rangeLot As String = ""
             Dim tokens() As String
@@ -49,12 +49,12 @@ Partial Module modMain
                 lot1 = ""
                 unit1 = ""
                 block1 = ""
-                trace1 = ""
+                tract1 = ""
                 subdiv = ""
                 legalQuery = ""
                 If Not String.IsNullOrEmpty(sLFSubDivisionOther) Then
                     token = "SubDivisionOther"
-                    jsonToken = sLFSubDivisionOther
+                    tokenValue = sLFSubDivisionOther
                     subdiv = sLFSubDivisionOther
                     tokens = Nothing
                     ' Each semicolon token is sorted by its leading word, and only the first word
@@ -85,15 +85,15 @@ Partial Module modMain
                                         block1 = block1.Substring(0, block1.IndexOf(" "))
                                     End If
                                 ElseIf legalToken.ToLower.StartsWith("tract") Then
-                                    trace1 = legalToken.Substring(legalToken.IndexOf(" ")).Trim
-                                    If trace1.Contains(" ") Then
-                                        trace1 = trace1.Substring(0, trace1.IndexOf(" "))
+                                    tract1 = legalToken.Substring(legalToken.IndexOf(" ")).Trim
+                                    If tract1.Contains(" ") Then
+                                        tract1 = tract1.Substring(0, tract1.IndexOf(" "))
                                     End If
                                 End If
                             End If
                         Next
                     Else
-                        ParseLegal(sLFSubDivisionOther, lot1, block1, trace1, unit1, logsList, logEntry)
+                        ParseLegal(sLFSubDivisionOther, lot1, block1, tract1, unit1, logsList, logEntry)
                     End If
                 End If
 
@@ -166,14 +166,14 @@ Partial Module modMain
                     lot = lot1
                     unit = unit1
                     block = block1
-                    trace = trace1
+                    tract = tract1
                     subdiv1 = subdiv
                     legalQuery = ""
                     rangeLot = ""
                     QtrSec = QtrSection(index)
                     If Not String.IsNullOrEmpty(QtrSec) Then
                         token = "QtrSec"
-                        jsonToken = QtrSec
+                        tokenValue = QtrSec
                         ' VOID is moved to the notes and the legal description is left empty.
                         If QtrSec.ToUpper = "VOID" Then
                             legalQuery = QtrSec
@@ -215,7 +215,7 @@ Partial Module modMain
                     validator.setTwp(township, logsList, logEntry)
                     If Not String.IsNullOrEmpty(range) Then
                         token = "Range"
-                        jsonToken = range
+                        tokenValue = range
 
                         newRange = range
 
@@ -238,7 +238,7 @@ Partial Module modMain
                             validator.setRange(newRange, logsList, logEntry)
                         End If
                     End If
-                    validator.setCustom1(trace, logsList, logEntry)
+                    validator.setCustom1(tract, logsList, logEntry)
                     validator.setCustom2(unit, logsList, logEntry)
                     validator.setLegal(QtrSec, logsList, logEntry)
                     validator.setLot(lot, logsList, logEntry)
@@ -277,9 +277,9 @@ Partial Module modMain
                 Next
 
             Catch ex As Exception
-                ' token and jsonToken hold the field being parsed when the exception was raised.
+                ' token and tokenValue hold the field being parsed when the exception was raised.
                 ConversionLogWriter.LogException(iDocID, sLFReceptNum, ConversionSections.LFLegals, _
-                             "Exception occurred writing Laserfiche legal record while processing " & token & " Value: " & jsonToken, ex, EventType.Exception)
+                             "Exception occurred writing Laserfiche legal record while processing " & token & " Value: " & tokenValue, ex, EventType.Exception)
             End Try
 
         End If
