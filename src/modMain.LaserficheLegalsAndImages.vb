@@ -297,8 +297,8 @@ Partial Module modMain
         Dim imageList As List(Of Image)
         Dim index As Integer
         Dim logEntry As ConversionLog
-        Dim image1 As OleDbDataReader
-        Dim sqlCon, volume As String
+        Dim pageReader As OleDbDataReader
+        Dim sSql, volume As String
         Dim validator As ImagesValidator
         Dim storeId As Integer
         Dim fileNumber As String
@@ -328,34 +328,34 @@ Partial Module modMain
 
         daSrc = New OleDbDataAdapter
         cmdDest.Connection = sqlDestConnection
-        sqlCon = "SELECT * FROM DOC WHERE tocId = " & iTocId & " ORDER by pagenum"
-        cmdSrc.CommandText = sqlCon
+        sSql = "SELECT * FROM DOC WHERE tocId = " & iTocId & " ORDER by pagenum"
+        cmdSrc.CommandText = sSql
         imageList = New List(Of Image)()
         index = 0
 
-        image1 = cmdSrc.executeReader()
+        pageReader = cmdSrc.executeReader()
 
         ' Cancel is checked before each page, and pages already handled stay handled.
-        While image1.Read And Not frmMain.CheckBoxCancel.Checked
+        While pageReader.Read And Not frmMain.CheckBoxCancel.Checked
 
             validator = New ImagesValidator
 
             Try
-                sqlCon = "SELECT max(pagenumber) FROM Images WHERE DocID = " & iDocID
-                cmdDest.CommandText = sqlCon
+                sSql = "SELECT max(pagenumber) FROM Images WHERE DocID = " & iDocID
+                cmdDest.CommandText = sSql
                 ' The page number is one more than the highest page already stored for the
                 ' document. With no stored pages, Val("") is 0 and the first page is 1.
                 index = Val(cmdDest.ExecuteScalar & "")
                 index = index + 1
-                storeId = GetDataFieldAsInteger(image1, "storeid", logsList, logEntry)
+                storeId = GetDataFieldAsInteger(pageReader, "storeid", logsList, logEntry)
                 ' For example, storeid 255 becomes "000000FF.tif", read from volume\00\00\00\.
                 fileNumber = Hex(storeId).PadLeft(8, "0") & ".tif"
                 sImagePath = sImageLocation & volume & "\" & fileNumber.Substring(0, 2) & "\" & fileNumber.Substring(2, 2) & "\" & fileNumber.Substring(4, 2) & "\"
                 If File.Exists(sImagePath & fileNumber) Then
                     ' For example, receipt 2014001234 with page 3 becomes "2014001234-0003.tif".
                     newFileName = sLFReceptNum & "-" & index.ToString.PadLeft(4, CChar("0")) & ".tif"
-                    sqlCon = "SELECT DepartmentID FROM Documents WHERE DocID = " & iDocID
-                    cmdDest.CommandText = sqlCon
+                    sSql = "SELECT DepartmentID FROM Documents WHERE DocID = " & iDocID
+                    cmdDest.CommandText = sSql
                     deptId = Val(cmdDest.ExecuteScalar & "")
                     deptName = GetDeptName(sqlDestConnection, deptId)
                     recordDate = GetRecordDate(sqlDestConnection, iDocID)
@@ -400,7 +400,7 @@ Partial Module modMain
             End Try
         End While
 
-        image1.Close()
+        pageReader.Close()
         ' This disposes the cmdDest that the caller passed in.
         cmdDest.Dispose()
         cmdSrc.Dispose()
