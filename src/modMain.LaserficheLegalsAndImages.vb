@@ -416,43 +416,41 @@ Partial Module modMain
         Dim dt As New DataTable
         Dim daSrc As Object
         Dim cmdDest As New SqlCommand
-        ' This local hides the module field of the same name. ProcessLaserficheImages reads the
-        ' module field, not this one.
-        Dim volumeDictionary As Dictionary(Of Integer, String)
+        Dim instrumentTypes As Dictionary(Of Integer, String)
         Dim documentLogs As New List(Of ConversionLog)
         Dim logEntry As New ConversionLog
         Dim docReader As OleDbDataReader
-        Dim imagePageCount As String = String.Empty
-        Dim sqlCon As String
+        Dim tableName As String = String.Empty
+        Dim sSql As String
         Dim docStatus As Status
         Dim recordCount As Integer = 0
 
-        volumeDictionary = loadInstrumentsFromDocTypeTable(conSrc)
+        instrumentTypes = loadInstrumentsFromDocTypeTable(conSrc)
         cmdSrc = New OleDbCommand
         cmdCount = New OleDbCommand
         daSrc = New OleDbDataAdapter
 
-        imagePageCount = documentsTable
+        tableName = documentsTable
         cmdSrc.Connection = conSrc
         cmdCount.Connection = conSrc
         cmdDest.Connection = sqlDestConnection
 
         If frmMain.chkBulkConversion.Checked Then
-            sqlCon = "SELECT * FROM " & imagePageCount & " WHERE RecordDate >= '09/24/2012' and RecordDate < '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null ORDER BY RecordDate, instrumentnumber"
+            sSql = "SELECT * FROM " & tableName & " WHERE RecordDate >= '09/24/2012' and RecordDate < '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null ORDER BY RecordDate, instrumentnumber"
         Else
-            sqlCon = "SELECT * FROM " & imagePageCount & " WHERE RecordDate >= '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null ORDER BY RecordDate, instrumentnumber"
+            sSql = "SELECT * FROM " & tableName & " WHERE RecordDate >= '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null ORDER BY RecordDate, instrumentnumber"
         End If
 
-        cmdSrc.CommandText = sqlCon
+        cmdSrc.CommandText = sSql
 
         If ApplicationDeployment.IsNetworkDeployed Or Not frmMain.chkDataTable.Checked Then
             If frmMain.chkBulkConversion.Checked Then
-                sqlCon = "SELECT COUNT(*) FROM " & imagePageCount & " WHERE RecordDate >= '09/24/2012' and RecordDate < '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null "
+                sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE RecordDate >= '09/24/2012' and RecordDate < '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null "
             Else
-                sqlCon = "SELECT COUNT(*) FROM " & imagePageCount & " WHERE RecordDate >= '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null "
+                sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE RecordDate >= '01/01/2016' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null "
             End If
 
-            cmdCount.CommandText = sqlCon
+            cmdCount.CommandText = sSql
             recordCount = Val(cmdCount.ExecuteScalar & "")
         Else
             daSrc.SelectCommand = cmdSrc
@@ -466,7 +464,7 @@ Partial Module modMain
 
         While docReader.Read() And Not frmMain.CheckBoxCancel.Checked
             docStatus.incrementCount()
-            ProcessAcclaimDocumentRecords(docReader, sqlDestConnection, cmdDest, docStatus, documentLogs, volumeDictionary)
+            ProcessAcclaimDocumentRecords(docReader, sqlDestConnection, cmdDest, docStatus, documentLogs, instrumentTypes)
 
         End While
         docReader.Close()
@@ -483,10 +481,10 @@ Partial Module modMain
     Public Function loadInstrumentsFromDocTypeTable(conSrc As Object) As Dictionary(Of Integer, String)
         Dim instrumentTypes As New Dictionary(Of Integer, String)
         Dim cmdSrc As Object
-        Dim sqlConnection As String
+        Dim sSql As String
         Dim docTypeReader As OleDbDataReader
         Dim instrumentType As String
-        Dim cmdImagePageCount As Object
+        Dim cmdCount As Object
         Dim docStatus As Status
         Dim numberOfRecords As Integer
         Dim acclaimTable As String
@@ -494,17 +492,17 @@ Partial Module modMain
 
         cmdSrc = New OleDbCommand
         cmdSrc.Connection = conSrc
-        cmdImagePageCount = New OleDbCommand
-        cmdImagePageCount.Connection = conSrc
+        cmdCount = New OleDbCommand
+        cmdCount.Connection = conSrc
         numberOfRecords = 0
         acclaimTable = "tblDocType"
 
-        sqlConnection = "SELECT * FROM " & acclaimTable
-        cmdSrc.CommandText = sqlConnection
-        sqlConnection = "SELECT COUNT(*) FROM " & acclaimTable
-        cmdImagePageCount.CommandText = sqlConnection
+        sSql = "SELECT * FROM " & acclaimTable
+        cmdSrc.CommandText = sSql
+        sSql = "SELECT COUNT(*) FROM " & acclaimTable
+        cmdCount.CommandText = sSql
         ' The count is used only for progress status.
-        numberOfRecords = Val(cmdImagePageCount.ExecuteScalar & "")
+        numberOfRecords = Val(cmdCount.ExecuteScalar & "")
 
         docStatus = New Status(numberOfRecords)
         docTypeReader = cmdSrc.executeReader()
@@ -523,7 +521,7 @@ Partial Module modMain
 
         docTypeReader.Close()
         cmdSrc.Dispose()
-        cmdImagePageCount.Dispose()
+        cmdCount.Dispose()
 
         Return instrumentTypes
 
