@@ -185,10 +185,10 @@ Partial Module modMain
     ''' later row with the same propId overwrites an earlier one, and unmatched propIds are ignored.
     ''' </summary>
     Public Sub processLaserfichePropValRecord(ByVal dataReader As Object, ByVal logTemplate As ConversionLog, ByVal logsList As List(Of ConversionLog))
-        Dim docID As Integer = 0
+        Dim tocId As Integer = 0
 
         Try
-            docID = GlobalMethods.GetDataFieldAsInteger(dataReader, lfTocIdField, logsList, logTemplate)
+            tocId = GlobalMethods.GetDataFieldAsInteger(dataReader, lfTocIdField, logsList, logTemplate)
             Dim propId As Integer = GlobalMethods.GetDataFieldAsInteger(dataReader, "prop_id", logsList, logTemplate)
             Dim strVal As String = GlobalMethods.GetDataField(dataReader, "str_val").Trim()
             Dim dateVal As DateTime = GlobalMethods.GetDataFieldAsDate(dataReader, "date_val", logsList, logTemplate)
@@ -272,7 +272,7 @@ Partial Module modMain
                 logsList.Clear()
             End If
         Catch ex As Exception
-            GlobalMethods.WriteConversionLog(0, logTemplate.DocNumber, docID, Nothing, ex.Message, _
+            GlobalMethods.WriteConversionLog(0, logTemplate.DocNumber, tocId, Nothing, ex.Message, _
                                            If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), _
                                            String.Empty), "Exception occurred processing PROPVAL records", GlobalMethods.ConversionSections.LFPropValData.ToString, _
                                            GlobalMethods.EventType.Exception.ToString)
@@ -288,7 +288,7 @@ Partial Module modMain
                                                   ByVal status As Status, ByVal logsList As List(Of ConversionLog))
 
 
-        Dim docID As Integer = GlobalMethods.GetDataField(dataReader, lfTocIdField)
+        Dim tocId As Integer = GlobalMethods.GetDataField(dataReader, lfTocIdField)
 
 
         'Process GRANTOR/GRANTEE name
