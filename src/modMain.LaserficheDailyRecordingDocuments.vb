@@ -20,7 +20,7 @@ Partial Module modMain
         Dim conversionLog As New Domain.ConversionLog With {.DocNumber = "Unknown", .ConversionSection = GlobalMethods.ConversionSections.LFDailyRecordings.ToString}
         Dim sDocDesc As String = "Daily Recording"
         Dim sDocType As String = sLFDocType
-        Dim intID As Integer = 0
+        Dim intInstrumentID As Integer = 0
         Dim intTocID As Integer = GetDataField(dataReader, lfTocIdField)
         Dim intDepartmentID As Integer
         Dim sLFDocNumber, sLFBookNumber, sLFPageNumber As String
@@ -36,10 +36,10 @@ Partial Module modMain
             ' The raw number goes on the log first, so errors raised while cleaning name the
             ' number as it came from the source.
             sLFDocNumber = Cleaner.cleanText(sLFDocNumber, logsList, conversionLog)
-            intID = GetInstID(sqlDestConnection, sDocType)
+            intInstrumentID = GetInstID(sqlDestConnection, sDocType)
 
-            'start of what to do if intID is 0 (i.e., no doctype match)
-            If intID = 0 Then
+            'start of what to do if intInstrumentID is 0 (i.e., no doctype match)
+            If intInstrumentID = 0 Then
                 ' A code with no instrument match is swapped for a substitute and looked up again.
                 ' Codes not listed here are looked up unchanged a second time.
                 If sDocType = "CON" Or sDocType = "PN" Or sDocType = "SUP" Then
@@ -57,15 +57,15 @@ Partial Module modMain
                 ElseIf sDocType = "SLN" Then
                     sDocType = "L"
                 End If
-                intID = GetInstID(sqlDestConnection, sDocType)
-                If intID = 0 Then
+                intInstrumentID = GetInstID(sqlDestConnection, sDocType)
+                If intInstrumentID = 0 Then
                     ' If even the substituted code has no match, the fixed instrument id 187 is
                     ' used so the record still converts.
-                    intID = 187
+                    intInstrumentID = 187
                 End If
             End If
 
-            intDepartmentID = GetDepartmentIDFromInstrument(sqlDestConnection, intID)
+            intDepartmentID = GetDepartmentIDFromInstrument(sqlDestConnection, intInstrumentID)
             ' An instrument with no department falls back to department 1.
             If intDepartmentID = 0 Then
                 intDepartmentID = 1
@@ -228,7 +228,7 @@ Partial Module modMain
         Dim newRecord As Domain.Image
         Dim conversionLog As ConversionStorage.Domain.ConversionLog
         Dim dataReader As OleDbDataReader
-        Dim sTocId As Integer
+        Dim iTocId As Integer
         Dim iImagePageNum As Integer
         Dim iVolID As Integer
         Dim volDir As String
@@ -254,9 +254,9 @@ Partial Module modMain
         conversionLog.DocNumber = sDocNumber
         conversionLog.ConversionSection = GlobalMethods.ConversionSections.AcclaimImages.ToString
 
-        For Each sTocId In imageList
+        For Each iTocId In imageList
             'get the volume id
-            sCommand = "SELECT vol_id FROM TOC where tocid = " & sTocId
+            sCommand = "SELECT vol_id FROM TOC where tocid = " & iTocId
             sqlSrcCmd.CommandText = sCommand
             iVolID = Val(sqlSrcCmd.ExecuteScalar & "")
             ' Every vol_id must be in volumeDictionary. A missing key throws outside the per-page
@@ -267,7 +267,7 @@ Partial Module modMain
             cmdDest.Connection = sqlDestConnection
 
             'Get lead record
-            sCommand = "SELECT * FROM DOC WHERE tocId = " & sTocId & " ORDER by pagenum"
+            sCommand = "SELECT * FROM DOC WHERE tocId = " & iTocId & " ORDER by pagenum"
             sqlSrcCmd.CommandText = sCommand
 
             'declare a couple of variables for this part
@@ -322,9 +322,9 @@ Partial Module modMain
 
                         ' The bitmap is disposed before the move because Image.FromFile keeps the
                         ' file open until then.
-                        Dim ezBitmap As Bitmap = Image.FromFile(filePath & sID)
-                        iFrameCount = ezBitmap.GetFrameCount(FrameDimension.Page)
-                        ezBitmap.Dispose()
+                        Dim pageBitmap As Bitmap = Image.FromFile(filePath & sID)
+                        iFrameCount = pageBitmap.GetFrameCount(FrameDimension.Page)
+                        pageBitmap.Dispose()
 
                         ' Only single-frame TIFFs are moved. A multi-page file throws, is logged
                         ' by the catch below, and that page is skipped.
@@ -336,14 +336,14 @@ Partial Module modMain
 
                     Else
                         If frmMain.chkLogMissingImages.Checked Then
-                            WriteConversionLog(iDocID, conversionLog.DocNumber, "TocId: " & sTocId, "Page: " & iImagePageNum, "Missing image file", "Missing Image file: " & filePath2, "File not found",
+                            WriteConversionLog(iDocID, conversionLog.DocNumber, "TocId: " & iTocId, "Page: " & iImagePageNum, "Missing image file", "Missing Image file: " & filePath2, "File not found",
                                          GlobalMethods.ConversionSections.LFImages.ToString, GlobalMethods.EventType.File_Not_Found.ToString)
                         End If
                     End If
 
 
                 Catch ex As Exception
-                    WriteConversionLog(iDocID, conversionLog.DocNumber, "TocId: " & sTocId, "Page: " & iImagePageNum, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString),
+                    WriteConversionLog(iDocID, conversionLog.DocNumber, "TocId: " & iTocId, "Page: " & iImagePageNum, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString),
                                        "Exception occurred creating document record",
                                        GlobalMethods.ConversionSections.LFImages.ToString, GlobalMethods.EventType.Exception.ToString)
                 End Try
