@@ -11,7 +11,7 @@ Imports ConversionStorage
 Partial Module modMain
 
 
-    Public Sub ProcessBDImages(datareader As Object, sqlConnectuin As SqlConnection, commandDestination As SqlCommand, srcFolder As String, destFolder As String, cpmv As GlobalMethods.CopyOrMoveImage, logs As List(Of Domain.ConversionLog))
+    Public Sub ProcessBDImages(datareader As Object, sqlConnection As SqlConnection, commandDestination As SqlCommand, srcFolder As String, destFolder As String, cpmv As GlobalMethods.CopyOrMoveImage, logs As List(Of Domain.ConversionLog))
         Dim command As SqlCommand = New SqlCommand()
         Dim sql As String
         Dim cpImage As GlobalMethods.CopyOrMoveImage
@@ -31,14 +31,14 @@ Partial Module modMain
         Dim sgp_fs_tif_file As String
         Dim spgValidator As ImagesValidator, spgImage As ConversionStorage.Domain.Image
 
-        command.Connection = sqlConnectuin
-        Dim test As String = (frmMain.txtAcclaimSrcImages.Text & String.Empty)
+        command.Connection = sqlConnection
+        Dim srcImagesRoot As String = (frmMain.txtAcclaimSrcImages.Text & String.Empty)
         ' Equals 1 only for a non-empty path that lacks a trailing backslash. With Option
         ' Strict Off the Integer acts as the If condition.
-        Dim withLastSlash As Integer = If(String.IsNullOrEmpty(test), 0, If(test.EndsWith("\"), 0, 1))
+        Dim needsSlash As Integer = If(String.IsNullOrEmpty(srcImagesRoot), 0, If(srcImagesRoot.EndsWith("\"), 0, 1))
 
-        If withLastSlash Then
-            test = (test & "\")
+        If needsSlash Then
+            srcImagesRoot = (srcImagesRoot & "\")
         End If
         ' Move takes precedence, then CopySkip. CopyOverwrite is the fallback.
         If frmMain.radMove.Checked Then
@@ -61,17 +61,17 @@ Partial Module modMain
         ' Appending "" turns a Nothing result into "", and Val("") gives 0.
         docDepartment = Val(command.ExecuteScalar & "")
 
-        depName = GetDeptName(sqlConnectuin, docDepartment)
+        depName = GetDeptName(sqlConnection, docDepartment)
 
-        recDate = GetRecordDate(sqlConnectuin, 0)
+        recDate = GetRecordDate(sqlConnection, 0)
 
         ' Builds one folder level each for the year, the abbreviated month name and the
         ' two-digit day under the department name.
         relSrcPath = depName & "\" & Format(recDate, "yyyy\\MMM\\dd")
         ' The TIFF files of the source folder, named without extension: the loop adds ".TIF".
-        rem_srcFiles = Directory.GetFiles(test & srcFolder & "\", "*.TIF").Select(Function(f) Path.GetFileNameWithoutExtension(f)).ToArray()
+        rem_srcFiles = Directory.GetFiles(srcImagesRoot & srcFolder & "\", "*.TIF").Select(Function(f) Path.GetFileNameWithoutExtension(f)).ToArray()
         For Each src_file In rem_srcFiles
-            docPages = GetDocPages(sqlConnectuin, 0)
+            docPages = GetDocPages(sqlConnection, 0)
             src_file = src_file & ".TIF"
 
             'Copy or move Images
@@ -80,12 +80,12 @@ Partial Module modMain
 
             rndConversion = New PriraRel.ElteRix.TIFFUtility
 
-            srcFullPath = test & srcFolder & "\"
+            srcFullPath = srcImagesRoot & srcFolder & "\"
 
             If System.IO.File.Exists(srcFullPath & src_file) Then
                 ' The bitmap is disposed once its frames are counted, so the file is not held
                 ' open when it is split, moved or copied below.
-                Using bi As System.Drawing.Bitmap = System.Drawing.Image.FromFile(test & srcFolder & "\" & src_file)
+                Using bi As System.Drawing.Bitmap = System.Drawing.Image.FromFile(srcImagesRoot & srcFolder & "\" & src_file)
                     mulPages = bi.GetFrameCount(Drawing.Imaging.FrameDimension.Page)
                 End Using
                 If mulPages > 1 Then
@@ -106,7 +106,7 @@ Partial Module modMain
                         If System.IO.File.Exists(srcFullPath & mp_fs_tif_file) Then
                             ' Split pages are always moved, whatever mode is selected, so the
                             ' generated single-page files do not stay in the source folder.
-                            SetAndMoveImages(pgImage, (srcFullPath & mp_fs_tif_file), (destFolder & relSrcPath), sqlConnectuin, GlobalMethods.CopyOrMoveImage.Move)
+                            SetAndMoveImages(pgImage, (srcFullPath & mp_fs_tif_file), (destFolder & relSrcPath), sqlConnection, GlobalMethods.CopyOrMoveImage.Move)
                         End If
                     Next mPage
                 Else
@@ -121,7 +121,7 @@ Partial Module modMain
 
                     ' Unlike split pages, a single-page original follows the selected copy or
                     ' move mode.
-                    SetAndMoveImages(spgImage, (srcFullPath & src_file), (destFolder & relSrcPath), sqlConnectuin, cpImage)
+                    SetAndMoveImages(spgImage, (srcFullPath & src_file), (destFolder & relSrcPath), sqlConnection, cpImage)
                 End If
 
             End If
