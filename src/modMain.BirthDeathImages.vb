@@ -137,7 +137,7 @@ Partial Module modMain
         Dim sql As String, stat As Status
         Dim adapt As Object
 
-        Dim xtable As String = String.Empty
+        Dim tableName As String = String.Empty
 
         ' Calls are late-bound, so conSrc must match the provider chosen here: OleDb when
         ' radDb is checked, otherwise Odbc.
@@ -148,15 +148,15 @@ Partial Module modMain
             srcCommand = New System.Data.Odbc.OdbcCommand
             adapt = New System.Data.Odbc.OdbcDataAdapter
         End If
-        xtable = brandsTable
+        tableName = brandsTable
 
         srcCommand.Connection = conSrc
         command.Connection = sqlDestConnection
 
         Dim xcount As Integer = 0
-        Dim total_rowsI As Integer = 0
+        Dim rowCount As Integer = 0
 
-        sql = "SELECT * FROM " & xtable
+        sql = "SELECT * FROM " & tableName
 
         srcCommand.CommandText = sql
 
@@ -166,9 +166,9 @@ Partial Module modMain
         ' reader below.
         adapt.Fill(rsSource)
 
-        total_rowsI = rsSource.Rows.Count
+        rowCount = rsSource.Rows.Count
 
-        stat = New Status(total_rowsI)
+        stat = New Status(rowCount)
 
         If frmMain.radDb.Checked Then
             Dim srcOLEDataReader As System.Data.OleDb.OleDbDataReader = srcCommand.executeReader()
