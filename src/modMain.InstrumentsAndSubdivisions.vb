@@ -8,7 +8,7 @@ Partial Module modMain
     ''' Loads the map of volume id to trimmed folder path for RECORDER and LPC GENERAL volumes. It
     ''' also sets the image source folder, the destination folder and the copy or move mode.
     ''' </summary>
-    Public Sub InitializeLaserficheVariables(ByVal srcImgeLocation As String, ByVal conSrc As Object, ByVal sqlDestConnection As SqlClient.SqlConnection)
+    Public Sub InitializeLaserficheVariables(ByVal srcImageLocation As String, ByVal conSrc As Object, ByVal sqlDestConnection As SqlClient.SqlConnection)
         Dim cmdSrc As Object
         Dim cmdDest As Object
         Dim rsSrc As OleDbDataReader
@@ -21,7 +21,7 @@ Partial Module modMain
         Dim iEdmsTextIndex As Integer
         Dim sVolName As String
 
-        sImageLocation = srcImgeLocation
+        sImageLocation = srcImageLocation
         ' A trailing backslash is added so file names can be appended directly. An empty or
         ' Nothing location is left unchanged.
         If Not String.IsNullOrEmpty(sImageLocation) AndAlso Not sImageLocation.EndsWith("\") Then
@@ -96,7 +96,7 @@ Partial Module modMain
     ''' Same as InitializeLaserficheVariables, but for INFORMATION TECH volumes, with the
     ''' destination read from the Options table.
     ''' </summary>
-    Public Sub InitializeLaserficheWO29891Variables(ByVal srcImgeLocation As String, ByVal conSrc As Object, ByVal sqlDestConnection As SqlClient.SqlConnection)
+    Public Sub InitializeLaserficheWO29891Variables(ByVal srcImageLocation As String, ByVal conSrc As Object, ByVal sqlDestConnection As SqlClient.SqlConnection)
         Dim cmdSrc As Object
         Dim cmdDest As Object
         Dim rsSrc As OleDbDataReader
@@ -109,7 +109,7 @@ Partial Module modMain
         Dim iEdmsTextIndex As Integer
         Dim sVolName As String
 
-        sImageLocation = srcImgeLocation
+        sImageLocation = srcImageLocation
         If Not String.IsNullOrEmpty(sImageLocation) AndAlso Not sImageLocation.EndsWith("\") Then
             sImageLocation += "\"
         End If
