@@ -6,7 +6,7 @@ Imports System.Data.Odbc
 Module modMain
 
     Public Function loadInstrumentsMappingFile(ByVal odbcSrcCommand As Odbc.OdbcCommand, ByVal odbcDataAdapter As Odbc.OdbcDataAdapter) As Dictionary(Of String, String)
-        Dim BookPageMapping As New Dictionary(Of String, String)
+        Dim instrumentsMapping As New Dictionary(Of String, String)
         Dim dTable As New DataTable
         ' instrumentsMappingTable must be set first; it becomes the table name.
         Dim strSQL = "SELECT OldCode, NewCode FROM " & instrumentsMappingTable & " where OldCode IS NOT NULL"
@@ -25,12 +25,12 @@ Module modMain
                 ' CStr throws on a null NewCode; the query filters out only null OldCode.
                 sValue = CStr(dReader.Item("NewCode"))
                 ' Add throws on a repeated OldCode, so each OldCode must be unique.
-                BookPageMapping.Add(sKey, sValue)
+                instrumentsMapping.Add(sKey, sValue)
             End While
         Finally
             dReader.Close()
         End Try
-        Return BookPageMapping
+        Return instrumentsMapping
     End Function
 
     Public Function mapDocType(ByVal sInstrument As String) As String
