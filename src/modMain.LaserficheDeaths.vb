@@ -24,15 +24,15 @@ Partial Module modMain
         Dim sDeathName As String = sLFDeathInstrumentName
         Dim sDocType As String = sLFDocType.Trim
         Dim iTocId As Integer
-        Dim iCoreLabDepartmentId As Integer
+        Dim iDepartmentId As Integer
 
         iTocId = GlobalMethods.GetDataField(dataReader, lfTocIdField)
 
         Try
 
-            iCoreLabDepartmentId = 1
-            iCoreLabDepartmentId = GlobalMethods.GetDepartmentID(sqlDestConnection, DEATH_DEPT_NAME)
-            currentDocumentConverter.setDepartmentID(iCoreLabDepartmentId)
+            iDepartmentId = 1
+            iDepartmentId = GlobalMethods.GetDepartmentID(sqlDestConnection, DEATH_DEPT_NAME)
+            currentDocumentConverter.setDepartmentID(iDepartmentId)
 
             Dim sDocNumber As String = "Unknown"
             If Not String.IsNullOrEmpty(sLFReceptNum) Then
@@ -50,7 +50,7 @@ Partial Module modMain
 
             ' Duplicates are checked per department, so the same number can exist in another
             ' department.
-            docID = GlobalMethods.GetDocID(sqlDestConnection, sDocNumber, iCoreLabDepartmentId)
+            docID = GlobalMethods.GetDocID(sqlDestConnection, sDocNumber, iDepartmentId)
             If docID > 0 Then 'duplicate doc number
                 ConversionLogWriter.logErrorMessages("ReceptNo", GlobalMethods.EventType.Duplicate_Doc_Numbers.ToString.Replace("_", " "), _
                                    "Duplicate Reception Number: " & sDocNumber, "Reception Numbers must be unique within a department TocID: " & iTocId & " not converted", sDocNumber, "", logsList, logEntry)
@@ -185,12 +185,12 @@ Partial Module modMain
         Dim dtParentTocIDs As New DataTable
         Dim cmdExec As New SqlCommand
         Dim sLaserficheTbl As String = "TOC"
-        Dim theConversionLList As New List(Of ConversionLog)
+        Dim logsList As New List(Of ConversionLog)
         Dim logEntry As New ConversionLog
         Dim daTocParentId As Object
         Dim daTocChildRecords As Object
 
-        Dim intTotalLFImageCount As Integer = 0
+        Dim intTotalTocCount As Integer = 0
         Dim theStatus As Status
         Dim intChildCount As Integer = 0
 
@@ -218,9 +218,9 @@ Partial Module modMain
         ' Appending "" turns a Nothing or DBNull result into "", and Val gives 0 for that. The
         ' total counts direct children only, while nested rows also increment the status, so
         ' progress can pass this total.
-        intTotalLFImageCount = Val(cmdCRCount.ExecuteScalar & "")
+        intTotalTocCount = Val(cmdCRCount.ExecuteScalar & "")
 
-        theStatus = New Status(intTotalLFImageCount)
+        theStatus = New Status(intTotalTocCount)
 
         rsRecords = daTocParentId.executeReader
 
@@ -236,10 +236,10 @@ Partial Module modMain
 
             If intChildCount = 0 Then
                 'No children so just process the record
-                ProcessLaserfichePropValRecords(iTocID, conSrc, sqlDestConnection, theConversionLList)
+                ProcessLaserfichePropValRecords(iTocID, conSrc, sqlDestConnection, logsList)
                 ' The reader is passed positioned on the current row, so the document is built
                 ' from that row's fields.
-                ProcessLaserficheMilitaryDischargeDocuments(rsRecords, conSrc, sqlDestConnection, cmdExec, theStatus, theConversionLList)
+                ProcessLaserficheMilitaryDischargeDocuments(rsRecords, conSrc, sqlDestConnection, cmdExec, theStatus, logsList)
 
             Else 'must be a parent record, add this tocID to the parent list to process later
                 parentTocIdList.Add(iTocID)
@@ -283,8 +283,8 @@ Partial Module modMain
 
                     ' Store parent TocID with children and Read Child Records
                     If intChildCount = 0 Then
-                        ProcessLaserfichePropValRecords(iTocID, conSrc, sqlDestConnection, theConversionLList)
-                        ProcessLaserficheMilitaryDischargeDocuments(rsRecords, conSrc, sqlDestConnection, cmdExec, theStatus, theConversionLList)
+                        ProcessLaserfichePropValRecords(iTocID, conSrc, sqlDestConnection, logsList)
+                        ProcessLaserficheMilitaryDischargeDocuments(rsRecords, conSrc, sqlDestConnection, cmdExec, theStatus, logsList)
                     Else
                         parentTocIdList.Add(iTocID)
                     End If
