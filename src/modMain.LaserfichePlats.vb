@@ -164,7 +164,7 @@ Partial Module modMain
     Public Sub ConvertLaserficheDeaths(ByVal conSrc As Object, ByVal sqlDestConnection As System.Data.SqlClient.SqlConnection)
 
         Dim parentList As List(Of Integer)
-        Dim intResult As Integer
+        Dim intTocID As Integer
         Dim intParentTocID As Integer
         Dim dsTemp As New DataTable
         Dim cmdLF, cmdCount, cmdParentCount As Object
@@ -177,7 +177,7 @@ Partial Module modMain
         Dim tocTable As String = "TOC"
         Dim sql As String
         Dim conversionStatus As Status
-        Dim processed As Integer = 0
+        Dim rowCount As Integer = 0
         Dim childCount As Integer = 0
 
         cmdLF = New System.Data.OleDb.OleDbCommand
@@ -202,8 +202,8 @@ Partial Module modMain
 
         ' Appending "" before Val turns a null count into 0. The status total counts only direct
         ' children, so rows in nested folders push the count past it.
-        processed = Val(cmdParentCount.ExecuteScalar & "")
-        conversionStatus = New Status(processed)
+        rowCount = Val(cmdParentCount.ExecuteScalar & "")
+        conversionStatus = New Status(rowCount)
 
         rsLF = cmdLF.executeReader
 
@@ -253,17 +253,17 @@ Partial Module modMain
 
                 While rsLF.Read And Not frmMain.CheckBoxCancel.Checked
                     conversionStatus.incrementCount()
-                    intResult = GetDataField(rsLF, lfTocIdField)
-                    sql = "SELECT COUNT(*) FROM " & tocTable & " WHERE parentID = " & intResult
+                    intTocID = GetDataField(rsLF, lfTocIdField)
+                    sql = "SELECT COUNT(*) FROM " & tocTable & " WHERE parentID = " & intTocID
                     cmdCount.CommandText = sql
                     childCount = Val(cmdCount.ExecuteScalar & "")
 
                     If childCount = 0 Then
                         'get Prop Vals
-                        ProcessLaserfichePropValRecords(intResult, conSrc, sqlDestConnection, logsList)
+                        ProcessLaserfichePropValRecords(intTocID, conSrc, sqlDestConnection, logsList)
                         ProcessLaserficheDeathDocuments(rsLF, conSrc, sqlDestConnection, cmdDest, conversionStatus, logsList)
                     Else
-                        parentTocIdList.Add(intResult)
+                        parentTocIdList.Add(intTocID)
                     End If
                 End While
                 rsLF.Close()
