@@ -68,7 +68,7 @@ Partial Module modMain
         Dim noDocCounter As Integer
 
         Dim lfDocId As Integer
-        Dim sqlField As String
+        Dim sSql As String
 
         Dim previousPageCount As Integer
         Dim docTocIdList As List(Of Integer)
@@ -98,8 +98,8 @@ Partial Module modMain
         parentTocIdList.Clear()
 
         'get a count of the daily recordings parent 
-        sqlField = "SELECT COUNT(*) FROM TOC WHERE TOC.parentid = " & intDailyRecordingsId & " "
-        ocmSrc2.CommandText = sqlField
+        sSql = "SELECT COUNT(*) FROM TOC WHERE TOC.parentid = " & intDailyRecordingsId & " "
+        ocmSrc2.CommandText = sSql
         ' Appending "" turns a null scalar into an empty string, and Val turns that into 0.
         rowCnt = Val(ocmSrc2.ExecuteScalar & "")
 
@@ -174,7 +174,7 @@ Partial Module modMain
         duplicateReceptCount = 0
 
         'get the daily recording records with their reception number, book and page values
-        sqlField = "SELECT TOC.[tocid],TOC.[name],TOC.[modified],TOC.[created],TOC.[vol_id],TOC.[pset_id],TOC.[pagecount], " & _
+        sSql = "SELECT TOC.[tocid],TOC.[name],TOC.[modified],TOC.[created],TOC.[vol_id],TOC.[pset_id],TOC.[pagecount], " & _
         " PVRN.str_val ReceptNo, PVBK.str_val Book, PVPG.str_val Page " & _
         "  FROM TOC  " & _
         "  LEFT JOIN PROPVAL PVRN on TOC.tocid = PVRN.tocid  " & _
@@ -182,7 +182,7 @@ Partial Module modMain
         "  LEFT JOIN PROPVAL PVPG on TOC.tocid = PVPG.tocid" & _
         " WHERE(TOC.parentid = " & intDailyRecordingsId & ") and PVRN.prop_id = " & intLFReceptNumPropId & "  and PVBK.prop_id = " & intLFBookNoPropId & " and PVPG.prop_id = " & intLFPageNoPropId & _
         " ORDER BY ReceptNo, RIGHT('00000'+ISNULL(PVBK.str_val,''),5), RIGHT('00000'+ISNULL(PVPG.str_val,''),5), TOC.[tocid] "
-        cmdSrc.CommandText = sqlField
+        cmdSrc.CommandText = sSql
         'Now read the records
         rdrSrc = cmdSrc.executeReader
 
@@ -195,8 +195,8 @@ Partial Module modMain
 
             'if the record  is a parent then there are no images to process
             'test that the current Record from TOC.tocid does not equal to another TOC.parentid field.
-            sqlField = "SELECT COUNT(*) FROM " & lfToc & " WHERE parentID = " & TocId
-            ocmSrc.CommandText = sqlField
+            sSql = "SELECT COUNT(*) FROM " & lfToc & " WHERE parentID = " & TocId
+            ocmSrc.CommandText = sSql
             intCount = Val(ocmSrc.ExecuteScalar() & "")
             ' Only rows without children are converted. Rows that are parents of other rows are
             ' collected and listed in the log instead.
