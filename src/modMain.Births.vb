@@ -17,7 +17,6 @@ Partial Module modMain
 
 		Dim docValidator As New DocumentsValidator
 		Dim recValidator As New BirthAndDeathValidator
-		dim tempVal As String
 		Dim action As String = String.Empty
 		Dim deptID As Integer = 0
 		Dim docID As Integer = 0
@@ -68,7 +67,6 @@ Partial Module modMain
 
 			'docnum
 			docNum = GlobalMethods.GetDataField(dataReader, birthRecNumField)
-			tempVal = docNum
 			' The raw number is put on the log first so that problems raised by cleanText refer to
 			' the uncleaned value; afterward the log switches to the cleaned number.
 			docConversionLog.DocNumber = docNum

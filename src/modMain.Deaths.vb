@@ -36,7 +36,6 @@ Partial Module modMain
             .DocNumber = "Unknown",
             .ConversionSection = ConversionSections.Death.ToString()
         }
-        Dim msAccessDoc As String
         Dim processMode As String
 
         deptID = 0
@@ -64,7 +63,6 @@ Partial Module modMain
             ' convLog takes the raw source number before cleaning, so log entries show the value
             ' as it appears in the source, while the validator receives the cleaned one.
             newDocRecNumber = GetDataField(dataReader, deathDocNumField)
-            msAccessDoc = newDocRecNumber
             convLog.DocNumber = newDocRecNumber
             newDocRecNumber = Cleaner.cleanText(newDocRecNumber, logsList, convLog)
             docValidator.setDocNumber(newDocRecNumber)
