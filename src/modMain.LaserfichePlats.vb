@@ -16,9 +16,7 @@ Partial Module modMain
 
         Dim validator As New DocumentsValidator()
         Dim documentId As Integer
-        Dim logEntry As ConversionLog
-        Dim tempLogEntry As New ConversionLog With {.DocNumber = "Unknown", .ConversionSection = ConversionSections.LFPlats.ToString}
-        logEntry = tempLogEntry
+        Dim logEntry As New ConversionLog With {.DocNumber = "Unknown", .ConversionSection = ConversionSections.LFPlats.ToString}
         Dim instrumentDescription As String = sLFPlatInstrumentName
         Dim instrumentCode As String = sLFDocType
         ' This conversion is outside the Try, so a bad TOC id propagates to the caller instead of
