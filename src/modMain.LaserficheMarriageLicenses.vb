@@ -201,15 +201,15 @@ Partial Module modMain
                 If Not String.IsNullOrEmpty(strLFBook) Or Not String.IsNullOrEmpty(strLFPage) Then
                     If strLFBook.StartsWith("0") Or strLFPage.StartsWith("0") Then
                         Dim strError As String = ""
-                        Dim numMsg As String = ""
+                        Dim delimiter As String = ""
                         If strLFBook.StartsWith("0") Then
                             strError = "Book"
                             ' The comma is only needed when Book is already named, e.g. both give
                             ' "Book,Page have(has) leading zeroes...".
-                            numMsg = ","
+                            delimiter = ","
                         End If
                         If strLFPage.StartsWith("0") Then
-                            strError = strError & numMsg & "Page"
+                            strError = strError & delimiter & "Page"
                         End If
                         strError = strError & " have(has) leading zeroes and Change Order is needed to correct this."
                         Throw New GlobalMethods.DataFormatException(strError)
