@@ -33,7 +33,7 @@ Partial Module modMain
             Dim lot As String = "", unit As String = "", block As String = "", tract As String = "", subdiv1 As String = ""
             Dim QtrSec As String = "", token As String = "", tokenValue As String = ""
             Dim QtrSection() As String = Nothing, sections() As String = Nothing, townships() As String = Nothing, ranges() As String = Nothing
-            Dim legalQuery As String = "", rangeLot As String = ""
+            Dim legalNotes As String = "", rangeLot As String = ""
             Dim tokens() As String
             Dim section, township, range As String
             Dim arraySize As Integer
@@ -42,7 +42,7 @@ Partial Module modMain
             Dim legalRecord As Legal
             Dim index As Integer, docLegalSort As Integer
             Dim newRange As String
-            Dim subdivQuery As String
+            Dim subdivNotes As String
 
             Try
                 QtrSec = ""
@@ -51,7 +51,7 @@ Partial Module modMain
                 block1 = ""
                 tract1 = ""
                 subdiv = ""
-                legalQuery = ""
+                legalNotes = ""
                 If Not String.IsNullOrEmpty(sLFSubDivisionOther) Then
                     token = "SubDivisionOther"
                     tokenValue = sLFSubDivisionOther
@@ -154,9 +154,9 @@ Partial Module modMain
                 End If
 
 
-                subdivQuery = subdiv
+                subdivNotes = subdiv
                 If Not String.IsNullOrEmpty(sLFSecU) Then
-                    subdivQuery = subdivQuery & "-SOUTH OF UTE LINE"
+                    subdivNotes = subdivNotes & "-SOUTH OF UTE LINE"
                 End If
 
                 ' Lot, unit, block and tract are reset from the parsed subdivision values on each
@@ -168,7 +168,7 @@ Partial Module modMain
                     block = block1
                     tract = tract1
                     subdiv1 = subdiv
-                    legalQuery = ""
+                    legalNotes = ""
                     rangeLot = ""
                     QtrSec = QtrSection(index)
                     If Not String.IsNullOrEmpty(QtrSec) Then
@@ -176,7 +176,7 @@ Partial Module modMain
                         tokenValue = QtrSec
                         ' VOID is moved to the notes and the legal description is left empty.
                         If QtrSec.ToUpper = "VOID" Then
-                            legalQuery = QtrSec
+                            legalNotes = QtrSec
                             QtrSec = ""
                         Else
                             ' Fractions become digits, so "NE 1/4" becomes "NE 4" and "N1/2"
@@ -194,7 +194,7 @@ Partial Module modMain
                                     lot = QtrSec.Substring(QtrSec.LastIndexOf(" ")).Trim
                                 End If
                                 If QtrSec.Contains("TRACT") Or QtrSec.Contains("LOT") Then
-                                    legalQuery = QtrSec
+                                    legalNotes = QtrSec
                                     QtrSec = ""
                                 End If
                             End If
@@ -245,24 +245,24 @@ Partial Module modMain
                     validator.setBlock(block, logsList, logEntry)
                     validator.setDocID(iDocID)
 
-                    subdiv = subdivQuery
+                    subdiv = subdivNotes
                     ' Notes are built as subdivision, then quarter-section or VOID text, then
                     ' range text, joined by commas. For example: "SUNSET ACRES-SOUTH OF UTE
                     ' LINE,(LOT 2)".
-                    If String.IsNullOrEmpty(legalQuery) Then
-                        legalQuery = rangeLot
+                    If String.IsNullOrEmpty(legalNotes) Then
+                        legalNotes = rangeLot
                     ElseIf Not String.IsNullOrEmpty(rangeLot) Then
-                        legalQuery = legalQuery & "," & rangeLot
+                        legalNotes = legalNotes & "," & rangeLot
                     End If
 
                     If Not String.IsNullOrEmpty(subdiv) Then
-                        If Not String.IsNullOrEmpty(legalQuery) Then
-                            validator.setNotes(subdiv & "," & legalQuery)
+                        If Not String.IsNullOrEmpty(legalNotes) Then
+                            validator.setNotes(subdiv & "," & legalNotes)
                         Else
                             validator.setNotes(subdiv)
                         End If
                     Else
-                        validator.setNotes(legalQuery)
+                        validator.setNotes(legalNotes)
                     End If
 
 
