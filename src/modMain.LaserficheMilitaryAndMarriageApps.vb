@@ -87,19 +87,19 @@ Partial Module modMain
                     ' A leading zero in either value stops the document. With both, the
                     ' message reads "Book,Page have(has) leading zeroes...".
                     If book.StartsWith("0") Or page.StartsWith("0") Then
-                        Dim sb As String = ""
+                        Dim errorMessage As String = ""
                         Dim delim As String = ""
                         If book.StartsWith("0") Then
-                            sb = "Book"
+                            errorMessage = "Book"
                             delim = ","
                         End If
                         If page.StartsWith("0") Then
-                            sb &= delim & "Page"
+                            errorMessage &= delim & "Page"
                         End If
 
-                        sb &= " have(has) leading zeroes and Change Order is needed to correct this."
+                        errorMessage &= " have(has) leading zeroes and Change Order is needed to correct this."
 
-                        Throw New DataFormatException(sb)
+                        Throw New DataFormatException(errorMessage)
                     End If
 
                     docValidator.setBook(book, logsList, docConversionLog)
