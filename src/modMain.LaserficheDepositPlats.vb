@@ -175,7 +175,7 @@ Partial Module modMain
         ' This starting value is always replaced by the GetDepartmentID result before use.
         Dim departmentId As Integer = 1
         '
-        Dim numberField As String
+        Dim receptNumber As String
         '
         Dim docNum As String
         Dim book As String
@@ -192,18 +192,18 @@ Partial Module modMain
             validator.setDepartmentID(departmentId)
             '
             'Get document number
-            numberField = "Unknown"
+            receptNumber = "Unknown"
             ' Priority is plat number, then reception number, then the PVSEQ value. For example,
             ' with neither number and sLFPVSEQ "123", the number becomes "PVSEQ-123".
             If Not String.IsNullOrEmpty(sLFPlatNo) Then
-                numberField = sLFPlatNo
+                receptNumber = sLFPlatNo
             ElseIf Not String.IsNullOrEmpty(sLFReceptNum) Then
-                numberField = sLFReceptNum
+                receptNumber = sLFReceptNum
             Else
-                numberField = "PVSEQ-" & sLFPVSEQ
+                receptNumber = "PVSEQ-" & sLFPVSEQ
             End If
             '
-            sLFReceptNum = numberField
+            sLFReceptNum = receptNumber
             convLog.DocNumber = sLFReceptNum
             ' docNum is the cleaned form used for the duplicate check and the insert. The log
             ' keeps the number as found.
@@ -257,13 +257,13 @@ Partial Module modMain
                     'check for leading zeroes in the bookand page and throw a data format execption to cause the document to be imported manually
                     If book.StartsWith("0") Or page.StartsWith("0") Then
                         Dim sMsg As String = ""
-                        Dim sTemp As String = ""
+                        Dim sDelimiter As String = ""
                         If book.StartsWith("0") Then
                             sMsg = "Book"
-                            sTemp = ","
+                            sDelimiter = ","
                         End If
                         If page.StartsWith("0") Then
-                            sMsg = sMsg & sTemp & "Page"
+                            sMsg = sMsg & sDelimiter & "Page"
                         End If
                         sMsg = sMsg & " have(has) leading zeroes and Change Order is needed to correct this."
                         Throw New GlobalMethods.DataFormatException(sMsg)
