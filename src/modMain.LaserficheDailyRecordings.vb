@@ -98,7 +98,7 @@ Partial Module modMain
         parentTocIdList.Clear()
 
         'get a count of the daily recordings parent 
-        sSql = "SELECT COUNT(*) FROM TOC WHERE TOC.parentid = " & intDailyRecordingsId & " "
+        sSql = "SELECT COUNT(*) FROM TOC WHERE TOC.parentid = 9903108 "
         ocmSrc2.CommandText = sSql
         ' Appending "" turns a null scalar into an empty string, and Val turns that into 0.
         rowCnt = Val(ocmSrc2.ExecuteScalar & "")
@@ -180,7 +180,7 @@ Partial Module modMain
         "  LEFT JOIN PROPVAL PVRN on TOC.tocid = PVRN.tocid  " & _
         "  LEFT JOIN PROPVAL PVBK on TOC.tocid = PVBK.tocid  " & _
         "  LEFT JOIN PROPVAL PVPG on TOC.tocid = PVPG.tocid" & _
-        " WHERE(TOC.parentid = " & intDailyRecordingsId & ") and PVRN.prop_id = " & intLFReceptNumPropId & "  and PVBK.prop_id = " & intLFBookNoPropId & " and PVPG.prop_id = " & intLFPageNoPropId & _
+        " WHERE(TOC.parentid = 9903108) and PVRN.prop_id = 712  and PVBK.prop_id = 718 and PVPG.prop_id = 724" & _
         " ORDER BY ReceptNo, RIGHT('00000'+ISNULL(PVBK.str_val,''),5), RIGHT('00000'+ISNULL(PVPG.str_val,''),5), TOC.[tocid] "
         cmdSrc.CommandText = sSql
         'Now read the records
