@@ -74,8 +74,8 @@ Partial Module modMain
                     Dim sSelectedDeptIDFromDropDown As String = frmMain.cboDepartments.Text
                     If Not String.IsNullOrEmpty(sSelectedDeptIDFromDropDown) Then
                         deptId = GetDepartmentID(sqlDestConnection, sSelectedDeptIDFromDropDown)     'Get the ID for the dept name selected on the Main screen.
-                    ElseIf Not String.IsNullOrEmpty("Real Estate") Then
-                        deptId = GetDepartmentID(sqlDestConnection, "Real Estate")     'Get the ID for the Real Estate Dept
+                    ElseIf Not String.IsNullOrEmpty(DOCUMENT_DEFAULT_DEPT_NAME) Then
+                        deptId = GetDepartmentID(sqlDestConnection, DOCUMENT_DEFAULT_DEPT_NAME)     'Get the ID for the Real Estate Dept
                     End If
                 End If
                 validator.setDepartmentID(deptId)
@@ -144,23 +144,23 @@ Partial Module modMain
 
                 validatedDoc = validator.Validate(logsList)
                 Dim amount As Decimal = validatedDoc.Paid
-                Dim receiptId1 As Integer = 0, receiptNumber1 As String = String.Empty
+                Dim receiptId As Integer = 0, receiptNumber As String = String.Empty
                 ' A receipt is created only for a positive paid amount; otherwise ReceiptID is
                 ' left unset and no fee is written.
                 If amount > 0 Then
                     ' The number is the current receipt count plus one, padded to six digits.
                     ' For example, 41 existing receipts give "CO000042".
                     Dim thisReceiptNumber As Integer = GetReceiptCount(sqlDestConnection) + 1
-                    receiptNumber1 = "CO" & thisReceiptNumber.ToString().PadLeft(6, "0")
+                    receiptNumber = "CO" & thisReceiptNumber.ToString().PadLeft(6, "0")
 
-                    Dim newReceipt As New Domain.Receipt() With {.ReceiptNumber = receiptNumber1, .ReceiptDateTime = validatedDoc.RecordDateTime, .CreateDateTime = Now, .Amount = amount}
+                    Dim newReceipt As New Domain.Receipt() With {.ReceiptNumber = receiptNumber, .ReceiptDateTime = validatedDoc.RecordDateTime, .CreateDateTime = Now, .Amount = amount}
                     ' The receipt must be stored before GetNewRecordID runs, so the returned
                     ' ID is this receipt's. It must also be set on the document before
                     ' InsertDocRecord.
                     DataController.receipt.StoreReceipt(newReceipt)
 
-                    receiptId1 = GetNewRecordID(sqlDestConnection, "Receipts")
-                    validatedDoc.ReceiptID = receiptId1
+                    receiptId = GetNewRecordID(sqlDestConnection, "Receipts")
+                    validatedDoc.ReceiptID = receiptId
 
                 End If
 
@@ -172,8 +172,7 @@ Partial Module modMain
                     ' document.
                     docId = GetNewRecordID(sqlDestConnection, "Documents")
 
-                    Dim documentIDsql As String = instID.ToString()
-                    Dim conversionKey = New Domain.ConversionKey() With {.DocID = docId, .DocumentID = documentIDsql, .Department = deptId.ToString(), .AttachmentID = String.Empty}
+                    Dim conversionKey = New Domain.ConversionKey() With {.DocID = docId, .DocumentID = instID.ToString(), .Department = deptId.ToString(), .AttachmentID = String.Empty}
                     DataController.ConversionKeyProvider.StoreConversionKey(conversionKey)
 
                     Dim docInstrument = validator.ValidateDocInstrument(docId)
@@ -184,11 +183,10 @@ Partial Module modMain
 
                     If amount > 0 Then
                         'Record an additional fee record for the filing fee.
-                        InsertFees(sqlDestConnection, receiptId1, docId, docInstrument.InstrumentId, deptId, amount)
+                        InsertFees(sqlDestConnection, receiptId, docId, docInstrument.InstrumentId, deptId, amount)
                     End If
                 End If
             Else
-                Dim sUnexpectedDocType As String = sInstCodeFromDoc
                 WriteConversionLog(Nothing, log.DocNumber, sBaseInst, sInstCodeFromDoc, "Unexpected Doc Type", "Unexpected Doc Type, Document Not Converted", "Unexpected Doc Type, Document Not Converted", ConversionSections.AcclaimDocuments.ToString(), EventType.Unexpected_DocType.ToString())
             End If
 
