@@ -112,11 +112,11 @@ Partial Module modMain
     Public Sub ProcessAcclaimParties(ByVal dataReader As OleDb.OleDbDataReader, ByVal sqlDestConnection As SqlClient.SqlConnection, ByVal status As Status, ByVal logsList As Generic.List(Of Domain.ConversionLog))
 
         Dim partyValidator As New PartiesValidator
-        Dim documentType As PartiesValidator.PartyType = PartiesValidator.PartyType.Grantor
+        Dim partyType As PartiesValidator.PartyType = PartiesValidator.PartyType.Grantor
         Dim documentID As Integer
         Dim documentKey As String
         Dim documentNumber As String = String.Empty
-        Dim partyType As Integer
+        Dim partyTypeCode As Integer
         Dim partySort As Integer
         Dim party As Domain.Party
         Dim conversionLog As New Domain.ConversionLog
@@ -127,7 +127,7 @@ Partial Module modMain
             ' The source key is read as an integer and passed as text to find the converted
             ' document. An ID of 0 or less means no converted document was found, and the party is
             ' skipped without a log entry.
-            documentKey = CInt(GetDataFieldAsInteger(dataReader, sPartyDocKeyField, logsList, conversionLog)).ToString
+            documentKey = GetDataFieldAsInteger(dataReader, sPartyDocKeyField, logsList, conversionLog).ToString
             documentID = GetKeyId(sqlDestConnection, documentKey)
             documentNumber = String.Empty
 
@@ -139,21 +139,21 @@ Partial Module modMain
                 conversionLog.DocID = documentID
                 conversionLog.DocNumber = documentNumber
 
-                partyType = GetDataFieldAsInteger(dataReader, sPartyTypeField, logsList, conversionLog)
+                partyTypeCode = GetDataFieldAsInteger(dataReader, sPartyTypeField, logsList, conversionLog)
 
                 ' Only 0 means grantor; every other value is treated as grantee.
-                If partyType = 0 Then
-                    documentType = PartiesValidator.PartyType.Grantor
+                If partyTypeCode = 0 Then
+                    partyType = PartiesValidator.PartyType.Grantor
                 Else
-                    documentType = PartiesValidator.PartyType.Grantee
+                    partyType = PartiesValidator.PartyType.Grantee
                 End If
 
                 partyValidator.setPartyName(GetDataField(dataReader, sPartyNameField), logsList, conversionLog)
-                partySort = GetPartySort(sqlDestConnection, documentID, documentType)
+                partySort = GetPartySort(sqlDestConnection, documentID, partyType)
                 ' The party goes one past the value GetPartySort returns for this document and
                 ' side; for example, 2 gives sort order 3.
                 partyValidator.setSortOrder(partySort + 1, logsList, conversionLog)
-                partyValidator.setPartyType(documentType)
+                partyValidator.setPartyType(partyType)
                 partyValidator.setDocID(documentID)
                 party = New Domain.Party
                 party = partyValidator.Validate()
