@@ -25,24 +25,23 @@ Partial Module modMain
         Dim UtilLog As New ConversionLogWriter(GlobalMethods.ConversionSections.AcclaimDocuments)
         ' Holds the document number once it is found, so both exception logs can name it; an error
         ' before then logs an empty number.
-        Dim logMessage As String = String.Empty
+        Dim docNumber As String = String.Empty
 
 
         Try
-            Dim doc As Integer = GlobalMethods.GetDataFieldAsInteger(dataReader, legalDocKeyField, logEvents, convLog)
+            Dim docKey As Integer = GlobalMethods.GetDataFieldAsInteger(dataReader, legalDocKeyField, logEvents, convLog)
             ' The integer key is turned back into a string because GetKeyId looks documents up by
             ' string.
-            Dim mVol As String = doc.ToString()
 
-            mDocID = GetKeyId(sqlDestConnection, mVol)
+            mDocID = GetKeyId(sqlDestConnection, docKey.ToString())
             If mDocID > 0 Then
                 Dim subdiv As String
                 Dim subdivID As Integer
 
                 legalsValidator.setDocID(mDocID)
-                logMessage = GetDocNumber(sqlDestConnection, mDocID)
-                status.UpdateStatus("Converting legals for doc#  " & logMessage, False)
-                convLog.DocNumber = logMessage
+                docNumber = GetDocNumber(sqlDestConnection, mDocID)
+                status.UpdateStatus("Converting legals for doc#  " & docNumber, False)
+                convLog.DocNumber = docNumber
 
                 subdiv = GetDataField(dataReader, legalSubdivisionField)
                 ' The lookup has its own handler, so a failed subdivision lookup is logged while
@@ -57,7 +56,7 @@ Partial Module modMain
                         End If
                     End If
                 Catch ex As Exception
-                    ConversionLogWriter.LogException(mDocID, logMessage, GlobalMethods.ConversionSections.AcclaimLegals, "Exception occurred while writing legal record", ex, EventType.Exception)
+                    ConversionLogWriter.LogException(mDocID, docNumber, GlobalMethods.ConversionSections.AcclaimLegals, "Exception occurred while writing legal record", ex, EventType.Exception)
 
                 End Try
 
@@ -85,7 +84,7 @@ Partial Module modMain
 
             End If
         Catch ex As Exception
-            ConversionLogWriter.LogException(mDocID, logMessage, GlobalMethods.ConversionSections.AcclaimLegals, "Exception occurred while writing legal record", ex, EventType.Exception)
+            ConversionLogWriter.LogException(mDocID, docNumber, GlobalMethods.ConversionSections.AcclaimLegals, "Exception occurred while writing legal record", ex, EventType.Exception)
         End Try
 
         ' The DocID is stamped after the try, so entries logged before the document was resolved
@@ -109,8 +108,8 @@ Partial Module modMain
         Dim cmdCount
         Dim rs As New DataTable
         Dim cmdDest As New SqlCommand
-        Dim cmdPart, daPart
-        Dim drPart As OleDbDataReader
+        Dim cmdLegals, daLegals
+        Dim drLegals As OleDbDataReader
         Dim strSQL As String
         Dim msg As String = String.Empty
         Dim dept As String = frmMain.cboDeptImageList.Text
@@ -118,11 +117,11 @@ Partial Module modMain
         Dim totalCount As Integer = 0
         Dim logEvents As New List(Of Domain.ConversionLog)
 
-        cmdPart = New OleDbCommand
+        cmdLegals = New OleDbCommand
         cmdCount = New OleDbCommand
-        daPart = New OleDbDataAdapter
+        daLegals = New OleDbDataAdapter
 
-        cmdPart.Connection = conSrc
+        cmdLegals.Connection = conSrc
         cmdCount.Connection = conSrc
 
         cmdDest.Connection = sqlDestConnection
@@ -130,7 +129,7 @@ Partial Module modMain
 
         Dim toTable As String = legalsTable
 
-        cmdPart.Connection = conSrc
+        cmdLegals.Connection = conSrc
         cmdDest.Connection = sqlDestConnection
 
         ' Rows are ordered by record date, instrument number and sequence, so each document's
@@ -146,7 +145,7 @@ Partial Module modMain
                           " and tblDocLegal.DeletedAfterVerify = 0" & _
                           " ORDER BY tblTransactionItem.RecordDate, tblTransactionItem.InstrumentNumber, Sequence"
 
-        cmdPart.CommandText = strSQL
+        cmdLegals.CommandText = strSQL
 
         ' This WHERE clause must match the main query, or the progress total will not match the
         ' rows read.
@@ -161,23 +160,23 @@ Partial Module modMain
             ' Appending "" lets Val turn a null result into 0.
             totalCount = Val(cmdCount.ExecuteScalar & "")
         Else
-            daPart.SelectCommand = cmdPart
+            daLegals.SelectCommand = cmdLegals
             ' A timeout of 0 lets the fill run with no time limit.
-            daPart.SelectCommand.CommandTimeout = 0
-            daPart.Fill(rs)
+            daLegals.SelectCommand.CommandTimeout = 0
+            daLegals.Fill(rs)
             totalCount = rs.Rows.Count
         End If
 
         Dim status As New Status(totalCount)
-        drPart = cmdPart.executeReader
+        drLegals = cmdLegals.executeReader
         ' Read runs before the cancel flag is checked, so a cancel drops the row just read and
         ' stops.
-        While drPart.Read And frmMain.CheckBoxCancel.Checked = False
+        While drLegals.Read And frmMain.CheckBoxCancel.Checked = False
             status.incrementCount()
-            ProcessAcclaimLaserficheLegalUpdates(drPart, sqlDestConnection, status)
+            ProcessAcclaimLaserficheLegalUpdates(drLegals, sqlDestConnection, status)
         End While
-        drPart.Close()
-        cmdPart.Dispose()
+        drLegals.Close()
+        cmdLegals.Dispose()
         cmdDest.Dispose()
         cmdCount.Dispose()
     End Sub
