@@ -54,21 +54,21 @@ Partial Module modMain
                 status.UpdateStatus("Converting legals for doc#  " & instrN, False)
                 convLog.DocNumber = instrN
 
-                Dim subStr As String = GetDataField(dataReader, legalSubdivisionField)
+                Dim subdivName As String = GetDataField(dataReader, legalSubdivisionField)
                 ' This inner handler lets a failed subdivision lookup be logged while the rest of
                 ' the legal still converts.
                 Try
-                    If Not String.IsNullOrWhiteSpace(subStr) Then
-                        Dim subID As Integer = GetSubIDByCode(sqlDestConnection, subStr)
+                    If Not String.IsNullOrWhiteSpace(subdivName) Then
+                        Dim subID As Integer = GetSubIDByCode(sqlDestConnection, subdivName)
                         If subID > 0 Then
                             validator.setSubdivisionID(subID)
                         Else
                             ' Unmatched names are logged only if they contain SUBDIV or CONDO.
                             ' "SECTION LAND" and other names are left without a subdivision and
                             ' produce no log entry.
-                            If subStr <> "SECTION LAND" Then
-                                If subStr.ToUpper.Contains("SUBDIV") Or subStr.ToUpper.Contains("CONDO") Then
-                                    ConversionLogWriter.logErrorMessages("Subdivision", EventType.Invalid_Subdivision.ToString.Replace("_", " "), "Invalid Subdivision Name", "Unable to find subdivsion in the subdivision lookup table", subStr, "", conversionLogs, convLog)
+                            If subdivName <> "SECTION LAND" Then
+                                If subdivName.ToUpper.Contains("SUBDIV") Or subdivName.ToUpper.Contains("CONDO") Then
+                                    ConversionLogWriter.logErrorMessages("Subdivision", EventType.Invalid_Subdivision.ToString.Replace("_", " "), "Invalid Subdivision Name", "Unable to find subdivsion in the subdivision lookup table", subdivName, "", conversionLogs, convLog)
                                 End If
                             End If
                         End If
@@ -100,8 +100,8 @@ Partial Module modMain
                 validator.setCustom2(GetDataField(dataReader, legalUnitField), conversionLogs, convLog)
                 validator.setPage(GetDataFieldAsInteger(dataReader, legalPageField, conversionLogs, convLog))
                 ' Places this legal after the document's existing ones; a returned 2 gives sort 3.
-                Dim fillNum As Integer = getLegalSort(sqlDestConnection, docId)
-                validator.setLegalSort(fillNum + 1)
+                Dim existingLegalSort As Integer = GetLegalSort(sqlDestConnection, docId)
+                validator.setLegalSort(existingLegalSort + 1)
                 Dim legalRecord As Legal = validator.Validate()
                 legals.StoreLegal(legalRecord)
             End If
@@ -138,7 +138,7 @@ Partial Module modMain
         Dim convLog As New ConversionLog
         Dim convLogs As New List(Of ConversionLog)
 
-        Dim sqlSource As String = String.Empty
+        Dim sourceTable As String = String.Empty
 
         cmdSrc = New OleDb.OleDbCommand
         cmdCount = New OleDb.OleDbCommand
@@ -152,8 +152,8 @@ Partial Module modMain
 
         Dim deptValue As String = frmMain.cboDeptImageList.Text
 
-        Dim comd As String
-        sqlSource = documentsTable
+        Dim sql As String
+        sourceTable = documentsTable
 
         Dim numrows As Integer = 0
 
@@ -162,14 +162,14 @@ Partial Module modMain
 
         ' Only unexpunged, unsealed rows recorded before the cutoff and having an instrument
         ' number are read. Ordering by date, then instrument number, fixes the processing order.
-        comd = "SELECT * FROM " & sqlSource & " WHERE RecordDate < '09/24/2012' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null " & _
+        sql = "SELECT * FROM " & sourceTable & " WHERE RecordDate < '09/24/2012' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null " & _
             "ORDER BY RecordDate, instrumentnumber"
-        cmdSrc.CommandText = comd
+        cmdSrc.CommandText = sql
         If ApplicationDeployment.IsNetworkDeployed Or frmMain.chkDataTable.Checked = False Then
             ' This filter must match the select's, or the progress total will not match the rows
             ' read.
-            comd = "SELECT COUNT(*) FROM " & sqlSource & " WHERE RecordDate < '09/24/2012' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null "
-            cmdCount.CommandText = comd
+            sql = "SELECT COUNT(*) FROM " & sourceTable & " WHERE RecordDate < '09/24/2012' And IsExpunged = 0 and IsSealed = 0 and instrumentNumber is not null "
+            cmdCount.CommandText = sql
             numrows = Val(cmdCount.ExecuteScalar & "")
         Else
             adpSrc.SelectCommand = cmdSrc
