@@ -94,8 +94,8 @@ Partial Module modMain
                 Dim validator As New DocumentsValidator
                 validator.setDocNumber(docNumber)
 
-                Dim D_recordDateField As DateTime = GlobalMethods.GetDataFieldAsDateTime(dataReader, recordDateField, conLogs, thisConversionLog, "")
-                validator.setRecordingDateTime(D_recordDateField, DEFAULT_DATE, conLogs, thisConversionLog)
+                Dim recordDate As DateTime = GlobalMethods.GetDataFieldAsDateTime(dataReader, recordDateField, conLogs, thisConversionLog, "")
+                validator.setRecordingDateTime(recordDate, DEFAULT_DATE, conLogs, thisConversionLog)
 
                 validator.setReturnTo(GlobalMethods.GetDataField(dataReader, returnToField), conLogs, thisConversionLog)
                 validator.setReturnAdd1(GlobalMethods.GetDataField(dataReader, returnAdd1Field), conLogs, thisConversionLog)
@@ -160,9 +160,9 @@ Partial Module modMain
         Dim dt As New DataTable
         Dim cmd As Object
         Dim sqlCmd As New SqlCommand
-        Dim oleD As Object
+        Dim adapter As Object
         Dim stmt As String
-        Dim BodyID As String = String.Empty
+        Dim tableName As String = String.Empty
 
         Dim imageListName As String
         imageListName = My.Forms.frmMain.cboDeptImageList.Text
@@ -175,16 +175,16 @@ Partial Module modMain
         Dim conLogs As List(Of ConversionLog) = New List(Of ConversionLog)
 
         cmd = New OleDbCommand
-        Dim addCmd As Object = New OleDbCommand
-        oleD = New OleDbDataAdapter
+        Dim countCmd As Object = New OleDbCommand
+        adapter = New OleDbDataAdapter
         cmd.Connection = conSrc
-        addCmd.Connection = conSrc
+        countCmd.Connection = conSrc
         sqlCmd.Connection = sqlDestConnection
 
         ' Cleared at the start so a warning from an earlier run does not carry over.
         GlobalMethods.mWarning = False
 
-        BodyID = relatedDocsTable
+        tableName = relatedDocsTable
 
         cmd.Connection = conSrc
         sqlCmd.Connection = sqlDestConnection
@@ -236,17 +236,17 @@ Partial Module modMain
                     "     And transItem1.IsExpunged = 0 and transItem1.IsSealed = 0    " & _
                     "    and ToTransactionItemId is not null "
             End If
-            addCmd.CommandText = stmt
+            countCmd.CommandText = stmt
 
             ' Appending "" turns a null result into an empty string, which Val reads as 0.
-            totalRecords = CInt(Val(addCmd.ExecuteScalar & ""))
+            totalRecords = Val(countCmd.ExecuteScalar & "")
         Else
-            oleD.SelectCommand = cmd
+            adapter.SelectCommand = cmd
 
             ' 0 removes the command time limit so a large fill is not cut off.
-            oleD.SelectCommand.CommandTimeout = 0
+            adapter.SelectCommand.CommandTimeout = 0
 
-            oleD.Fill(dt)
+            adapter.Fill(dt)
 
             totalRecords = dt.Rows.Count
         End If
