@@ -28,8 +28,6 @@ Partial Module modMain
         Dim validator As RelatedDocsValidator
         Dim toItemId As Integer
         Dim fromItemId As Integer
-        Dim fromItemKey As String
-        Dim toItemKey As String
         Dim relatedDoc As ConversionDomain.RelatedDocument
 
         docId = 0
@@ -45,14 +43,12 @@ Partial Module modMain
 
         Try
             fromItemId = GlobalMethods.GetDataFieldAsInteger(dataReader, "FromTransactionItemId", conversionLogs, conversionLog)
-            fromItemKey = fromItemId.ToString()
-            docId = GlobalMethods.GetKeyId(sqlDestconnection, fromItemKey)
+            docId = GlobalMethods.GetKeyId(sqlDestconnection, fromItemId.ToString())
             docNumber = GlobalMethods.GetDataField(dataReader, "FromInstNum")
             conversionLog.DocNumber = docNumber
 
             toItemId = GlobalMethods.GetDataFieldAsInteger(dataReader, "ToTransactionItemId", conversionLogs, conversionLog)
-            toItemKey = toItemId.ToString()
-            relatedDocId = GlobalMethods.GetKeyId(sqlDestconnection, toItemKey)
+            relatedDocId = GlobalMethods.GetKeyId(sqlDestconnection, toItemId.ToString())
             relatedDocNumber = GlobalMethods.GetDataField(dataReader, "ToInstNum")
 
             status.UpdateStatus("Converting Acclaim related doc#  " & docNumber, False)
@@ -66,13 +62,13 @@ Partial Module modMain
                 ' The to-item has no stored key, so look the related document up by instrument
                 ' number within the from-document's department.
                 If relatedDocId = 0 Then
-                    sql = "SELECT departmentId FROM Documents WHERE docid = " & CStr(docId)
+                    sql = "SELECT departmentId FROM Documents WHERE docid = " & docId
                     cmd.CommandText = sql
                     ' CInt of Nothing is 0, so a missing document gives department 0 rather than
                     ' an error.
                     departmentId = CInt(cmd.ExecuteScalar())
 
-                    sql = "SELECT docid FROM Documents WHERE docnumber = @docNumber and departmentId = " & CStr(departmentId)
+                    sql = "SELECT docid FROM Documents WHERE docnumber = @docNumber and departmentId = " & departmentId
                     cmd.CommandText = sql
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@docNumber", relatedDocNumber)
@@ -167,7 +163,7 @@ Partial Module modMain
             End If
             countCmd.CommandText = sql
             ' Appending "" turns a null count into an empty string, which Val reads as 0.
-            totalCount = CInt(Val(countCmd.ExecuteScalar() & ""))
+            totalCount = Val(countCmd.ExecuteScalar() & "")
         Else
             adapter.SelectCommand = selectCmd
             ' A timeout of 0 lets the fill wait without limit.
@@ -185,7 +181,7 @@ Partial Module modMain
             statusWindow.incrementCount()
             Try
                 transactionItemId = GlobalMethods.GetDataFieldAsInteger(reader, marriageLicenseNumberField, Nothing, Nothing)
-                sql = "SELECT * FROM tblTransactionItem WHERE TransactionItemId = " & CStr(transactionItemId)
+                sql = "SELECT * FROM tblTransactionItem WHERE TransactionItemId = " & transactionItemId
                 transactionCmd.CommandText = sql
                 transactionReader = transactionCmd.executeReader()
                 ' Reset for each license so an earlier match does not carry over.
