@@ -20,16 +20,14 @@ Partial Module modMain
         Dim ceremonyType As String
         Dim docNumber As String
 
-        Dim lawFirmID As Integer
+        Dim marriageLicenseDeptID As Integer
         Dim validator As New MarriageLicensesValidator()
         Dim validatedMarriageLicense As ConversionStorage.Domain.MarriageLicense
         ' Starts at 0 so the catch block and the final log stamping still have an ID if the lookup
         ' throws.
         docID = 0
         Dim acclaimRecID As String
-        Dim instrumentNumber As String
-        Dim importedLicense As ConversionLog
-        Dim newParty As ConversionLog
+        Dim licenseLog As ConversionLog
         Dim issuedDate As Date
         Dim effectiveDate, expirationDate As Date
         Dim stateID As Integer
@@ -39,20 +37,19 @@ Partial Module modMain
 
         log.ConversionSection = ConversionSections.AcclaimMarriageLic.ToString
         ' Both names point to the same object until the catch block assigns log a new one, so
-        ' entries tied to importedLicense are unaffected.
-        importedLicense = log
+        ' entries tied to licenseLog are unaffected.
+        licenseLog = log
 
         docNumber = String.Empty
         Dim newRecID As Integer? = Nothing
 
         Try
-            lawFirmID = GetDepartmentID(sqlDestConnection, MARRIAGE_LICENSE_DEPT_NAME)
+            marriageLicenseDeptID = GetDepartmentID(sqlDestConnection, MARRIAGE_LICENSE_DEPT_NAME)
 
             'Instrument Number 
             acclaimRecID = GetDataField(transItemDataReader, sTransactionItemIdField)
 
-            instrumentNumber = acclaimRecID
-            docID = GetKeyId(sqlDestConnection, instrumentNumber)
+            docID = GetKeyId(sqlDestConnection, acclaimRecID)
 
             docNumber = GetDocNumber(sqlDestConnection, docID)
 
@@ -64,45 +61,45 @@ Partial Module modMain
             ' Nothing is validated or stored unless a destination document exists; the status
             ' message above is still shown.
             If docID > 0 Then
-                docNumber = Cleaner.cleanText(docNumber, logsList, importedLicense)
-                importedLicense.DocNumber = docNumber
+                docNumber = Cleaner.cleanText(docNumber, logsList, licenseLog)
+                licenseLog.DocNumber = docNumber
                 'RECORDED DOC ID
                 validator.setRecordedDocID(docID)
                 ' LICENSE NUMBER
                 validator.setLicenseNumber(docNumber)
                 ' INSTRUMENT DATE
-                Dim recordDate As DateTime = GetDataFieldAsDate(transItemDataReader, recordDateField, logsList, importedLicense)
-                validator.setRecordedDate(recordDate, logsList, importedLicense)
+                Dim recordDate As DateTime = GetDataFieldAsDate(transItemDataReader, recordDateField, logsList, licenseLog)
+                validator.setRecordedDate(recordDate, logsList, licenseLog)
                 'MARRIAGE DATE
-                validator.setMarriageDate(GetDataFieldAsDate(transItemDataReader, marriageDateField, logsList, importedLicense), DEFAULT_DATE, logsList, importedLicense)
+                validator.setMarriageDate(GetDataFieldAsDate(transItemDataReader, marriageDateField, logsList, licenseLog), DEFAULT_DATE, logsList, licenseLog)
                 'APPLICATION/ISSUED DATE
-                issuedDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageIssuedDateField, logsList, importedLicense)
-                effectiveDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageEffectiveDateField, logsList, importedLicense)
-                expirationDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageExpireDateField, logsList, importedLicense)
+                issuedDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageIssuedDateField, logsList, licenseLog)
+                effectiveDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageEffectiveDateField, logsList, licenseLog)
+                expirationDate = GetDataFieldAsDate(marriageLicenseDataReader, marriageExpireDateField, logsList, licenseLog)
                 If effectiveDate <> Nothing Then
-                    validator.setApplicationDate(effectiveDate, logsList, importedLicense)
+                    validator.setApplicationDate(effectiveDate, logsList, licenseLog)
                 Else
                     If expirationDate <> Nothing Then
-                        validator.setApplicationDate(expirationDate, logsList, importedLicense)
+                        validator.setApplicationDate(expirationDate, logsList, licenseLog)
                     Else
-                        validator.setApplicationDate(recordDate, logsList, importedLicense)
+                        validator.setApplicationDate(recordDate, logsList, licenseLog)
                     End If
 
                 End If
                 ' MAIL To street
-                validator.setMailToStreet(GetDataField(transItemDataReader, marriageMailtoStreetField), logsList, importedLicense)
+                validator.setMailToStreet(GetDataField(transItemDataReader, marriageMailtoStreetField), logsList, licenseLog)
                 ' MAIL To city
-                validator.setMailToCity(GetDataField(transItemDataReader, marriageMailToCityField), logsList, importedLicense)
+                validator.setMailToCity(GetDataField(transItemDataReader, marriageMailToCityField), logsList, licenseLog)
                 'MAIL TO STATE
                 state = GetDataField(transItemDataReader, marriageMailToStateField)
                 ' The validator takes the destination state ID, not the source abbreviation.
                 stateID = GetStateCodeFromAbbrev(sqlDestConnection, state)
-                validator.setMailToState(stateID, sqlDestConnection, logsList, importedLicense)
+                validator.setMailToState(stateID, sqlDestConnection, logsList, licenseLog)
                 'MAIL TO zip
-                validator.setMailToZip(GetDataField(transItemDataReader, marriageMailToZipField), logsList, importedLicense)
+                validator.setMailToZip(GetDataField(transItemDataReader, marriageMailToZipField), logsList, licenseLog)
                 'MARRIAGE TYPE
                 ceremonyType = GetCeremonyType(GetDataField(transItemDataReader, marriageTypeField))
-                validator.setMarriageType(ceremonyType, logsList, importedLicense)
+                validator.setMarriageType(ceremonyType, logsList, licenseLog)
                 '''// MARRIED/NOT MARRIED
                 validator.setMaritalStatus(GetDataField(transItemDataReader, marriageStatusField), Nothing, Nothing)
 
@@ -115,7 +112,7 @@ Partial Module modMain
                 newRecID = GetNewRecordID(sqlDestConnection, "MarriageLicenses")
 
                 ProcessMarriagePartiesFromMainData(marriageLicenseDataReader, transItemDataReader, sqlDestConnection,
-                                                     docID, docNumber, importedLicense, logsList, newRecID)
+                                                     docID, docNumber, licenseLog, logsList, newRecID)
 
             End If
 
@@ -131,8 +128,7 @@ Partial Module modMain
             log.Comment = "Exception occurred writing marriage license record"
             log.ConversionSection = ConversionSections.AcclaimMarriageLic.ToString
             log.Type = EventType.Exception.ToString
-            newParty = log
-            logsList.Add(newParty)
+            logsList.Add(log)
 
         End Try
         ' Every log gathered for this record gets the final docID, which is 0 if no document was
