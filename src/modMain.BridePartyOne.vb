@@ -19,7 +19,7 @@ Partial Module modMain
 										ByVal logsList As List(Of ConversionStorage.Domain.ConversionLog),
 										ByVal licenseId As Integer?)
 		'ensure that exceptions during processing this record so that it doesn't stop the whole process, but rather creates a log item, and continues to process any remaining records
-		Dim uptMarriageParty As ConversionStorage.Domain.MarriageParty
+		Dim validatedParty As ConversionStorage.Domain.MarriageParty
 		Dim marriagePartiesID As Integer
 		Dim partyValidator As MarriagePartiesValidator
 		Dim strMarriagePartyProofID As String
@@ -27,7 +27,7 @@ Partial Module modMain
 		Dim strMarriagePartyProofAge As String
 		Dim intPartyState As Integer
 		Dim marriagePartyState As String
-		Dim strMariageEndStatus As String
+		Dim strMarriageEndStatus As String
 		Dim intMarriageEndStatus As Integer
 		' Collects the father and mother records so that one StoreMarriagePartyParents call writes
 		' both.
@@ -101,10 +101,10 @@ Partial Module modMain
 				intPartyState = GetStateCodeFromAbbrev(sqlDestConnection, marriagePartyState)
 				partyValidator.setState(intPartyState, sqlDestConnection, logsList, logTemplate)
 
-				strMariageEndStatus = GetDataField(marriageLicenseDataReader, marriagePartyMaritalStatusField)
+				strMarriageEndStatus = GetDataField(marriageLicenseDataReader, marriagePartyMaritalStatusField)
 				' setEndReasonID takes no log list, so GetMarriageEndID maps the marital status
 				' text to an ID beforehand.
-				intMarriageEndStatus = GetMarriageEndID(strMariageEndStatus)
+				intMarriageEndStatus = GetMarriageEndID(strMarriageEndStatus)
 				partyValidator.setEndReasonID(intMarriageEndStatus)
 
 				partyValidator.setPreviousPartner(GetDataField(
@@ -144,13 +144,13 @@ Partial Module modMain
 			End Try
 
 			'validate all data from above was set into the properties correctly
-			uptMarriageParty = New ConversionStorage.Domain.MarriageParty()
+			validatedParty = New ConversionStorage.Domain.MarriageParty()
 			' The object that Validate returns is the one handed to StoreMarriageParty.
-			uptMarriageParty = partyValidator.Validate()
+			validatedParty = partyValidator.Validate()
 
 			marriagePartiesID = 0
 			'write into the database
-			MarriageParty.StoreMarriageParty(uptMarriageParty)
+			MarriageParty.StoreMarriageParty(validatedParty)
 			' The party ID is read back only after StoreMarriageParty has written the row, so this
 			' call must follow the store, and both parent records depend on its value. If the
 			' store throws, the outer handler logs the exception and no parents are written.
@@ -210,8 +210,7 @@ Partial Module modMain
 			log.ConversionSection = ConversionSections.MarriageParties.ToString()
 			log.Type = EventType.Exception.ToString()
 
-			Dim logItem = log
-			logsList.Add(logItem)
+			logsList.Add(log)
 		End Try
 
 	End Sub
