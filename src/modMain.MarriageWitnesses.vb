@@ -170,7 +170,7 @@ Partial Module modMain
             Dim dataAdapter As New Odbc.OdbcDataAdapter
             Dim partyReader As Odbc.OdbcDataReader
             Dim curSqlStmt As String
-            Dim i_license_number As String
+            Dim licenseNumber As String
             ' Passed to the reader and cleaner calls so their log entries carry this section. The
             ' exception entry in the Catch block sets its own MarriageParties section instead.
             Dim logTemplate As New ConversionStorage.Domain.ConversionLog With {.ConversionSection = GlobalMethods.ConversionSections.AcclaimMarriageLic.ToString}
@@ -182,13 +182,13 @@ Partial Module modMain
             Dim iGroomIndex As Integer
 
             'get data from the reader
-            i_license_number = GlobalMethods.GetDataFieldAsInteger(dataReader, marriageLicenseNumberField, logs, logTemplate)
+            licenseNumber = GlobalMethods.GetDataFieldAsInteger(dataReader, marriageLicenseNumberField, logs, logTemplate)
             ' The cleaned license number is the value bound to the placeholder in both queries
             ' below.
-            i_license_number = Cleaner.cleanText(i_license_number, logs, logTemplate)
+            licenseNumber = Cleaner.cleanText(licenseNumber, logs, logTemplate)
 
             'pass the license number as a parameter
-            sqlCommand.Parameters.AddWithValue("@licenseNumber", i_license_number)
+            sqlCommand.Parameters.AddWithValue("@licenseNumber", licenseNumber)
 
             '------------------
             'get the brides
