@@ -98,8 +98,7 @@ Partial Module modMain
 
             ' This must run after the store call so the lookup sees the row just written. The
             ' table name is passed exactly as the destination expects it.
-            Dim partyID As Integer = GetNewRecordID(sqlDestConnection, "MarriageParties")
-            Return partyID
+            Return GetNewRecordID(sqlDestConnection, "MarriageParties")
 
         Catch ex As Exception
             ' A fresh log replaces the shared template so field details from the setters are not
@@ -223,7 +222,7 @@ Partial Module modMain
         'initiate connection objects
         Dim sQry As String = String.Empty
         Dim oCmd As New SqlClient.SqlCommand
-        Dim sLicNumber As String = String.Empty, Locale As String
+        Dim sLicNumber As String = String.Empty, deptImageList As String
 
         Dim InstrumentsDBDictionary As Dictionary(Of Integer, String)
 
@@ -232,7 +231,7 @@ Partial Module modMain
         Dim NewDocID As Integer
         Dim totalCount As Integer = 0
         Dim status As Status
-        Locale = frmMain.cboDeptImageList.Text
+        deptImageList = frmMain.cboDeptImageList.Text
 
         Dim MarriageLicConversionLog As New ConversionLog()
 
@@ -306,18 +305,18 @@ Partial Module modMain
         odbcDataReader = odbcCommand.executeReader
 
         Dim instrNo As String, documentType As String
-        Dim docID As Integer, transItemId As Integer
+        Dim transactionId As Integer, transItemId As Integer
         Dim NewLicenseID As Integer
         ' Cancel is checked before each row. Records already converted stay stored, so a cancelled
         ' run leaves a partial conversion.
         While (odbcDataReader.Read() = True) And frmMain.CheckBoxCancel.Checked = False
             status.incrementCount()
             transItemId = GetDataFieldAsInteger(odbcDataReader, sTransactionItemIdField)
-            docID = GetDataFieldAsInteger(odbcDataReader, sTransactionIdField)
-            ' docID holds the transaction ID, so this finds an instrument number from any item in
+            transactionId = GetDataFieldAsInteger(odbcDataReader, sTransactionIdField)
+            ' transactionId holds the transaction ID, so this finds an instrument number from any item in
             ' the same transaction. The SQL <> '' test also excludes nulls. When several items
             ' match, ExecuteScalar takes the first row.
-            sQry = "SELECT instrumentNumber FROM tblTransactionItem WHERE transactionId = " & docID & " And instrumentNumber <> '' "
+            sQry = "SELECT instrumentNumber FROM tblTransactionItem WHERE transactionId = " & transactionId & " And instrumentNumber <> '' "
             instrNoCommand.CommandText = sQry
 
             instrNo = instrNoCommand.ExecuteScalar()
@@ -341,10 +340,10 @@ Partial Module modMain
             If NewDocID > 0 Then
                 Dim oCmd1 As New SqlClient.SqlCommand
                 oCmd1.Connection = sqlDestConnection
-                Dim instrNum As String
-                instrNum = "select LicenseID from MarriageLicenses Where LicenseNumber = @LicenseNumber"
+                Dim licenseSql As String
+                licenseSql = "select LicenseID from MarriageLicenses Where LicenseNumber = @LicenseNumber"
 
-                oCmd1.CommandText = instrNum
+                oCmd1.CommandText = licenseSql
                 oCmd1.Parameters.AddWithValue("@LicenseNumber", instrNo)
 
                 ' Val turns a missing row into 0, which selects the create branch.
@@ -352,36 +351,36 @@ Partial Module modMain
 
                 ' An existing license keeps all its own data and only gets the new document ID.
                 If NewLicenseID > 0 Then
-                    instrNum = "Update MarriageLicenses set DocId = " & NewDocID & " Where LicenseID = " & NewLicenseID
-                    oCmd1.CommandText = instrNum
+                    licenseSql = "Update MarriageLicenses set DocId = " & NewDocID & " Where LicenseID = " & NewLicenseID
+                    oCmd1.CommandText = licenseSql
                     oCmd1.ExecuteNonQuery()
                 Else
-                    Dim v As New MarriageLicensesValidator
-                    v.setDocID(NewDocID)
-                    v.setLicenseNumber(instrNo)
+                    Dim licenseValidator As New MarriageLicensesValidator
+                    licenseValidator.setDocID(NewDocID)
+                    licenseValidator.setLicenseNumber(instrNo)
                     ' The source row has one date here, so it fills both the recorded and the
                     ' application date.
                     Dim recDate As Date = GetDataFieldAsDate(odbcDataReader, recordDateField, logsList, MarriageLicConversionLog)
-                    v.setRecordedDate(recDate, logsList, MarriageLicConversionLog)
-                    v.setApplicationDate(recDate, logsList, MarriageLicConversionLog)
-                    v.setMailToStreet(GetDataField(odbcDataReader, marriageMailtoStreetField), logsList, MarriageLicConversionLog)
-                    v.setMailToCity(GetDataField(odbcDataReader, marriageMailToCityField), logsList, MarriageLicConversionLog)
+                    licenseValidator.setRecordedDate(recDate, logsList, MarriageLicConversionLog)
+                    licenseValidator.setApplicationDate(recDate, logsList, MarriageLicConversionLog)
+                    licenseValidator.setMailToStreet(GetDataField(odbcDataReader, marriageMailtoStreetField), logsList, MarriageLicConversionLog)
+                    licenseValidator.setMailToCity(GetDataField(odbcDataReader, marriageMailToCityField), logsList, MarriageLicConversionLog)
 
                     Dim state As String = GetDataField(odbcDataReader, marriageMailToStateField)
                     ' The state arrives as an abbreviation and is turned into a destination state
                     ' code before validation.
                     Dim stateCode As Integer = GetStateCodeFromAbbrev(sqlDestConnection, state)
-                    v.setMailToState(stateCode, sqlDestConnection, logsList, MarriageLicConversionLog)
-                    v.setMailToZip(GetDataField(odbcDataReader, marriageMailToZipField), logsList, MarriageLicConversionLog)
+                    licenseValidator.setMailToState(stateCode, sqlDestConnection, logsList, MarriageLicConversionLog)
+                    licenseValidator.setMailToZip(GetDataField(odbcDataReader, marriageMailToZipField), logsList, MarriageLicConversionLog)
                     ' GetCeremonyType maps the raw source value before the validator sees it.
                     Dim marriageType As String = GetCeremonyType(GetDataField(odbcDataReader, marriageTypeField))
-                    v.setMarriageType(marriageType, logsList, MarriageLicConversionLog)
-                    v.setMaritalStatus(GetDataField(odbcDataReader, marriageStatusField))
+                    licenseValidator.setMarriageType(marriageType, logsList, MarriageLicConversionLog)
+                    licenseValidator.setMaritalStatus(GetDataField(odbcDataReader, marriageStatusField))
 
                     Dim newLicense As New Domain.MarriageLicense
                     ' Validate builds the license that is stored. The object created on the line
                     ' above is replaced.
-                    newLicense = v.Validate()
+                    newLicense = licenseValidator.Validate()
                     DataController.MarriageLicense.StoreLicense(newLicense)
                 End If
                 ' A new command is created and disposed for each row, so parameters never carry
