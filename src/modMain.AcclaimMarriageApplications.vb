@@ -19,8 +19,8 @@ Partial Module modMain
         Dim sBook As String
 
         Dim blnSecured As Boolean
-        Dim sBookNumField As String
-        Dim sPageNumField As String
+        Dim sVolume As String
+        Dim sPage As String
 
         Dim conversionLog As New Domain.ConversionLog() With {.ConversionSection = ConversionSections.AcclaimMarriageLic.ToString()}
 
@@ -84,13 +84,13 @@ Partial Module modMain
                 blnSecured = False
 
                 sBook = GetDataField(dataReader, docBookField)
-                sPageNumField = GetDataField(dataReader, docPageField)
-                sBookNumField = GetDataField(dataReader, docVolField)
+                sPage = GetDataField(dataReader, docPageField)
+                sVolume = GetDataField(dataReader, docVolField)
 
-                If Not String.IsNullOrEmpty(sBook) Or Not String.IsNullOrEmpty(sBookNumField) Or Not String.IsNullOrEmpty(sPageNumField) Then
+                If Not String.IsNullOrEmpty(sBook) Or Not String.IsNullOrEmpty(sVolume) Or Not String.IsNullOrEmpty(sPage) Then
 
                     'The source HAS Book, Page, and/or Volume data
-                    If sBook.StartsWith("0") Or sBookNumField.StartsWith("0") Or sPageNumField.StartsWith("0") Then
+                    If sBook.StartsWith("0") Or sVolume.StartsWith("0") Or sPage.StartsWith("0") Then
 
                         Dim bookVolPageToFix As String = ""
                         Dim bookVolPageDelimiter As String = ""
@@ -100,12 +100,12 @@ Partial Module modMain
                             bookVolPageDelimiter = ","
                         End If
 
-                        If sBookNumField.StartsWith("0") Then
+                        If sVolume.StartsWith("0") Then
                             bookVolPageToFix = bookVolPageToFix & bookVolPageDelimiter & "Volume"
                             bookVolPageDelimiter = ","
                         End If
 
-                        If sPageNumField.StartsWith("0") Then
+                        If sPage.StartsWith("0") Then
                             bookVolPageToFix = bookVolPageToFix & bookVolPageDelimiter & "Page"
                         End If
 
@@ -119,13 +119,13 @@ Partial Module modMain
 
                     If blnSecured Then
 
-                        If Not String.IsNullOrEmpty(sBookNumField) Or Not String.IsNullOrEmpty(sPageNumField) Then
+                        If Not String.IsNullOrEmpty(sVolume) Or Not String.IsNullOrEmpty(sPage) Then
                             ' If we have a volume or a page then fill these fields
 
                             docValidator.setBook(sBook, logsList, conversionLog)
-                            docValidator.setPage(sPageNumField, logsList, conversionLog)
+                            docValidator.setPage(sPage, logsList, conversionLog)
 
-                            docValidator.setVolume(sBookNumField, logsList, conversionLog)
+                            docValidator.setVolume(sVolume, logsList, conversionLog)
 
                         End If
 
@@ -133,7 +133,7 @@ Partial Module modMain
                         'This code implies we have no volume
 
                         docValidator.setBook(sBook, logsList, conversionLog)
-                        docValidator.setPage(sPageNumField, logsList, conversionLog)
+                        docValidator.setPage(sPage, logsList, conversionLog)
 
                     End If
 
@@ -174,8 +174,7 @@ Partial Module modMain
                     ' Read back immediately after the insert, for the same reason as the receipt
                     ' ID.
                     nDocID = GetNewRecordID(sqlDestConnection, "Documents")
-                    Dim COdocumentID As String = nDocLinkKeyID.ToString
-                    Dim oConversionKey As Domain.ConversionKey = New Domain.ConversionKey With {.DocID = nDocID, .DocumentID = COdocumentID, .Department = nDepartmentID.ToString, .AttachmentID = String.Empty}
+                    Dim oConversionKey As Domain.ConversionKey = New Domain.ConversionKey With {.DocID = nDocID, .DocumentID = nDocLinkKeyID.ToString, .Department = nDepartmentID.ToString, .AttachmentID = String.Empty}
                     DataController.ConversionKeyProvider.StoreConversionKey(oConversionKey)
 
                     'DOCUMENT INSTRUMENT
@@ -190,7 +189,6 @@ Partial Module modMain
                 End If
             Else
 
-                Dim docType As String = sInstrument
                 ' Unmapped types are logged and skipped, and nDocID stays 0.
                 WriteConversionLog(0, conversionLog.DocNumber, sDocTypeCode, sInstrument, "Unexpected Doc Type", "Unexpected Doc Type, Document Not Converted",
                     "Unexpected Doc Type, Document Not Converted", ConversionSections.AcclaimDocuments.ToString, EventType.Unexpected_DocType.ToString)
