@@ -17,7 +17,7 @@ Partial Module modMain
 
         Dim excpLog As New ConversionStorage.Domain.ConversionLog
 
-        Dim conversionSection As String
+        Dim sql As String
         Dim numberOfRecords As Integer = 0
         Dim log As New List(Of ConversionStorage.Domain.ConversionLog)
 
@@ -25,39 +25,39 @@ Partial Module modMain
 
         Dim sqlSrcCommand = New OleDb.OleDbCommand
         Dim sqlInstrumentCommand = New OleDb.OleDbCommand
-        Dim sqlTestComand = New OleDb.OleDbCommand
+        Dim sqlCountCommand = New OleDb.OleDbCommand
         Dim dataAdapter = New OleDb.OleDbDataAdapter
 
         sqlSrcCommand.Connection = conSrc
         sqlInstrumentCommand.Connection = conSrc
-        sqlTestComand.Connection = conSrc
+        sqlCountCommand.Connection = conSrc
         sqlDestCommand.Connection = sqlDestConnection
 
         ' acclaimAllMarriageDocTypesToConvert is inserted verbatim, so it must be a non-empty
         ' comma-separated list of DocTypeId values. Ordering by TransactionItemId keeps the
         ' processing order repeatable between runs.
-        conversionSection = "SELECT * FROM tblTransactionItem " & _
+        sql = "SELECT * FROM tblTransactionItem " & _
                             " Where RecordDate is Null" & _
                             " And IsExpunged = 0 and IsSealed = 0 " & _
                             " and DocTypeId in (" & acclaimAllMarriageDocTypesToConvert & ") " & _
                             " ORDER BY TransactionItemId "
 
-        sqlSrcCommand.CommandText = conversionSection
+        sqlSrcCommand.CommandText = sql
 
         ' The count only sizes the progress Status. The DataTable branch loads the whole result
         ' set just to count it, and the rows are then read again through the reader below.
         If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed = True Or _
             frmMain.chkDataTable.Checked = False Then
 
-            conversionSection = "SELECT COUNT(*) FROM tblTransactionItem " & _
+            sql = "SELECT COUNT(*) FROM tblTransactionItem " & _
                             " Where RecordDate is Null" & _
                             " And IsExpunged = 0 and IsSealed = 0 " & _
                             " and DocTypeId in (" & acclaimAllMarriageDocTypesToConvert & ") "
 
-            sqlTestComand.CommandText = conversionSection
+            sqlCountCommand.CommandText = sql
 
             ' Appending "" before Val turns a null scalar into 0 instead of failing.
-            numberOfRecords = Val(sqlTestComand.ExecuteScalar & "")
+            numberOfRecords = Val(sqlCountCommand.ExecuteScalar & "")
         Else
             dataAdapter.SelectCommand = sqlSrcCommand
             dataAdapter.SelectCommand.CommandTimeout = 0
@@ -67,42 +67,42 @@ Partial Module modMain
 
         Dim status As New Status(numberOfRecords)
 
-        Dim recordIndex As OleDb.OleDbDataReader = sqlSrcCommand.executeReader()
+        Dim transItemReader As OleDb.OleDbDataReader = sqlSrcCommand.executeReader()
 
         ' Cancellation is checked once per source record and again inside each child loop.
-        While recordIndex.Read() And frmMain.CheckBoxCancel.Checked = False
+        While transItemReader.Read() And frmMain.CheckBoxCancel.Checked = False
 
             status.incrementCount()
 
-            Dim transactionItemId As Integer = GetDataFieldAsInteger(recordIndex, sTransactionItemIdField, Nothing, Nothing)
-            Dim transactionId As Integer = GetDataFieldAsInteger(recordIndex, sTransactionIdField, Nothing, Nothing)
+            Dim transactionItemId As Integer = GetDataFieldAsInteger(transItemReader, sTransactionItemIdField, Nothing, Nothing)
+            Dim transactionId As Integer = GetDataFieldAsInteger(transItemReader, sTransactionIdField, Nothing, Nothing)
 
             ' Any item in the same transaction that has a non-blank instrument number supplies it.
             ' ExecuteScalar keeps only the first one returned.
-            conversionSection = "SELECT instrumentNumber FROM tblTransactionItem " & _
+            sql = "SELECT instrumentNumber FROM tblTransactionItem " & _
                                 "WHERE transactionId = " & transactionId & _
                                 " And instrumentNumber <> '' "
 
-            sqlInstrumentCommand.CommandText = conversionSection
+            sqlInstrumentCommand.CommandText = sql
 
-            Dim instrumentNumbers As String = sqlInstrumentCommand.ExecuteScalar()
+            Dim instrumentNumber As String = sqlInstrumentCommand.ExecuteScalar()
 
             ' When no number exists, one is built from the transaction id. For example,
             ' transactionId 4512 gives "CU-4512" for a DocType starting with "CU", otherwise
             ' "ML-4512".
-            If String.IsNullOrEmpty(instrumentNumbers) Then
-                Dim docType As String = GetDataField(recordIndex, "DocType")
+            If String.IsNullOrEmpty(instrumentNumber) Then
+                Dim docType As String = GetDataField(transItemReader, "DocType")
                 If docType.StartsWith("CU") Then
-                    instrumentNumbers = "CU-" & transactionId
+                    instrumentNumber = "CU-" & transactionId
                 Else
-                    instrumentNumbers = "ML-" & transactionId
+                    instrumentNumber = "ML-" & transactionId
                 End If
             End If
 
             ' License rows are keyed by the transaction item id.
-            conversionSection = "SELECT * FROM " & marriageLicensesTable & " WHERE MarriageLicenseId = " & transactionItemId
+            sql = "SELECT * FROM " & marriageLicensesTable & " WHERE MarriageLicenseId = " & transactionItemId
 
-            sqlInstrumentCommand.CommandText = conversionSection
+            sqlInstrumentCommand.CommandText = sql
 
             Dim marriageLicenseReader As OleDb.OleDbDataReader
             Dim marriageLicenseSuccess As Boolean = False
@@ -113,7 +113,7 @@ Partial Module modMain
 
                 While marriageLicenseReader.Read() And frmMain.CheckBoxCancel.Checked = False
                     marriageLicenseSuccess = True
-                    ProcessAcclaimNoDateMarriages(recordIndex, marriageLicenseReader, instrumentNumbers, sqlDestConnection, status, log, instrumentCache)
+                    ProcessAcclaimNoDateMarriages(transItemReader, marriageLicenseReader, instrumentNumber, sqlDestConnection, status, log, instrumentCache)
                 End While
 
                 marriageLicenseReader.Close()
@@ -139,12 +139,12 @@ Partial Module modMain
             ' This runs when no license row was processed, including when the license query threw.
             ' That way the item is still converted, without license details.
             If marriageLicenseSuccess = False Then
-                ProcessAcclaimNoDateMarriages(recordIndex, vbNull, instrumentNumbers, sqlDestConnection, status, log, instrumentCache)
+                ProcessAcclaimNoDateMarriages(transItemReader, vbNull, instrumentNumber, sqlDestConnection, status, log, instrumentCache)
             End If
 
-            conversionSection = "SELECT * FROM " & partiesTable & " WHERE TransactionItemId = " & transactionItemId
+            sql = "SELECT * FROM " & partiesTable & " WHERE TransactionItemId = " & transactionItemId
 
-            sqlInstrumentCommand.CommandText = conversionSection
+            sqlInstrumentCommand.CommandText = sql
 
             Dim partiesReader As OleDb.OleDbDataReader
 
@@ -180,7 +180,7 @@ Partial Module modMain
 
         End While
 
-        recordIndex.Close()
+        transItemReader.Close()
         sqlSrcCommand.Dispose()
         sqlDestCommand.Dispose()
         sqlInstrumentCommand.Dispose()
