@@ -94,9 +94,9 @@ Partial Module modMain
 
                     Dim mailtoState As String = GetDataField(transactionItemDataReader, marriageMailToStateField)
                     ' The setter takes a state code, so the abbreviation is converted first.
-                    Dim stateAbbrev As Integer = GetStateCodeFromAbbrev(sqlDestConnection, mailtoState)
+                    Dim stateCode As Integer = GetStateCodeFromAbbrev(sqlDestConnection, mailtoState)
 
-                    marriageLicenseValidator.setMailToState(stateAbbrev, sqlDestConnection, logsList, acclaimLog)
+                    marriageLicenseValidator.setMailToState(stateCode, sqlDestConnection, logsList, acclaimLog)
 
                     marriageLicenseValidator.setMailToZip(GetDataField(transactionItemDataReader, marriageMailToZipField), logsList, acclaimLog)
 
@@ -110,13 +110,13 @@ Partial Module modMain
                     ' Any failure reading these fields is ignored, so the license keeps the
                     ' earlier application date.
                     Try
-                        Dim appliedDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageIssuedDateField, logsList, acclaimLog)
-                        Dim marriageDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageEffectiveDateField, logsList, acclaimLog)
-                        Dim divorceDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageExpireDateField, logsList, acclaimLog)
-                        If marriageDate <> Nothing Then
-                            marriageLicenseValidator.setApplicationDate(marriageDate, logsList, acclaimLog)
-                        ElseIf divorceDate <> Nothing Then
-                            marriageLicenseValidator.setApplicationDate(divorceDate, logsList, acclaimLog)
+                        Dim issuedDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageIssuedDateField, logsList, acclaimLog)
+                        Dim effectiveDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageEffectiveDateField, logsList, acclaimLog)
+                        Dim expirationDate As Date = GetDataFieldAsDate(marriageLicenseDataReader, marriageExpireDateField, logsList, acclaimLog)
+                        If effectiveDate <> Nothing Then
+                            marriageLicenseValidator.setApplicationDate(effectiveDate, logsList, acclaimLog)
+                        ElseIf expirationDate <> Nothing Then
+                            marriageLicenseValidator.setApplicationDate(expirationDate, logsList, acclaimLog)
                         Else
                             marriageLicenseValidator.setApplicationDate(recordedDate, logsList, acclaimLog)
                         End If
