@@ -190,12 +190,11 @@ Partial Module modMain
                     ' Documents insert.
                     documentID = GlobalMethods.GetNewRecordID(sqlDestConnection, "Documents")
 
-                    Dim sAcclaimDocId As String = acclaimDocId.ToString()
                     ' This links the new document ID to the source Acclaim doc ID and department,
                     ' all stored as text.
                     Dim conversionKey As New ConversionStorage.Domain.ConversionKey With {
                         .DocID = documentID,
-                        .DocumentID = sAcclaimDocId,
+                        .DocumentID = acclaimDocId.ToString(),
                         .Department = deptId.ToString(),
                         .AttachmentID = String.Empty
                     }
@@ -216,7 +215,6 @@ Partial Module modMain
                     End If
                 End If
             Else
-                Dim unexpectedDocCode As String = instType
 
                 GlobalMethods.WriteConversionLog(0, convLog.DocNumber, instCode, instType,
                                                  "Unexpected Doc Type",
