@@ -25,17 +25,17 @@ Partial Module modMain
         Dim sImagetype As String 'Image Type
         Dim strSQL As String 'string to hold sql statemants
         Dim iRowCount As Integer = 0 'Total row count
-        Dim imageList As List(Of Integer) 'List of Verification Image '
-        Dim optionVallog As ConversionLog = New ConversionLog
+        Dim privateImageIds As List(Of Integer) 'List of Verification Image '
+        Dim conversionLog As ConversionLog = New ConversionLog
         Dim imagesAdaptor As Object
 
         Dim sDeptName As String = frmMain.cboDeptImageList.Text
 
         Dim sImagePathSrc As String  'path of the source image
         Dim sImagePathDest As String  'path of the destination images
-        Dim idList As List(Of Integer) 'List of images
+        Dim publicImageIds As List(Of Integer) 'List of images
         Dim imageCopy As GlobalMethods.CopyOrMoveImage 'declare whether to copy, skip copying or move images
-        Dim optionValLogList As List(Of ConversionLog) = New List(Of ConversionLog)
+        Dim logsList As List(Of ConversionLog) = New List(Of ConversionLog)
 
         cmdSrc = New OleDbCommand
         cmdRowCount = New OleDbCommand
@@ -110,8 +110,8 @@ Partial Module modMain
         Dim stat As New Status(iRowCount)
 
         'Create the image lists and initialize the previous id
-        idList = New List(Of Integer)
-        imageList = New List(Of Integer)   'Image list will hold unclassified images
+        publicImageIds = New List(Of Integer)
+        privateImageIds = New List(Of Integer)   'Image list will hold unclassified images
 
         iPrevTransItemId = 0
 
@@ -122,7 +122,7 @@ Partial Module modMain
         While srcReader.Read And frmMain.CheckBoxCancel.Checked = False
             stat.incrementCount()
 
-            iTransItemIdSrc = GlobalMethods.GetDataFieldAsInteger(srcReader, sTransactionItemIdField, optionValLogList, optionVallog)
+            iTransItemIdSrc = GlobalMethods.GetDataFieldAsInteger(srcReader, sTransactionItemIdField, logsList, conversionLog)
             stat.UpdateStatus("Converting Images for TransItem " & iTransItemIdSrc, False)
 
             'Process the image according to the transaction item id, if a new transaction item is found
@@ -130,26 +130,26 @@ Partial Module modMain
 
                 ' Skips the flush on the first row, when there is no previous item yet.
                 If iPrevTransItemId > 0 Then
-                    ProcessAcclaimTblPagesTable(iPrevTransItemId, idList, imageList, conSrc, sqlDestConnection, cmdDest, sImagePathSrc, sImagePathDest, imageCopy, optionValLogList)
+                    ProcessAcclaimTblPagesTable(iPrevTransItemId, publicImageIds, privateImageIds, conSrc, sqlDestConnection, cmdDest, sImagePathSrc, sImagePathDest, imageCopy, logsList)
                 End If
-                idList.Clear()
-                imageList.Clear()
+                publicImageIds.Clear()
+                privateImageIds.Clear()
             End If
 
             sImagetype = GlobalMethods.GetDataField(srcReader, imageEnumField)
 
             'Check if the image img_id field is empty.  If not, it is a public image
             If Not IsDBNull(srcReader(publicImageIdField)) Then
-                iImageIdSrc = GlobalMethods.GetDataFieldAsInteger(srcReader, publicImageIdField, optionValLogList, optionVallog)
+                iImageIdSrc = GlobalMethods.GetDataFieldAsInteger(srcReader, publicImageIdField, logsList, conversionLog)
 
                 'If the image is not empty add it to the list
                 If iImageIdSrc > 0 Then
                     ' Auxiliary pages listed as public are put with the confidential pages and
                     ' stored as non-public, image type 2.
                     If sImagetype = "Auxiliary" Then
-                        imageList.Add(iImageIdSrc)
+                        privateImageIds.Add(iImageIdSrc)
                     Else
-                        idList.Add(iImageIdSrc)
+                        publicImageIds.Add(iImageIdSrc)
                     End If
 
                 End If
@@ -157,19 +157,19 @@ Partial Module modMain
 
             'Check if the image img_id field is empty.  If not, it is a confidential image
             If Not IsDBNull(srcReader(confidentialImageIdField)) Then
-                iImageIdSrc = GlobalMethods.GetDataFieldAsInteger(srcReader, confidentialImageIdField, optionValLogList, optionVallog)
+                iImageIdSrc = GlobalMethods.GetDataFieldAsInteger(srcReader, confidentialImageIdField, logsList, conversionLog)
 
                 If iImageIdSrc > 0 Then
                     ' Confidential pages always go to the non-public list, whatever their image
                     ' type.
-                    imageList.Add(iImageIdSrc)
+                    privateImageIds.Add(iImageIdSrc)
                 End If
             End If
             iPrevTransItemId = iTransItemIdSrc
         End While
 
         'process the last transaction
-        ProcessAcclaimTblPagesTable(iPrevTransItemId, idList, imageList, conSrc, sqlDestConnection, cmdDest, sImagePathSrc, sImagePathDest, imageCopy, optionValLogList)
+        ProcessAcclaimTblPagesTable(iPrevTransItemId, publicImageIds, privateImageIds, conSrc, sqlDestConnection, cmdDest, sImagePathSrc, sImagePathDest, imageCopy, logsList)
 
         ' The final call above runs even when no row was read or the loop was cancelled, so the
         ' last, possibly partial, item is still processed. With no rows it receives id 0.
@@ -181,7 +181,7 @@ Partial Module modMain
 
 
     Public Sub ProcessAcclaimTblPagesTable(ByVal iPrevTransItemId As Integer, ByVal publicImageIdList As List(Of Integer),
-                                            ByVal priviateImageIdList As List(Of Integer), ByVal conSrc As Object,
+                                            ByVal privateImageIdList As List(Of Integer), ByVal conSrc As Object,
                                             ByVal SqlDestConnection As System.Data.SqlClient.SqlConnection,
                                             ByVal cmdDest As System.Data.SqlClient.SqlCommand, ByVal srcPath As String,
                                             ByVal destPath As String, ByVal copyMoveType As GlobalMethods.CopyOrMoveImage,
@@ -190,7 +190,7 @@ Partial Module modMain
         Dim daAdapter As Object = New OleDbDataAdapter
 
         Dim sSQL As String = String.Empty
-        Dim optionvalLog As ConversionLog = New ConversionLog
+        Dim logTemplate As ConversionLog = New ConversionLog
 
         ' Any exception is logged and ends the rest of this transaction item, and the caller carries
         ' on with the next one.
@@ -199,18 +199,16 @@ Partial Module modMain
             Dim docNumber As String = String.Empty 'Local variable to store the doc number
             Dim iDocID As Integer = 0 'Local variable to store the doc number
 
-            Dim verificationid As String
-            verificationid = iPrevTransItemId.ToString
             ' Only items that already have a destination document, an id above 0, are converted.
             ' The rest are skipped without a log entry.
-            iDocID = GlobalMethods.GetKeyId(SqlDestConnection, verificationid)
+            iDocID = GlobalMethods.GetKeyId(SqlDestConnection, iPrevTransItemId.ToString)
 
             If iDocID > 0 Then
                 docNumber = GlobalMethods.GetDocNumber(SqlDestConnection, iDocID)
 
-                optionvalLog.DocID = iDocID
-                optionvalLog.DocNumber = docNumber
-                optionvalLog.ConversionSection = GlobalMethods.ConversionSections.AcclaimImages.ToString()
+                logTemplate.DocID = iDocID
+                logTemplate.DocNumber = docNumber
+                logTemplate.ConversionSection = GlobalMethods.ConversionSections.AcclaimImages.ToString()
 
                 cmdSrc.Connection = conSrc  'assign connection to the command object
                 Dim imageId As Integer = 0
@@ -230,7 +228,7 @@ Partial Module modMain
                         While imageReader.Read And frmMain.CheckBoxCancel.Checked = False
                             filename = GlobalMethods.GetDataField(imageReader, sImageFileField)
                             ProcessAcclaimTblImageRecords(filename, True, conSrc, SqlDestConnection, cmdDest, srcPath, destPath,
-                                                            copyMoveType, logsList, optionvalLog)
+                                                            copyMoveType, logsList, logTemplate)
                             recordcopied = True
                         End While
 
@@ -245,14 +243,14 @@ Partial Module modMain
                             filename = imageId & ".tif"
 
                             Call ProcessAcclaimNewImageRecords(filename, True, conSrc, SqlDestConnection, cmdDest, srcPath & "Public\", destPath,
-                                                               copyMoveType, logsList, optionvalLog)
+                                                               copyMoveType, logsList, logTemplate)
                         End If
 
                     Next
                 End If
 
-                If priviateImageIdList.Count > 0 Then
-                    For Each imageId In priviateImageIdList
+                If privateImageIdList.Count > 0 Then
+                    For Each imageId In privateImageIdList
                         Dim recordcopied As Boolean = False
 
                         sSQL = "SELECT * FROM tblImage WHERE ImageId = " & imageId
@@ -261,7 +259,7 @@ Partial Module modMain
                         While imageReader.Read And frmMain.CheckBoxCancel.Checked = False
                             filename = GlobalMethods.GetDataField(imageReader, sImageFileField)
                             ProcessAcclaimTblImageRecords(filename, False, conSrc, SqlDestConnection, cmdDest, srcPath, destPath,
-                                                            copyMoveType, logsList, optionvalLog)
+                                                            copyMoveType, logsList, logTemplate)
                             recordcopied = True
                         End While
 
@@ -274,7 +272,7 @@ Partial Module modMain
                             filename = imageId & ".tif"
 
                             Call ProcessAcclaimNewImageRecords(filename, False, conSrc, SqlDestConnection, cmdDest, srcPath & "Private\", destPath,
-                                                               copyMoveType, logsList, optionvalLog)
+                                                               copyMoveType, logsList, logTemplate)
                         End If
 
                     Next
@@ -283,7 +281,7 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
-            Call GlobalMethods.WriteConversionLog(optionvalLog.DocID, optionvalLog.DocNumber, iPrevTransItemId.ToString, String.Empty, ex.Message,
+            Call GlobalMethods.WriteConversionLog(logTemplate.DocID, logTemplate.DocNumber, iPrevTransItemId.ToString, String.Empty, ex.Message,
                                                    If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()),
                                                    "Exception occurred converting images", GlobalMethods.ConversionSections.AcclaimImages.ToString(),
                                                    GlobalMethods.EventType.Exception.ToString())
