@@ -320,19 +320,19 @@ Partial Module modMain
     Public Sub ForEachFileAndFolder(ByVal sSourceFolder As String, ByVal sDestFolder As String, ByVal folderBeingProcessed As String,
                                     ByRef status As Status)
         ' Subfolders are handled before the folder's own files.
-        Dim destFilePrefix, fileName, splitFileName, sourceTiffPath, destFileName, folderPath As String
+        Dim destFolder, fileName, splitFileName, subFolder, destFileName, folderPath As String
         Dim myImage As System.Drawing.Bitmap
         Dim pageCount As Integer
-        Dim ios As TIFFUtility
-        Dim count As Integer
+        Dim tiffSplitter As TIFFUtility
+        Dim pageNumber As Integer
         Dim copyMoveType As GlobalMethods.CopyOrMoveImage
 
         If (Directory.Exists(folderBeingProcessed) And Not frmMain.CheckBoxCancel.Checked) Then
             Try
                 Dim directories As String() = Directory.GetDirectories(folderBeingProcessed)
                 For directoryIndex As Integer = 0 To directories.Length - 1
-                    sourceTiffPath = directories(directoryIndex)
-                    ForEachFileAndFolder(sSourceFolder, sDestFolder, sourceTiffPath, status)
+                    subFolder = directories(directoryIndex)
+                    ForEachFileAndFolder(sSourceFolder, sDestFolder, subFolder, status)
                 Next
             Catch ex As UnauthorizedAccessException
                 Trace.TraceWarning(ex.Message)
@@ -343,10 +343,10 @@ Partial Module modMain
                 ' "C:\in\a\b" give "a\b", so the target is "D:\out\a\b".
                 folderPath = folderBeingProcessed.Substring(Len(sSourceFolder))
             End If
-            destFilePrefix = sDestFolder + folderPath
+            destFolder = sDestFolder + folderPath
 
-            If (Not Directory.Exists(destFilePrefix)) Then
-                Directory.CreateDirectory(destFilePrefix)
+            If (Not Directory.Exists(destFolder)) Then
+                Directory.CreateDirectory(destFolder)
             End If
 
             If frmMain.radMove.Checked = True Then
@@ -383,21 +383,21 @@ Partial Module modMain
                     If splitFileName.LastIndexOf(".") >= 0 Then splitFileName = splitFileName.Substring(0, splitFileName.LastIndexOf("."))
 
                     If pageCount > 1 Then
-                        ios = New TIFFUtility
+                        tiffSplitter = New TIFFUtility
                         ' The loop expects the pages as name_0001.tif onward in the source folder.
                         ' Split pages are always moved, whatever mode is chosen, and the
                         ' multi-page original stays in place. Example: a 3-page "doc.tif" yields
                         ' doc_0001.tif to doc_0003.tif.
-                        ios.SplitMultiPageTiff(fileName, splitFileName, 1, folderBeingProcessed)
-                        For count = 1 To pageCount
-                            destFileName = splitFileName + "_" + count.ToString().PadLeft(4, "0"c) & ".tif"
-                            copySplitImages(folderBeingProcessed + "\" + destFileName, destFilePrefix + "\" + destFileName, CopyOrMoveImage.Move)
+                        tiffSplitter.SplitMultiPageTiff(fileName, splitFileName, 1, folderBeingProcessed)
+                        For pageNumber = 1 To pageCount
+                            destFileName = splitFileName + "_" + pageNumber.ToString().PadLeft(4, "0"c) & ".tif"
+                            copySplitImages(folderBeingProcessed + "\" + destFileName, destFolder + "\" + destFileName, CopyOrMoveImage.Move)
                         Next
                     Else
                         ' Single-page files get the same _0001 suffix, so they are named like
                         ' split pages.
                         destFileName = splitFileName + "_" + "0001.tif"
-                        copySplitImages(fileName, destFilePrefix + "\" + destFileName, copyMoveType)
+                        copySplitImages(fileName, destFolder + "\" + destFileName, copyMoveType)
                     End If
                 End If
             Next
