@@ -94,7 +94,7 @@ Partial Module modMain
         Dim checkCmd As New SqlClient.SqlCommand
 
         Dim checkSql As String
-        Dim docNum As Integer = 0
+        Dim existingDocCount As Integer = 0
 
         Dim logs As New List(Of ConversionLog)
         Dim log As New ConversionLog
@@ -155,12 +155,12 @@ Partial Module modMain
                 checkCmd.Parameters.Clear()
                 checkCmd.Parameters.AddWithValue("@docNumber", strDocNum)
 
-                docNum = Val(checkCmd.ExecuteScalar & "")
+                existingDocCount = Val(checkCmd.ExecuteScalar & "")
 
 
                 ' A count of 0 means the destination has no document with this number, so the row
                 ' is converted; any other count is logged as a skip.
-                If docNum = 0 Then
+                If existingDocCount = 0 Then
                     'No document with that number in Access, then add LF data
                     ProcessLaserficheWO29891Data(conSrc, reader, sqlDestConnection, sqlCmd, progressStatus, logs)
 
@@ -199,12 +199,10 @@ Partial Module modMain
         Dim arrGrantor As String()
         Dim arrGrantee As String()
 
-        Dim log As ConversionLog
         ' Starts as "Unknown" so an exception before the number is read is still logged under a
         ' value.
-        Dim logSection As New ConversionLog With {.DocNumber = "Unknown", _
+        Dim log As New ConversionLog With {.DocNumber = "Unknown", _
                                                    .ConversionSection = ConversionSections.LFWO29891.ToString}
-        log = logSection
 
         strOther = String.Empty
         strInstCode = String.Empty
