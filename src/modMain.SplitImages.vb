@@ -16,8 +16,8 @@ Partial Module modMain
     ''' ProcessAcclaimTblPagesTable once.
     ''' </summary>
     Public Sub ConvertAcclaimNoDateMarriageImages(ByVal conSrc As Object, ByVal sqlDestConnection As SqlConnection)
-        Dim adoSrcRS As Object
-        Dim adoCommand As Object
+        Dim srcCmd As Object
+        Dim countCmd As Object
         Dim oCmd As SqlCommand = New SqlCommand
         Dim sqlSelect As String
         Dim txtSrcImages As String
@@ -41,12 +41,12 @@ Partial Module modMain
 
         Dim copyMoveType As GlobalMethods.CopyOrMoveImage
 
-        adoSrcRS = New OleDb.OleDbCommand
-        adoCommand = New OleDb.OleDbCommand
+        srcCmd = New OleDb.OleDbCommand
+        countCmd = New OleDb.OleDbCommand
         oDA = New OleDb.OleDbDataAdapter
 
-        adoSrcRS.Connection = conSrc
-        adoCommand.Connection = conSrc
+        srcCmd.Connection = conSrc
+        countCmd.Connection = conSrc
         oCmd.Connection = sqlDestConnection
         mWarning = False
 
@@ -82,17 +82,17 @@ Partial Module modMain
         ' the id changes. The doc type setting is pasted into the IN list, so it must be a
         ' non-empty comma-separated list.
         sqlSelect = "SELECT * FROM " & strImagesTable & " Where TransactionItemId in (Select TransactionItemId from tblTransactionItem  Where RecordDate is Null And IsExpunged = 0 and IsSealed = 0  and DocTypeId in (" & acclaimAllMarriageDocTypesToConvert & ") )  order by TransactionItemId, PageSequenceNumber, PageID"
-        adoSrcRS.CommandText = sqlSelect
+        srcCmd.CommandText = sqlSelect
 
         ' This count query repeats the WHERE clause of the select above. Both must change
         ' together, or the progress total will not match the rows read. The other branch loads the
         ' whole result set only to count it, with no timeout.
         If Deployment.Application.ApplicationDeployment.IsNetworkDeployed Or frmMain.chkDataTable.Checked = False Then
             sqlSelect = "SELECT COUNT(*) FROM " & strImagesTable & " Where TransactionItemId in (Select TransactionItemId from tblTransactionItem  Where RecordDate is Null And IsExpunged = 0 and IsSealed = 0  and DocTypeId in (" & acclaimAllMarriageDocTypesToConvert & ") ) "
-            adoCommand.CommandText = sqlSelect
-            itemCount = Val(adoCommand.ExecuteScalar & "")
+            countCmd.CommandText = sqlSelect
+            itemCount = Val(countCmd.ExecuteScalar & "")
         Else
-            oDA.SelectCommand = adoSrcRS
+            oDA.SelectCommand = srcCmd
             oDA.SelectCommand.CommandTimeout = 0
             oDA.Fill(dt)
             itemCount = dt.Rows.Count()
@@ -105,7 +105,7 @@ Partial Module modMain
         ' after the loop still runs, with id 0 and empty lists.
         lastTransactionItemId = 0
 
-        oRdr = adoSrcRS.executeReader
+        oRdr = srcCmd.executeReader
         ' When cancelled, the loop stops and the call after the loop still processes the pages
         ' gathered so far for the current item.
         While (oRdr.Read() = True) And frmMain.CheckBoxCancel.Checked = False
@@ -148,9 +148,9 @@ Partial Module modMain
                                          txtSrcImages, destDir, copyMoveType, conversionLogCollection)
 
         oRdr.Close()
-        adoSrcRS.Dispose()
+        srcCmd.Dispose()
         oCmd.Dispose()
-        adoCommand.Dispose()
+        countCmd.Dispose()
 
     End Sub
 
@@ -160,7 +160,7 @@ Partial Module modMain
     ''' Odbc depending on radDb.
     ''' </summary>
     Public Sub ConvertBirthImages(ByVal conSrc As Object, ByVal sqlDestConnection As SqlConnection)
-        Dim adoSrcRS As Object
+        Dim srcCmd As Object
         Dim oCmd As SqlCommand = New SqlCommand
         Dim sqlSelect As String
         Dim txtSrcImages As String
@@ -179,15 +179,15 @@ Partial Module modMain
         Dim destImagesDir As String
 
         If frmMain.radDb.Checked = True Then
-            adoSrcRS = New OleDb.OleDbCommand
+            srcCmd = New OleDb.OleDbCommand
             oDA = New OleDb.OleDbDataAdapter
         Else
-            adoSrcRS = New Odbc.OdbcCommand
+            srcCmd = New Odbc.OdbcCommand
             oDA = New Odbc.OdbcDataAdapter
         End If
         strImagesTable = imagesTable
 
-        adoSrcRS.Connection = conSrc
+        srcCmd.Connection = conSrc
         oCmd.Connection = sqlDestConnection
         mWarning = False
         txtSrcImages = frmMain.txtAcclaimSrcImages.Text + String.Empty
@@ -214,9 +214,9 @@ Partial Module modMain
 
 
         sqlSelect = "SELECT * FROM " & strImagesTable
-        adoSrcRS.CommandText = sqlSelect
+        srcCmd.CommandText = sqlSelect
 
-        oDA.SelectCommand = adoSrcRS
+        oDA.SelectCommand = srcCmd
         ' The table is read in full here only to count it. It is then read again by the reader
         ' below.
         oDA.Fill(dt)
@@ -225,7 +225,7 @@ Partial Module modMain
         progressStatus = New Status(itemCount)
 
         If frmMain.radDb.Checked = True Then
-            oRdr = adoSrcRS.executeReader
+            oRdr = srcCmd.executeReader
             While (oRdr.Read() = True)
                 progressStatus.incrementCount() ' update progress
                 progressStatus.UpdateStatus("Converting Images for Doc " & GetDataField(oRdr, sImageDocumentNumField), False)
@@ -233,7 +233,7 @@ Partial Module modMain
             End While
             oRdr.Close()
         Else
-            oOdbcRdr = adoSrcRS.executeReader
+            oOdbcRdr = srcCmd.executeReader
             While (oOdbcRdr.Read() = True)
                 progressStatus.incrementCount() ' update progress
                 progressStatus.UpdateStatus("Converting Images for Doc " & GetDataField(oOdbcRdr, sImageDocumentNumField), False)
@@ -242,7 +242,7 @@ Partial Module modMain
             oOdbcRdr.Close()
         End If
 
-        adoSrcRS.Dispose()
+        srcCmd.Dispose()
         oCmd.Dispose()
     End Sub
 
