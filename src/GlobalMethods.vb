@@ -49,8 +49,8 @@ Partial Public Module GlobalMethods
     End Enum
 
     ''' <summary>
-    ''' Event types of the ConversionLog rows. Insert_Record is 1: InsertEventLogs receives it
-    ''' both as this member and as the literal 1.
+    ''' Event types of the ConversionLog rows. Insert_Record is 1, the event type that
+    ''' InsertEventLogs stores.
     ''' </summary>
     Public Enum EventType
         Start_Conversion

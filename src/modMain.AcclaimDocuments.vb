@@ -179,7 +179,7 @@ Partial Module modMain
                     DataController.DocumentInstruments.StoreDocumentInstrument(docInstrument)
 
                     'Document Events
-                    InsertEventLogs(sqlDestConnection, docId, log.DocNumber, 1, 0)
+                    InsertEventLogs(sqlDestConnection, docId, log.DocNumber, EventType.Insert_Record, 0)
 
                     If amount > 0 Then
                         'Record an additional fee record for the filing fee.

@@ -181,7 +181,7 @@ Partial Module modMain
                     Dim oDocInst As Domain.DocumentInstrument = docValidator.ValidateDocInstrument(nDocID)
                     DataController.DocumentInstruments.StoreDocumentInstrument(oDocInst)
 
-                    GlobalMethods.InsertEventLogs(sqlDestConnection, nDocID, conversionLog.DocNumber, 1, 0)
+                    GlobalMethods.InsertEventLogs(sqlDestConnection, nDocID, conversionLog.DocNumber, EventType.Insert_Record, 0)
 
                     ' Reuses the receipt created above, which exists only when the fee is greater
                     ' than zero.

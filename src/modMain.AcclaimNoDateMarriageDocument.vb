@@ -204,7 +204,7 @@ Partial Module modMain
                     Dim docInstrument = validator.ValidateDocInstrument(documentID)
                     DataController.DocumentInstruments.StoreDocumentInstrument(docInstrument)
 
-                    GlobalMethods.InsertEventLogs(sqlDestConnection, documentID, convLog.DocNumber, 1, 0)
+                    GlobalMethods.InsertEventLogs(sqlDestConnection, documentID, convLog.DocNumber, EventType.Insert_Record, 0)
 
                     ' A receipt exists only when totalPaid > 0, so fees are charged against that
                     ' receiptID and the instrument just stored.

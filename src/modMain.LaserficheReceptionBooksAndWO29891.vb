@@ -285,7 +285,7 @@ Partial Module modMain
 
                 DataController.DocumentInstruments.StoreDocumentInstrument(docInstrument)
 
-                InsertEventLogs(sqlDestConnection, intDocID, log.DocNumber, 1, 0)
+                InsertEventLogs(sqlDestConnection, intDocID, log.DocNumber, EventType.Insert_Record, 0)
 
                 'create parties
                 'Grantors
