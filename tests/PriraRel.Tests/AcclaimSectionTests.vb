@@ -5,8 +5,8 @@ Imports ConversionStorage.Domain
 Imports PriraRel
 
 ''' <summary>
-''' The Acclaim sections (S2, S3, S17, S19-S22): their per-row routines driven with rows shaped as
-''' the Acclaim tables, writing to the stand-in. ProcessAcclaimParties (S18) takes a typed
+''' The Acclaim sections: their per-row routines driven with rows shaped as
+''' the Acclaim tables, writing to the stand-in. ProcessAcclaimParties takes a typed
 ''' OleDbDataReader, which Mono cannot make, so it is not driven here.
 ''' </summary>
 Public Class AcclaimSectionTests

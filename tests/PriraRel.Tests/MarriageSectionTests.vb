@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports ConversionStorage.Domain
 
 ''' <summary>
-''' The Acclaim marriage sections (jobs.md S24, S25, S28), driven row by row with the program's own
+''' The Acclaim marriage sections, driven row by row with the program's own
 ''' per-row routines against the stand-in destination.
 ''' </summary>
 Public Class MarriageSectionTests
@@ -70,7 +70,7 @@ Public Class MarriageSectionTests
     End Function
 
     ''' <summary>
-    ''' A document converted earlier (S17): its Documents row and its ConversionKey.
+    ''' A document converted earlier: its Documents row and its ConversionKey.
     ''' </summary>
     Private Shared Sub ConvertedDocument(ByVal con As SqlConnection, ByVal sDocNumber As String, ByVal sTransactionItemId As String)
         Dim docID = TestDatabase.Scalar(con, "INSERT INTO Documents (DocNumber, DepartmentID) VALUES ('" & sDocNumber & "', 2); SELECT SCOPE_IDENTITY()")
