@@ -75,7 +75,6 @@ Partial Module modMain
             'see if this folder has sub-folders and set aside to process later
             sSql = "SELECT COUNT(*) FROM " & tableName & " WHERE parentID = " & tocId
             cmd.CommandText = sSql
-            ' childCount holds the folder's child count here, not a document id.
             childCount = Val(cmd.ExecuteScalar() & "")
             If childCount = 0 Then
                 'doesn't have the child, so it can be processed now

@@ -313,7 +313,7 @@ Partial Module modMain
             status.incrementCount()
             transItemId = GetDataFieldAsInteger(odbcDataReader, sTransactionItemIdField)
             transactionId = GetDataFieldAsInteger(odbcDataReader, sTransactionIdField)
-            ' transactionId holds the transaction ID, so this finds an instrument number from any item in
+            ' This finds an instrument number from any item in
             ' the same transaction. The SQL <> '' test also excludes nulls. When several items
             ' match, ExecuteScalar takes the first row.
             sQry = "SELECT instrumentNumber FROM tblTransactionItem WHERE transactionId = " & transactionId & " And instrumentNumber <> '' "

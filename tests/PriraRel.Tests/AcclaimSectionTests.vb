@@ -140,7 +140,7 @@ Public Class AcclaimSectionTests
     End Sub
 
     ''' <summary>
-    ''' The number is cleaned (trimmed) for the document; the event log gets the raw number (modMain.AcclaimDocuments.vb:183).
+    ''' The number is cleaned (trimmed) for the document; the event log gets the raw number (modMain.AcclaimDocuments.vb:182).
     ''' </summary>
     <Fact>
     Public Sub DocumentLandsWithConversionKeyInstrumentAndEventLog()
